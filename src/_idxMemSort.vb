@@ -1,0 +1,450 @@
+''' <summary>
+''' Holds the chosen sort fields with their type codes and key widths, builds the padded sort and
+''' group keys, and reorders the records held in P to match. Call order is Initialize, then Add for
+''' each field, then optionally SetLookup, then Sort.
+''' </summary>
+Public Class _idxMemSort
+
+    Friend SortFields As _idxMemSet
+    Friend SortTypes As _idxMemSet
+    Friend SortWidths As _idxMemSet
+    Friend CurrentValueClass As IdxMem.ValueClass
+
+    Protected _CaseSensitive As Boolean = False
+    Private SortByPassed As Boolean = False
+    Friend KeepIndexKeys As Boolean = True
+    Private Init As Boolean = False
+    Friend SortKeys As _idxMemSet
+    Friend GroupKeys As _idxMemSet
+
+    Private DataSizePassed As Integer = 20
+    Private P As IdxMem
+
+    Friend Sub New(ByVal S As IdxMem)
+        P = S
+        Init = False
+    End Sub
+
+#Region "** PROPERTIES, METHODS"
+
+    Public Function Initialize() As Boolean
+
+        Try
+            Dim RetVal As Boolean = True
+            ' Initialize is the only place that sets Init to True, and Add throws unless Init is
+            ' True, so fields can only be added after this call.
+            If P.Setup.SetupChecks(ResourceStrings.GetString(771881844), False) = False Then Return False
+
+            SortFields = New _idxMemSet()
+            SortWidths = New _idxMemSet()
+            SortTypes = New _idxMemSet()
+            P.Lookup.LookupSet = Nothing
+            GroupKeys = Nothing
+            SortByPassed = False
+            ' Index keys are dropped after a sort unless SetLookup turns this back on.
+            KeepIndexKeys = False
+            Init = True
+            Return RetVal
+
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+            Return False
+        End Try
+
+    End Function
+
+    Public Property CaseSensitive() As Boolean
+        Get
+            Try
+                Return _CaseSensitive
+            Catch ex As Exception
+                ErrorLogger.ShowException(ex, String.Empty)
+            End Try
+        End Get
+        Set(ByVal value As Boolean)
+            Try
+                _CaseSensitive = value
+            Catch ex As Exception
+                ErrorLogger.ShowException(ex, String.Empty)
+            End Try
+        End Set
+    End Property
+
+    Public Function Sort() As Boolean
+
+        Try
+            Dim RetVal As Boolean = True
+            If P.Setup.SetupChecks(ResourceStrings.GetString(771881625), False) = False Then Return False
+
+            P.Data.CloseForRead = False
+            If BuildSortIndex() = False Then Return False
+            ' Further Add calls now throw until Initialize is called again.
+            Init = False
+            Return RetVal
+
+        Catch ex As Exception
+            If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+                P.Debug.Exception = ex
+                Throw New ApplicationException(ex.Message)
+            Else
+                ErrorLogger.ShowException(ex, String.Empty)
+                Return False
+            End If
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Add a sort field to the class
+    ''' </summary>
+    ''' <param name="FieldEnum">Field enumerator</param>
+    Public Function Add(ByVal FieldEnum As Integer) As Boolean
+
+        Dim RetVal As Boolean = True
+        Try
+            If P.Setup.SetupChecks(ResourceStrings.GetString(771881632), False) = False Then Return False
+
+            ' DataSizePassed is left at 0 by every Add, so a call with no explicit width gets the
+            ' default of 20.
+            If DataSizePassed = 0 Then
+                DataSizePassed = 20
+            End If
+            If Init = False Then Throw New ApplicationException(ResourceStrings.GetString(771881674))
+            ' Only the upper bound of the field number is checked here.
+            If FieldEnum > P.Setup.Schema.FieldTypes.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881508) & FieldEnum.ToString & IndexFlags._defaultTitle)
+
+            Dim Size As Integer = P.Setup.Lengths.Sizes(FieldEnum)
+            ' A schema string size other than -1 replaces the general size code. This value is the
+            ' type code later read by BuildSortIndex.
+            If P.Setup.Lengths.SchemaStringSizes(FieldEnum) <> -1 Then Size = P.Setup.Lengths.SchemaStringSizes(FieldEnum)
+            SortTypes.Add(Size)
+            SortFields.Add(FieldEnum)
+            ' Floating point codes always get a 30 character key width, whatever width was passed.
+            Select Case P.Setup.Lengths.Sizes(FieldEnum)
+                Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
+                    DataSizePassed = 30
+            End Select
+            SortWidths.Add(DataSizePassed)
+            ' Resetting to 0 stops one call's width from carrying into the next call.
+            DataSizePassed = 0
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+            RetVal = False
+        End Try
+
+        Return RetVal
+
+    End Function
+
+    ''' <summary>
+    ''' Add sort fields to the class one item size within the definition
+    ''' </summary>
+    ''' <param name="FieldEnum">Field enumerator</param>
+    ''' <param name="DataSizeForSort">Size of field in class</param>
+    Public Function Add(ByVal FieldEnum As Integer, ByVal DataSizeForSort As Integer) As Boolean
+
+        Try
+            Dim RetVal As Boolean = True
+
+            'Set the field size 
+            If DataSizeForSort = 0 Then
+                DataSizePassed = 20
+            Else
+                DataSizePassed = DataSizeForSort
+            End If
+            'Add the sort field
+            Add(FieldEnum)
+            Return RetVal
+
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+            Return False
+        End Try
+    End Function
+
+
+    ''' <summary>
+    ''' Carry out a string sort on the data
+    ''' </summary>
+    ''' <returns>Boolean</returns>
+    Friend Function BuildSortIndex() As Boolean
+
+        Dim RetVal As Boolean = True
+
+        Try
+            If Not P.ListView Is Nothing Then
+                If Not P.ListView.MyListview Is Nothing Then P.ListView.ResetSearchPosition = True
+            End If
+
+            ' Receives the records in sorted order and replaces P.DataHolder once the pass
+            ' completes.
+            Dim NewOrderedSet = New _idxMemSet
+            'Keep a record of the current index
+            '------------------------------------
+            Dim CurrentIndex As Integer = P.Index
+
+            SortKeys = New _idxMemSet
+            GroupKeys = New _idxMemSet
+            '------------------------------------
+            Try
+                'Scan all integers in the set list - get the data from the data set and store in the string lists
+                '------------------------------------------------------------------------------------------------
+                For Tablecount As Integer = 0 To P.DataHolder.Count - 1
+                    P.Index = Tablecount
+                    Dim SortString As String = String.Empty
+                    For loopCount As Integer = 0 To SortFields.Count - 1
+                        Dim sortstringToAdd As String = P(CInt(SortFields(loopCount)))
+
+                        'Pad the string if it is a numeric field
+                        '------------------------------------------------------------------------------------
+                        If SortTypes(loopCount) > 0 Then
+                            Dim DoubleOut As Double = 0.0
+                            Select Case SortTypes(loopCount)
+                                Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
+                                    If Double.TryParse(sortstringToAdd, DoubleOut) Then
+                                        sortstringToAdd = DoubleOut.ToString(ResourceStrings.GetString(771868092))
+                                    Else
+                                        sortstringToAdd = ResourceStrings.GetString(771867525)
+                                    End If
+                                    CurrentValueClass = IdxMem.ValueClass.Decimal_
+                                Case IdxMem.DataType.Numeric, IdxMem.DataType.SmallInt, IdxMem.DataType.Tiny
+                                    If Double.TryParse(sortstringToAdd, DoubleOut) Then
+                                        sortstringToAdd = DoubleOut.ToString(ResourceStrings.GetString(771868123))
+                                    Else
+                                        sortstringToAdd = ResourceStrings.GetString(771867525)
+                                    End If
+                                    CurrentValueClass = IdxMem.ValueClass.Numeric
+                                Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
+                                    Dim dateout As DateTime
+                                    If DateTime.TryParse(sortstringToAdd, dateout) Then
+                                        ' Dates are formatted to a fixed pattern so that comparing
+                                        ' the text follows date order. Values that cannot be
+                                        ' parsed become empty.
+                                        sortstringToAdd = Format(CDate(sortstringToAdd), ResourceStrings.GetString(771868158))
+                                    Else
+                                        sortstringToAdd = String.Empty
+                                    End If
+                                    CurrentValueClass = IdxMem.ValueClass.Datetime
+                                Case Else
+                                    CurrentValueClass = IdxMem.ValueClass.String
+                            End Select
+                        End If
+
+                        'Length is determined by the width of the sort field
+                        '-------------------------------------------------
+                        Dim FieldWidth As Integer = CInt(SortWidths(loopCount))
+                        Select Case FieldWidth
+                            ' A narrow field always contributes exactly 20 characters, padded or
+                            ' cut. This keeps later fields at fixed positions within the key.
+                            Case Is <= 20
+                                'Cut down or pad data to the correct length in length if less thn 20
+                                '--------------------------------------------------------------------------------
+                                If sortstringToAdd.Length < 20 Then
+                                    SortString &= sortstringToAdd & ResourceStrings.GetString(771867913).Substring(0, 20 - sortstringToAdd.Length)
+                                Else
+                                    SortString &= sortstringToAdd.Substring(0, 20)
+                                End If
+                            Case Else
+                                'Pad out the string
+                                If SortString.Length > FieldWidth Then SortString = SortString.Substring(0, FieldWidth)
+                                SortString = sortstringToAdd
+                                For counter As Integer = 0 To FieldWidth - sortstringToAdd.Length - 1
+                                    SortString &= ResourceStrings.GetString(771874786)
+                                Next
+
+                        End Select
+
+                    Next
+                    'Convert everything to uppper case if not case sensitive
+                    If Not CaseSensitive Then SortString = SortString.ToUpper
+
+                    'Add the sort string to the lookup set
+                    'Used for converting an index to the string index
+                    '------------------------------------------------------------------
+                    GroupKeys.Add(SortString)
+
+                    'Add the index to the sort string
+                    '-------------------------------------------
+                    SortString &= Tablecount.ToString(ResourceStrings.GetString(771867947))
+
+                    'All got the items do the sort
+                    SortKeys.Add(SortString)
+                Next
+
+                GroupKeys.Sort()
+
+                SortKeys.Sort()
+
+                ' The record number sits after all the field columns. For example, two fields of
+                ' width 20 give DataStart 40, so the number is read from characters 40 to 46.
+                For loopCount As Integer = 0 To SortKeys.Count - 1
+                    Dim DataStart As Integer = 0
+                    'Get the data from sorted string set - Loop through se get the sort fields
+                    '-------------------------------------------------------------------------------------------------------
+                    For loops As Integer = 0 To SortWidths.Count - 1
+                        DataStart += SortWidths(loops)
+                    Next
+                    Dim IndexValue As Integer = CInt(Val(SortKeys(loopCount).ToString.Substring(DataStart, 7)))
+                    If IndexValue >= 0 Then
+                        P.Index = IndexValue
+                        'Copy from the current dataset to the ordered dataset
+                        '-------------------------------------------------------------------------------------------------------
+                        NewOrderedSet.Add(P.CurrentObj)
+
+                        'Update bindings if available
+                        If Not P.ListView Is Nothing Then
+                            If Not P.ListView.ListviewBindings Is Nothing Then
+
+                                ' Bindings are written by position, only while the new set is no
+                                ' longer than the bindings list.
+                                If NewOrderedSet.Count <= P.ListView.ListviewBindings.Count Then
+
+                                    P.ListView.ListviewBindings(NewOrderedSet.Count - 1) = IndexValue
+
+                                End If
+
+                            End If
+                        End If
+
+                        'Update the index to the sort string
+                        '--------------------------------------------------------------------------------
+                        If KeepIndexKeys Then
+                            ' The trailing number now gives the record's position in the new order
+                            ' rather than its old position.
+                            SortKeys(loopCount) = SortKeys(loopCount).ToString.Substring(0, DataStart) & (NewOrderedSet.Count - 1).ToString(ResourceStrings.GetString(771867947))
+                        End If
+                    End If
+
+                Next
+
+                'Copy the newly ordered HashSet class back to the source
+                '---------------------------------------------------------------
+                P.DataHolder = Nothing
+                P.DataHolder = NewOrderedSet
+
+                If Not KeepIndexKeys Then
+                    SortKeys = Nothing
+                    GroupKeys = Nothing
+                Else
+                    'Set up the lookup for FieldEnum field as index
+                    If Not P.Lookup.LookupSet Is Nothing Then
+                        ' When the lookup fields differ in count from the sort fields, the keys
+                        ' are rebuilt from the lookup fields over the already reordered records.
+                        If SortFields.Count <> P.Lookup.LookupSet.Count Then
+
+                            SortKeys = New _idxMemSet
+                            GroupKeys = New _idxMemSet
+
+                            For TabCount As Integer = 0 To P.DataHolder.Count - 1
+                                P.Index = TabCount
+                                Dim S As String = String.Empty
+                                For LoopCount As Integer = 0 To P.Lookup.LookupSet.Count - 1
+                                    Dim Data As String = P(CInt(P.Lookup.LookupSet(LoopCount)))
+
+                                    'Perform the padding out of the sort string
+                                    Dim FieldWidth As Integer = CInt(SortWidths(LoopCount))
+                                    Select Case FieldWidth
+                                        Case Is <= 20
+                                            If Data.Length < 20 Then
+                                                S &= Data & ResourceStrings.GetString(771867913).Substring(0, 20 - Data.Length)
+                                            Else
+                                                S &= Data.Substring(0, 20)
+                                            End If
+                                        Case Else
+                                            If S.Length > FieldWidth Then S = S.Substring(0, FieldWidth)
+                                            S = Data
+                                            For CL As Integer = 0 To FieldWidth - Data.Length - 1
+                                                S &= ResourceStrings.GetString(771874786)
+                                            Next
+                                    End Select
+                                Next
+
+                                If Not CaseSensitive Then S = S.ToUpper
+
+                                GroupKeys.Add(S)
+
+                                S &= TabCount.ToString(ResourceStrings.GetString(771867947))
+
+                                SortKeys.Add(S)
+
+                            Next
+                        End If
+                    End If
+                    '-------------------------------------------
+                    'For each duplicate - give a sequence number by duplicate record in job
+                    Dim Seq As Integer = 0
+                    Dim PreviousValue As String = CStr(0)
+                    ' Equal group keys that sit next to each other get a running number, and a new
+                    ' value restarts it at 0. For example, A, A, B gives A0, A1 and B0, each
+                    ' number padded to the record number format.
+                    For XX As Integer = 0 To GroupKeys.Count - 1
+                        If GroupKeys(XX).ToString = PreviousValue Then
+                            Seq += 1
+                        Else
+                            PreviousValue = GroupKeys(XX).ToString
+                            Seq = 0
+                        End If
+                        GroupKeys(XX) = GroupKeys(XX).ToString & Seq.ToString(ResourceStrings.GetString(771867947))
+                    Next
+
+                End If
+                '-------------------------------------------
+                NewOrderedSet = Nothing
+                SortByPassed = True
+
+            Catch ex As Exception
+                If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+                    P.Debug.Exception = ex
+                    Throw New ApplicationException(ex.Message)
+                Else
+                    ErrorLogger.ShowException(ex, String.Empty)
+                    Return False
+                End If
+            End Try
+            ' This is reached only when the inner block finishes, because its handler returns or
+            ' throws.
+            P.Lookup.IsDirty = False
+        Catch ex As Exception
+            If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+                P.Debug.Exception = ex
+                Throw New ApplicationException(ex.Message)
+            Else
+                ErrorLogger.ShowException(ex, String.Empty)
+                Return False
+            End If
+        End Try
+
+        Return RetVal
+
+    End Function
+
+    Public Function SetLookup() As Boolean
+
+        Try
+            Dim RetVal As Boolean = True
+            If P.Setup.SetupChecks(ResourceStrings.GetString(771881583), False) = False Then Return False
+
+            ' SetLookup has to run before Sort. Once a sort has completed, this always throws.
+            If SortByPassed Then Throw New ApplicationException(ResourceStrings.GetString(771881587))
+            KeepIndexKeys = True
+            'Set up the lookup for FieldEnum field as index
+            If P.Lookup.LookupSet Is Nothing And P.Sort.SortFields Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
+            P.Lookup.LookupSet = New _idxMemSet
+            P.Lookup.LookupWidthSet = New _idxMemSet
+            For XX As Integer = 0 To P.Sort.SortFields.Count - 1
+                P.Lookup.LookupSet.Add(P.Sort.SortFields(XX))
+                ' The type codes from Add are stored as the lookup widths.
+                Dim WIDTHResult As Integer = CInt(P.Sort.SortTypes(XX))
+                P.Lookup.LookupWidthSet.Add(WIDTHResult)
+            Next
+            Return RetVal
+
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+            Return False
+        End Try
+    End Function
+
+#End Region
+
+End Class

@@ -1,0 +1,127 @@
+''' <summary>
+''' Holds the field numbers used as update keys and runs record updates, either by key or at the
+''' current index.
+''' </summary>
+Public Class _idxMemUpdate
+
+    Friend UpdateKeys As _idxMemSet
+    Private P As IdxMem
+
+    Friend Sub New(ByRef S As IdxMem)
+        Try
+            P = S
+            UpdateKeys = New _idxMemSet()
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+
+    Public Function AddUpdateKey(ByVal FieldEnum As Integer) As Boolean
+
+        Try
+            Dim RetVal As Boolean = True
+            If P.Setup.SetupChecks(ResourceStrings.GetString(771881323), False) = False Then Return False
+
+            ' Only the upper bound is checked. Field numbers are stored as text.
+            If FieldEnum > P.Setup.Schema.FieldTypes.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881096) & FieldEnum.ToString & IndexFlags._defaultTitle)
+            UpdateKeys.Add(FieldEnum.ToString)
+            Return RetVal
+
+        Catch ex As Exception
+            If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+                P.Debug.Exception = ex
+                Throw New ApplicationException(ex.Message)
+            Else
+                ErrorLogger.ShowException(ex, String.Empty)
+                Return False
+            End If
+        End Try
+
+    End Function
+
+    Public Function ResetUpdateKeys() As Boolean
+
+        Try
+            Dim RetVal As Boolean = True
+            If P.Setup.SetupChecks(ResourceStrings.GetString(771881164), False) = False Then Return False
+            UpdateKeys = New _idxMemSet
+            Return RetVal
+
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+            Return False
+        End Try
+
+    End Function
+
+    ''' <summary>
+    '''  Update rows in the dataset
+    '''  Uses keys set with else using primary DBKey 
+    ''' </summary>
+    ''' <returns>Index of first record updated - returns -1 if not found</returns>
+    Public Function Update() As Integer
+
+        Try
+            If P.Setup.SetupChecks(ResourceStrings.GetString(771881192), False) = False Then Return -1
+
+            ' The switch into writing mode happens once. Later updates leave the read state alone.
+            If Not P.Writing Then
+                P.Data.CloseForRead = False
+                P.Data.SetIsWritten(False)
+                P.Writing = True
+            End If
+
+            ' The schema field types are saved before the update and written back afterwards, so
+            ' the update leaves them as they were.
+            P.Util.CaptureFieldNames()
+            If P.Data.IsKeyExists() = False Then Return -1
+            ' False updates by key. UpdateAtIndex passes True to update the record at the current
+            ' index.
+            Dim RetVal As Integer = P.Data.UpdateRecord(False)
+            P.Util.RestoreFieldNames()
+
+            Return RetVal
+
+        Catch ex As Exception
+            If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+                P.Debug.Exception = ex
+                Throw New ApplicationException(ex.Message)
+            Else
+                ErrorLogger.ShowException(ex, String.Empty)
+                Return -1
+            End If
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Unlike Update, this runs no setup checks.
+    ''' </summary>
+    Public Function UpdateAtIndex() As Integer
+
+        Try
+            'Update the data at the current index position
+            '--------------------------------------------------
+            If Not P.Writing Then
+                P.Data.CloseForRead = False
+                P.Data.SetIsWritten(False)
+                P.Writing = True
+            End If
+            P.Util.CaptureFieldNames()
+            If P.Data.IsKeyExists() = False Then Return -1
+            Dim RetVal As Integer = P.Data.UpdateRecord(True)
+            P.Util.RestoreFieldNames()
+            Return RetVal
+
+        Catch ex As Exception
+            If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+                P.Debug.Exception = ex
+                Throw New ApplicationException(ex.Message)
+            Else
+                ErrorLogger.ShowException(ex, String.Empty)
+                Return -1
+            End If
+        End Try
+    End Function
+
+End Class

@@ -1,0 +1,494 @@
+Option Explicit On
+Imports System.Data.OleDb
+Imports System.IO
+Imports System.Drawing
+Imports System.Windows.Forms
+Imports MySql.Data.MySqlClient
+Imports idxMemObj.IdxMem
+
+Friend NotInheritable Class DataAccess
+    Private _maxStringLength As Object = 250
+    Friend _oleDbConnection As OleDbConnection
+    Friend _mySqlConnection As MySqlConnection
+    Private _reader As StreamReader
+    Private _writer As StreamWriter
+    Friend _recordCount As Integer = 0
+    Friend _isConnected As Boolean = False
+    Friend _isTransacting As Boolean = False
+    Friend _indexMemory As IdxMem
+    Friend _isDirty As Boolean = False
+    Friend _isLoaded As Boolean = False
+    Private _connectionString As String = String.Empty
+    Private _commandText As String = String.Empty
+    Private _oleDbCommand As OleDbCommand
+    Private _mySqlCommand As MySqlCommand
+    Private _tableName As String = String.Empty
+
+    Friend Sub New(ByVal owner As IdxMem)
+        Try
+            _indexMemory = owner
+            _oleDbCommand = New OleDbCommand
+            _mySqlCommand = New MySqlCommand
+        Catch ex As Exception
+            If Not _indexMemory.Debug.Enabled Then
+                _indexMemory.Debug.Exception = ex
+                Throw New ApplicationException(ex.Message)
+            End If
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+End Class
+
+Friend Module IndexFlags
+    Friend _defaultIndex As Integer = -1
+    Friend _startupDate As Date = CDate("2005-03-10")
+    Friend _defaultTitle As String = "assembly.example/getvalues.asp?idxMemVersion=20050310"
+End Module
+
+<System.Runtime.InteropServices.ComVisible(False)> Friend NotInheritable Class IdxMemColumnSortClass
+    Implements System.Collections.IComparer
+
+#Region " Private, modular variables"
+    Friend _sortedListView As ListView
+    Private _dataType As DataType
+    Private _sortOrder As SortOrder
+    Private _colNo As Integer
+    Private _firstColumn As Integer
+    Private _lastOrder As SortOrder
+    Private _owner As IdxMem
+#End Region
+
+#Region " IdxMemColumnSortClass constructor"
+    Friend Sub New(ByVal owner As IdxMem)
+        Try
+            _sortOrder = SortOrder.None
+            _owner = owner
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+#End Region
+
+    Friend Function Compare(ByVal itemA As Object, ByVal itemB As Object) As Integer Implements System.Collections.IComparer.Compare
+        Dim compareResult As Integer
+        Dim dtemp As DataType
+        Dim x, y As String
+        Dim double1, double2 As Double
+        Dim lastX, lastY As Double
+
+        Try
+            x = CType(itemA, ListViewItem).SubItems(Me._colNo).Text
+            y = CType(itemB, ListViewItem).SubItems(Me._colNo).Text
+
+            dtemp = Me._dataType
+
+            Select Case dtemp
+                Case DataType.Currency, DataType.Numeric, _
+                    DataType.Decimal_, DataType.Double_
+
+                    If Not Double.TryParse(x, double1) Then
+                        Double.TryParse(x, lastX)
+                        If x = String.Empty Then
+                            x = "-999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999"
+                        Else
+                            x = lastX.ToString
+                        End If
+                    End If
+                    If Not Double.TryParse(y, double2) Then
+                        Double.TryParse(y, lastY)
+                        If y = String.Empty Then
+                            y = "-999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999"
+                        Else
+                            y = lastY.ToString
+                        End If
+                    End If
+
+                Case DataType.DateTime, DataType.DateOnly, DataType.TimeOnly
+                    If Not IsDate(x) Then
+                        dtemp = DataType.Text
+                    End If
+                    If Not IsDate(y) Then
+                        dtemp = DataType.Text
+                    End If
+
+            End Select
+
+            Select Case dtemp          'Compare content properly
+                Case DataType.Numeric
+                    compareResult = CLng(x).CompareTo(CLng(y))
+                Case DataType.Currency
+                    compareResult = CDec(x).CompareTo(CDec(y))
+                Case DataType.Decimal_
+                    compareResult = CDec(x).CompareTo(CDec(y))
+                Case DataType.Double_
+                    Dim tempdb As Double = CDbl(x)
+                    compareResult = tempdb.CompareTo(CDbl(y))
+
+                Case DataType.DateOnly
+                    compareResult = CDate(x).CompareTo(CDate(y))
+                Case DataType.DateTime, DataType.TimeOnly
+                    compareResult = CDate(x).CompareTo(CDate(y))
+                Case Else           'DataType.Text
+                    compareResult = x.CompareTo(y)
+            End Select
+
+            If Me._sortOrder = SortOrder.Descending Then
+                compareResult *= -1
+            End If
+            Return compareResult
+        Catch ex As System.Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Function
+
+End Class
+
+Friend NotInheritable Class ListColumnHeader
+    Inherits System.Windows.Forms.ColumnHeader
+    Private _sortOrder As SortOrder
+    Private _dataType As DataType
+
+    Friend Sub New(ByVal columnType As DataType)
+        Me._dataType = columnType
+        Me._sortOrder = SortOrder.Descending
+    End Sub
+End Class
+
+Friend NotInheritable Class Connector
+    Private _owner As IdxMem
+
+    Friend Sub New(ByRef owner As IdxMem)
+        Try
+            _owner = owner
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+    Private Sub PerformSortCol(ByVal cDbType As DataType, ByVal cName As String, _
+            ByVal cWidth As String, ByVal cDefault As String, _
+            ByVal calt As String)
+        Try
+            _owner.Setup.CurrentNames = New ColumnNames
+            _owner.Setup.Columns._columnTypes.Add(cDbType)
+            _owner.Setup.Columns._columnTitles.Add(calt)
+            _owner.Setup.Columns._columnWidths.Add(_owner.ListView.Setup.DefaultWidth)
+            _owner.Setup.Columns._columnFormats.Add(String.Empty)
+            _owner.Setup.Columns._columnDataTypes.Add(-1)
+            _owner.Setup.Columns._columnNullable.Add(Schema_Allow_Nulls.NoNullsAllowed)
+            _owner.Setup.Columns._columnIndexed.Add(Schema_Is_Indexed.NotIndexed)
+            _owner.Setup.Columns._columnNullFlags.Add(-1)
+            _owner.Setup.Columns._columnDefaults.Add(String.Empty)
+            _owner.Setup.Columns._columnFlags.Add(False)
+            _owner.Setup.CurrentNames._names.Add(cName)
+            If cWidth <> String.Empty Then
+                If _owner.Setup.CsvFields.Count >= 2 Then
+                    _owner.Setup.CurrentNames._names.Add(cWidth)
+                Else
+                    Dialogs.ShowMessage("Too few fields in CSV file at Col " & (_owner.Setup.CurrentNames._names.Count + 1) & _
+                     " of " & _owner.Setup.CsvFields.Count, CType(MessageBoxIcon.Exclamation, MessageBoxButtons))
+                End If
+            End If
+            If cDefault <> String.Empty Then
+                If _owner.Setup.CsvFields.Count >= 3 Then
+                    _owner.Setup.CurrentNames._names.Add(cDefault)
+                Else
+                    Dialogs.ShowMessage("Too few fields in CSV file at Col " & (_owner.Setup.CurrentNames._names.Count + 1) & _
+                     " of " & _owner.Setup.CsvFields.Count, CType(MessageBoxIcon.Exclamation, MessageBoxButtons))
+                End If
+            End If
+            _owner.Setup.NameSets.Add(_owner.Setup.CurrentNames)
+
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+    Private Sub PerformSortKId(ByVal ckId As String)
+        Try
+
+            If Not _owner.Setup.IsChildGroup Then
+                _owner.Setup.CurrentNames = New ColumnNames
+                _owner.Setup.NameSets.Add(_owner.Setup.CurrentNames)
+            End If
+
+            Dim K As Integer = 0
+            For K = 0 To _owner.Setup.CurrentNames._names.Count - 1
+                If ckId.ToUpper = _owner.Setup.CurrentNames._names(K) Then
+                    Throw New ApplicationException("Error: Duplicate Child ID found in Group.")
+                End If
+            Next
+
+            _owner.Setup.Columns._columnTypes.Add(DataType.Text)
+            _owner.Setup.Columns._columnTitles.Add(String.Empty)
+            _owner.Setup.Columns._columnWidths.Add(_owner.ListView.Setup.DefaultWidth)
+            _owner.Setup.Columns._columnFormats.Add(String.Empty)
+            _owner.Setup.Columns._columnDataTypes.Add(-1)
+            _owner.Setup.Columns._columnNullable.Add(Schema_Allow_Nulls.NoNullsAllowed)
+            _owner.Setup.Columns._columnNullFlags.Add(-1)
+            _owner.Setup.Columns._columnDefaults.Add(String.Empty)
+            _owner.Setup.Columns._columnFlags.Add(False)
+            _owner.Setup.Columns._columnIndexed.Add(Schema_Is_Indexed.NotIndexed)
+            _owner.Setup.CurrentNames._names.Add(ckId.ToUpper)
+            _owner.Setup.HasChildIds = True
+
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+    Private Sub PerformSortDbType(ByVal cDbType As String)
+        Try
+            _owner.Setup.CurrentNames._names.Add(cDbType)
+            If _owner.Setup.CurrentNames._names.Count > _owner.Setup.CsvFields.Count Then
+                Throw New ApplicationException("Too many fields in CSV file at Col " & _
+                    _owner.Setup.CurrentNames._names.Count & _
+                    " of " & _owner.Setup.CsvFields.Count)
+            End If
+        Catch ex As System.Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+    Private Sub PerformSortWidth(ByVal cumulativeWidth As Integer)
+        Try
+            Dim w As String = CStr(_owner.Setup.Columns._columnWidths(_owner.Setup.Columns._columnWidths.Count - 1))
+            If cumulativeWidth = 0 Then
+                cumulativeWidth = _owner.ListView.Setup.DefaultWidth
+            End If
+            _owner.Setup.Columns._columnWidths(_owner.Setup.Columns._columnWidths.Count - 1) = cumulativeWidth
+        Catch ex As System.Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+    Private Sub PerformSortFrmt(ByVal cFrmt As String)
+        Try
+            If _owner.Setup.IsMultiline Then
+                Throw New ApplicationException("Error: Cannot assign additional format when multiline (Kid) flag set.")
+            End If
+            _owner.Setup.Columns._columnDefaults(_owner.Setup.Columns._columnDefaults.Count - 1) = cFrmt
+
+        Catch ex As System.Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+    Private Sub PerformSortCurBlkOrd(ByVal cblkorder As DataType)
+        Try
+            If _owner.Setup.IsMultiline Then
+                Throw New ApplicationException("Error: Cannot assign additional Block Order when Kid flag set.")
+            End If
+
+            _owner.Setup.Columns._columnDataTypes(_owner.Setup.Columns._columnDataTypes.Count - 1) = cblkorder
+
+        Catch ex As System.Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+    Private Sub PerformSortCurAllownulls(ByVal cAllowNulls As Schema_Allow_Nulls)
+        Try
+            If _owner.Setup.IsMultiline Then
+                Throw New ApplicationException("Error: Cannot assign additional Block Order when Kid flag set.")
+            End If
+
+            _owner.Setup.Columns._columnNullFlags(_owner.Setup.Columns._columnDataTypes.Count - 1) = cAllowNulls
+
+        Catch ex As System.Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+    Friend Sub BuildIndexes()
+        _owner.Setup.IsChildGroup = False
+
+        Dim K As Integer
+
+        Try
+
+            '1. Validate subsequent parsing
+            '   By checking how many groups were setup...
+            Dim firstSet As ColumnNames
+            If _owner.Setup.NameSets.Count = 0 Then
+                Throw New ApplicationException("Error: No column definitions have been setup.")
+            Else
+                firstSet = CType(_owner.Setup.NameSets(0), ColumnNames)
+            End If
+
+            For K = 0 To firstSet._names.Count - 1
+                Dim table As IndexTable = New IndexTable
+                table._values = New _idxMemSet
+                table._sortedValues = New _idxMemSet
+                table._sortedKeys = New _idxMemSet
+                _owner.Setup.Columns._indexRows.Add(table)
+            Next
+
+            For K = 0 To _owner.Setup.NameSets.Count - 1
+                Dim nameSet As ColumnNames = CType(_owner.Setup.NameSets(K), ColumnNames)
+
+                For q As Integer = 0 To nameSet._names.Count - 1
+
+                    Dim cHeader As String = CStr(nameSet._names(q))
+                    'K = colBlock, q = ColLevel
+                    Dim table As IndexTable = CType(_owner.Setup.Columns._indexRows(q), IndexTable)
+
+                    table._values.Add(cHeader)
+                Next
+
+            Next
+
+        Catch ex As System.Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+
+        Try
+            For K = 0 To _owner.Setup.Columns._indexRows.Count - 1
+                Dim table As IndexTable = CType(_owner.Setup.Columns._indexRows(K), IndexTable)
+                For q As Integer = 0 To table._values.Count - 1
+
+                    Dim cHeader As String = _owner.Util.PadString(CStr(table._values(q)), 20)
+
+                    table._sortedValues.Add(cHeader.ToUpper)
+                    cHeader += _owner.Util.PadString(q.ToString("00000"), 5)
+
+                    table._sortedKeys.Add(cHeader)
+                Next
+                table._sortedValues.Sort()
+                table._sortedKeys.Sort()
+            Next
+        Catch ex As System.Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+End Class
+
+Friend NotInheritable Class ColumnNames
+    Friend _names As _idxMemSet = New _idxMemSet
+
+    Friend Sub New()
+    End Sub
+End Class
+
+Friend NotInheritable Class ColumnStore
+    Friend _indexRows As _idxMemSet
+    Friend _columnTypes As _idxMemSet
+    Friend _columnTitles As _idxMemSet
+    Friend _columnWidths As _idxMemSet
+    Friend _columnFormats As _idxMemSet
+    Friend _columnDefaults As _idxMemSet
+    Friend _columnDataTypes As _idxMemSet
+    Friend _columnNullFlags As _idxMemSet
+    Friend _columnNullable As _idxMemSet
+    Friend _columnIndexed As _idxMemSet
+    Friend _columnFlags As _idxMemSet
+    Friend _isFrozen As Boolean = False
+End Class
+
+Friend Module ErrorLogger
+    Public _titleError As String = "Error"
+    Public _titleWarning As String = "Warning"
+    Public _titleInfo As String = "Information"
+
+    Friend Sub ShowException(ByVal ex As Exception, ByVal title As String)
+        Dim message As String = String.Empty
+        If title <> String.Empty Then
+            message = title & ": " & ex.Message & vbCrLf & ex.StackTrace
+        Else
+            message = ex.Message & vbCrLf & ex.StackTrace
+        End If
+        Dialogs.ShowMessage(message, CType(MessageBoxIcon.Error, MessageBoxButtons))
+    End Sub
+
+    Friend Function ToggleSortOrder(ByVal current As SortOrder) As SortOrder
+        Dim result As SortOrder
+        Try
+            If current = SortOrder.Descending Then
+                Return SortOrder.Ascending
+            End If
+            result = SortOrder.Descending
+        Catch ex As Exception
+            ShowException(ex, String.Empty)
+        End Try
+        Return result
+    End Function
+
+    Friend Enum DbTypeENum As Integer
+        DBTYPE_EMPTY = 0
+        DBTYPE_NULL = 1
+        DBTYPE_I2 = 2
+        DBTYPE_I4 = 3
+        DBTYPE_R4 = 4
+        DBTYPE_R8 = 5
+        DBTYPE_CY = 6
+        DBTYPE_DATE = 7
+        DBTYPE_BSTR = 8
+        DBTYPE_IDISPATCH = 9
+        DBTYPE_ERROR = 10
+        DBTYPE_BOOL = 11
+        DBTYPE_VARIANT = 12
+        DBTYPE_IUNKNOWN = 13
+        DBTYPE_DECIMAL = 14
+        DBTYPE_UI1 = 17
+        DBTYPE_I1 = 16
+        DBTYPE_UI2 = 18
+        DBTYPE_UI4 = 19
+        DBTYPE_I8 = 20
+        DBTYPE_UI8 = 21
+        DBTYPE_GUID = 72
+        DBTYPE_FILETIME = 64
+        DBTYPE_BYTES = 128
+        DBTYPE_STR = 129
+        DBTYPE_WSTR = 130
+        DBTYPE_WCHAR = 130
+        DBTYPE_NUMERIC = 131
+        DBTYPE_UDT = 132
+        DBTYPE_DBDATE = 133
+        DBTYPE_DBTIME = 134
+        DBTYPE_DBTIMESTAMP = 135
+        DBTYPE_HCHAPTER = 136
+        DBTYPE_PROPVARIANT = 138
+        DBTYPE_VARNUMERIC = 139
+        DBTYPE_VARCHAR = 200
+        DBTYPE_LONGVARCHAR = 201
+        DBTYPE_WVARCHAR = 202
+        DBTYPE_WLONGVARCHAR = 203
+    End Enum
+End Module
+
+Friend NotInheritable Class IndexTable
+    Friend _values As _idxMemSet
+    Friend _sortedValues As _idxMemSet
+    Friend _sortedKeys As _idxMemSet
+End Class
+
+Friend NotInheritable Class Dialogs
+
+    Public Shared Function ShowMessage(ByVal text As String) As DialogResult
+        Return ShowMessage(text, Nothing, MessageBoxButtons.OK)
+    End Function
+
+    Public Shared Function ShowMessage(ByVal text As String, ByVal buttons As MessageBoxButtons) As DialogResult
+        Return ShowMessage(text, String.Empty, buttons)
+    End Function
+
+    Public Shared Function ShowMessage(ByVal text As String, ByVal title As String, ByVal buttons As MessageBoxButtons) As DialogResult
+        Dim bounds As Rectangle
+        Dim result As DialogResult
+        Dim owner As Form = New Form
+        owner.Size = New Size(1, 1)
+        owner.StartPosition = FormStartPosition.Manual
+        bounds = SystemInformation.VirtualScreen
+        owner.Location = New Point(bounds.Bottom + 10, bounds.Right + 10)
+        owner.Show()
+        owner.Focus()
+        owner.BringToFront()
+        owner.TopMost = True
+        title = "idxMem"
+        Dim icon As MessageBoxIcon = CType(CInt(buttons) And &HF0, MessageBoxIcon)
+        buttons = CType(CInt(buttons) And &HF, MessageBoxButtons)
+        result = MessageBox.Show(owner, text, title, buttons, icon)
+        owner.Dispose()
+        Return result
+    End Function
+End Class

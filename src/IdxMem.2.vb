@@ -2,6 +2,8 @@ Public Class _idxMemData
     Private _idxMem As IdxMem
     Friend _savedRows As _idxMemSet
     Friend _savedIndex As Integer = 0
+    Friend CloseForRead As Boolean = False
+    Private _isWritten As Boolean = False
 
     Friend Sub New(ByVal sender As IdxMem)
         _idxMem = sender
@@ -13,7 +15,7 @@ Public Class _idxMemData
     ''' </summary>
     Private Sub _sortAlphabetically(ByRef NewDataHolder As _idxMemSet)
         Try
-            If Not Me._idxMem.Setup._checkIfSetupIsCalled(ResourceStrings.GetString(771872575), False) Then
+            If Not Me._idxMem.Setup.ValidateAccess(ResourceStrings.GetString(771872575), False) Then
                 Return
             End If
 
@@ -27,7 +29,7 @@ Public Class _idxMemData
             Next
             _idxMem._NumberOfRows = _idxMem.DataHolder.Count
 
-            _idxMem.Lookup.ArrayIsSorted = True
+            _idxMem.Lookup._isEnabled = True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -38,7 +40,7 @@ Public Class _idxMemData
         ' Adds a blank row at the end of the data holder
         Try
             Add = True
-            If Not _idxMem.Setup._checkIfSetupIsCalled(ResourceStrings.GetString(771872607), False) Then
+            If Not _idxMem.Setup.ValidateAccess(ResourceStrings.GetString(771872607), False) Then
                 Add = False
                 Exit Function
             End If
@@ -46,12 +48,12 @@ Public Class _idxMemData
             _idxMem._NewDataRow = New _idxMemSet
 
             ' add a blank row into the DataHolder
-            For i As Integer = 0 To _idxMem.Setup._dataInformation.ColumnNames.Count - 1
+            For i As Integer = 0 To _idxMem.Setup.CurrentTable._values.Count - 1
                 ' A blank cell takes the column's type value when that value's text is non-empty,
                 ' otherwise an empty string.
-                If _idxMem.Setup._typeInformation.DataType(i).ToString <> String.Empty Then
+                If _idxMem.Setup.Schema._columnDefaults(i).ToString <> String.Empty Then
                     ' A Type was specified, so add this data type into the DataHolder
-                    _idxMem._NewDataRow.Add(_idxMem.Setup._typeInformation.DataType(i))
+                    _idxMem._NewDataRow.Add(_idxMem.Setup.Schema._columnDefaults(i))
                 Else
                     ' Data Type was not specified as yet, so just add an empty string data to the DataHolder
                     _idxMem._NewDataRow.Add(String.Empty)
@@ -66,8 +68,8 @@ Public Class _idxMemData
             _idxMem._NumberOfRows = _idxMem.DataHolder.Count
             ' The new row becomes the current row.
             _idxMem.Index = _idxMem.DataHolder.Count - 1
-            _idxMem._ListView.ForceRefresh = False
-            _idxMem.Lookup.ArrayIsSorted = True
+            _idxMem.ListView._isStale = False
+            _idxMem.Lookup._isEnabled = True
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
             Add = False
@@ -78,20 +80,20 @@ Public Class _idxMemData
         ' Removes the entire row that the index is pointed to
         Try
             DeleteAtIndex = True
-            If Not _idxMem.Setup._checkIfSetupIsCalled(ResourceStrings.GetString(771872617), True) Then
+            If Not _idxMem.Setup.ValidateAccess(ResourceStrings.GetString(771872617), True) Then
                 DeleteAtIndex = False
                 Exit Function
             End If
 
             ' The row is set to Nothing rather than removed, so every later row keeps its
             ' position. The hole still counts in _NumberOfRows until ReIndex compacts it out.
-            _idxMem.DataHolder.Item(_idxMem._Temp_Index) = Nothing
+            _idxMem.DataHolder.Item(_idxMem.Index) = Nothing
             ' The deletion works on _Temp_Index, not on Index.
-            _idxMem.Setup._editIndexNeedsDeletion = _idxMem._Temp_Index
+            _idxMem.Setup._editIndexNeedsDeletion = _idxMem.Index
             _idxMem.Setup._editIsDeleted = True
             _idxMem.Setup._editPendingUpdate = True
-            _idxMem._ListView.ForceRefresh = False
-            _idxMem.Lookup.ArrayIsSorted = True
+            _idxMem.ListView._isStale = False
+            _idxMem.Lookup._isEnabled = True
             _idxMem._NumberOfRows = _idxMem.DataHolder.Count
 
         Catch ex As Exception
@@ -106,7 +108,7 @@ Public Class _idxMemData
         ' CopyIndexedData = False ... copies empty data into the index point during up insertion
         Try
             InsertBeforeIndex = True
-            If Not _idxMem.Setup._checkIfSetupIsCalled(ResourceStrings.GetString(771872393), True) Then
+            If Not _idxMem.Setup.ValidateAccess(ResourceStrings.GetString(771872393), True) Then
                 InsertBeforeIndex = False
                 Exit Function
             End If
@@ -121,16 +123,16 @@ Public Class _idxMemData
             Dim NewDataRow As _idxMemSet
 
             NewDataRow = New _idxMemSet
-            For i As Integer = 0 To _idxMem.Setup._dataInformation.ColumnNames.Count - 1
+            For i As Integer = 0 To _idxMem.Setup.CurrentTable._values.Count - 1
                 If CopyIndexedData Then
                     ' This reads the current row before the insert. Once the insert runs, Index
                     ' points at the new row instead.
                     NewDataRow.Add(_idxMem._DataRow(i))
 
                 Else
-                    If _idxMem.Setup._typeInformation.DataType(i).ToString <> String.Empty Then
+                    If _idxMem.Setup.Schema._columnDefaults(i).ToString <> String.Empty Then
                         ' A Type was specified, so add this data type into the DataHolder
-                        NewDataRow.Add(_idxMem.Setup._typeInformation.DataType(i))
+                        NewDataRow.Add(_idxMem.Setup.Schema._columnDefaults(i))
                     Else
                         ' Data Type was not specified as yet, so just add an empty string data to the DataHolder
                         NewDataRow.Add(String.Empty)
@@ -147,8 +149,8 @@ Public Class _idxMemData
             ' The new row is made current again after the insert.
             _idxMem._DataRow = CType(_idxMem.DataHolder(_idxMem.Index), _idxMemSet)
             _idxMem.Setup._editPendingUpdate = True
-            _idxMem._ListView.ForceRefresh = False
-            _idxMem.Lookup.ArrayIsSorted = True
+            _idxMem.ListView._isStale = False
+            _idxMem.Lookup._isEnabled = True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -160,7 +162,7 @@ Public Class _idxMemData
         ' Removes the last row entry in the DataHolder
         Try
             DeleteLastEntry = True
-            If Not _idxMem.Setup._checkIfSetupIsCalled(ResourceStrings.GetString(771872366), False) Then
+            If Not _idxMem.Setup.ValidateAccess(ResourceStrings.GetString(771872366), False) Then
                 DeleteLastEntry = False
                 Exit Function
             End If
@@ -170,8 +172,8 @@ Public Class _idxMemData
             ' The last _DataIndex entry is removed in step with its row.
             _idxMem._DataIndex.RemoveAt(_idxMem._DataIndex.Count - 1)
             _idxMem._NumberOfRows = _idxMem.DataHolder.Count
-            _idxMem._ListView.ForceRefresh = False
-            _idxMem.Lookup.ArrayIsSorted = True
+            _idxMem.ListView._isStale = False
+            _idxMem.Lookup._isEnabled = True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -192,7 +194,7 @@ Public Class _idxMemData
             ' check fails.
             _idxMem.Setup._editIsDeleted = False
 
-            If Not _idxMem.Setup._checkIfSetupIsCalled(ResourceStrings.GetString(771872140), False) Then
+            If Not _idxMem.Setup.ValidateAccess(ResourceStrings.GetString(771872140), False) Then
                 ReIndex = False
                 Exit Function
             End If
@@ -235,7 +237,7 @@ Public Class _idxMemData
         Dim i As Integer
         Try
             SaveIndexedData = True
-            If Not _idxMem.Setup._checkIfSetupIsCalled(ResourceStrings.GetString(771872146), False) Then
+            If Not _idxMem.Setup.ValidateAccess(ResourceStrings.GetString(771872146), False) Then
                 SaveIndexedData = False
                 Exit Function
             End If
@@ -245,7 +247,7 @@ Public Class _idxMemData
             _savedIndex = _idxMem.Index
             ' The cell values are gathered into a new list, apart from the row held in DataHolder.
             _savedRows = New _idxMemSet
-            For i = 0 To _idxMem.Setup._dataInformation.ColumnNames.Count - 1
+            For i = 0 To _idxMem.Setup.CurrentTable._values.Count - 1
                 _savedRows.Add(_idxMem._DataRow(i))
             Next
 
@@ -267,7 +269,7 @@ Public Class _idxMemData
 
         Try
             RestoreIndexedData = True
-            If Not _idxMem.Setup._checkIfSetupIsCalled(ResourceStrings.GetString(771872176), False) Then
+            If Not _idxMem.Setup.ValidateAccess(ResourceStrings.GetString(771872176), False) Then
                 RestoreIndexedData = False
                 Exit Function
             End If
@@ -285,7 +287,7 @@ Public Class _idxMemData
             ' Sets the current index to previously saved index 
             _idxMem.Index = _savedIndex
 
-            For i = 0 To _idxMem.Setup._dataInformation.ColumnNames.Count - 1
+            For i = 0 To _idxMem.Setup.CurrentTable._values.Count - 1
                 _idxMem._DataRow(i) = _savedRows(i)
 
             Next
@@ -309,7 +311,7 @@ Public Class _idxMemData
         Try
             CopyAndAdd = True
 
-            If Not _idxMem.Setup._checkIfSetupIsCalled(ResourceStrings.GetString(771872057), False) Then
+            If Not _idxMem.Setup.ValidateAccess(ResourceStrings.GetString(771872057), False) Then
                 CopyAndAdd = False
                 Exit Function
             End If
@@ -321,7 +323,7 @@ Public Class _idxMemData
 
             ' add a blank row into the DataHolder
             _idxMem._NewDataRow = New _idxMemSet
-            For i = 0 To _idxMem.Setup._dataInformation.ColumnNames.Count - 1
+            For i = 0 To _idxMem.Setup.CurrentTable._values.Count - 1
                 ' The current row is read before the add, because afterwards Index moves to the
                 ' new last row.
                 _idxMem._NewDataRow.Add(_idxMem._DataRow(i))
@@ -331,8 +333,8 @@ Public Class _idxMemData
             _idxMem._NumberOfRows = _idxMem.DataHolder.Count
             _idxMem.Index = _idxMem.DataHolder.Count - 1
 
-            _idxMem._ListView.ForceRefresh = False
-            _idxMem.Lookup.ArrayIsSorted = True
+            _idxMem.ListView._isStale = False
+            _idxMem.Lookup._isEnabled = True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -362,12 +364,12 @@ Public Class _idxMemData
                 Throw New System.ApplicationException(ResourceStrings.GetString(771873664))
             End If
 
-            For Col As Integer = 0 To _idxMem.Setup._dataInformation.ColumnNames.Count - 1
-                ColumnNameFromTo = _idxMem.Setup._dataInformation.ColumnNames.Item(Col)
-                For ColFrom As Integer = 0 To FromTable.Setup._dataInformation.ColumnNames.Count - 1
+            For Col As Integer = 0 To _idxMem.Setup.CurrentTable._values.Count - 1
+                ColumnNameFromTo = _idxMem.Setup.CurrentTable._values.Item(Col)
+                For ColFrom As Integer = 0 To FromTable.Setup.CurrentTable._values.Count - 1
                     ' Names are matched without regard to case. If several source columns match,
                     ' the last one wins, and target columns with no match keep their values.
-                    If ColumnNameFromTo.ToUpper = FromTable.Setup._dataInformation.ColumnNames(ColFrom).ToString.ToUpper Then
+                    If ColumnNameFromTo.ToUpper = FromTable.Setup.CurrentTable._values(ColFrom).ToString.ToUpper Then
                         ' This reads the source table's current row and writes into this table's
                         ' current row.
                         _idxMem(Col) = FromTable(ColFrom)
@@ -382,6 +384,92 @@ Public Class _idxMemData
         End Try
     End Function
 
+
+    Friend Sub SetIsWritten(ByVal Value As Boolean)
+        _isWritten = Value
+    End Sub
+
+    ''' <summary>
+    ''' True when update key fields are set.
+    ''' </summary>
+    Friend Function IsKeyExists() As Boolean
+        Return _idxMem.Update.UpdateKeys.Count > 0
+    End Function
+
+    ''' <summary>
+    ''' Writes the current row to DB.TableName with one parameterised UPDATE whose WHERE holds the
+    ''' update key fields. By key, the rows held in memory with the same key values take the row
+    ''' too and the first of them is returned; AtIndex returns Index. -1 when the database
+    ''' changed no row.
+    ''' </summary>
+    Friend Function UpdateRecord(ByVal AtIndex As Boolean) As Integer
+        Dim format As IdxMem.dbFormat = _idxMem.DB.DBFormat
+        Dim isMySql As Boolean = format = IdxMem.dbFormat.MYSQL
+        If Not isMySql And format <> IdxMem.dbFormat.JET And format <> IdxMem.dbFormat.MDB Then
+            Throw New ApplicationException(ResourceStrings.GetString(771881192))
+        End If
+        If Not _idxMem.DataLink.Connect(True) Then Throw New ApplicationException(_idxMem.Debug.Exception.Message)
+
+        Dim fields As _idxMemSet = _idxMem.Setup.CurrentTable._values
+        Dim keys As New List(Of Integer), order As New List(Of Integer)
+        For field As Integer = 0 To fields.Count - 1
+            If _idxMem.Update.UpdateKeys.Contains(field.ToString) Then keys.Add(field) Else order.Add(field)
+        Next
+        Dim setCount As Integer = order.Count
+        order.AddRange(keys)
+        Dim quoteOpen As String = If(isMySql, "`", "["), quoteClose As String = If(isMySql, "`", "]")
+        Dim parts(order.Count - 1) As String
+        For n As Integer = 0 To order.Count - 1
+            parts(n) = quoteOpen & CStr(fields(order(n))) & quoteClose & " = " & If(isMySql, "@p" & n, "?")
+        Next
+        Dim sql As String = "UPDATE " & quoteOpen & _idxMem.DB.TableName & quoteClose & " SET " & _
+            String.Join(", ", parts, 0, setCount) & " WHERE " & String.Join(" AND ", parts, setCount, keys.Count)
+
+        Dim changed As Integer
+        If isMySql Then
+            Dim command As New MySql.Data.MySqlClient.MySqlCommand(sql, _idxMem.DataLink._mySqlConnection)
+            For n As Integer = 0 To order.Count - 1
+                command.Parameters.AddWithValue("@p" & n, _idxMem(order(n)))
+            Next
+            command.Connection.Open()
+            Try
+                changed = command.ExecuteNonQuery()
+            Finally
+                command.Connection.Close()
+            End Try
+        Else
+            Dim command As New OleDb.OleDbCommand(sql, _idxMem.DataLink._oleDbConnection)
+            For n As Integer = 0 To order.Count - 1
+                command.Parameters.AddWithValue("?", _idxMem(order(n)))
+            Next
+            _idxMem.DataLink._oleDbConnection.Open()
+            Try
+                changed = command.ExecuteNonQuery()
+            Finally
+                _idxMem.DataLink._oleDbConnection.Close()
+            End Try
+        End If
+        If changed = 0 Then Return -1
+        If AtIndex Then Return _idxMem.Index
+
+        Dim current As _idxMemSet = _idxMem._DataRow
+        Dim first As Integer = -1
+        For r As Integer = 0 To _idxMem.DataHolder.Count - 1
+            Dim row As _idxMemSet = CType(_idxMem.DataHolder(r), _idxMemSet)
+            If row Is Nothing Then Continue For
+            Dim same As Boolean = True
+            For Each key As Integer In keys
+                If CStr(row(key)) <> CStr(current(key)) Then same = False
+            Next
+            If same Then
+                For field As Integer = 0 To fields.Count - 1
+                    row(field) = current(field)
+                Next
+                If first = -1 Then first = r
+            End If
+        Next
+        Return first
+    End Function
 
     Public Sub Clear()
         ' Removes all rows in the DataHolder

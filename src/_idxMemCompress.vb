@@ -46,10 +46,10 @@ Public Class _idxMemCompress
                             ' Create Column Names' List
 
                             Dim icol As Integer
-                            For icol = 0 To _idxMemBase.Setup.ExportString.cl.Count - 1
+                            For icol = 0 To _idxMemBase.Setup.CurrentTable._values.Count - 1
                                 ' Empty column names are skipped and each kept name is
                                 ' followed by a tab, so the header ends with a trailing tab.
-                                If _idxMemBase.Setup.ExportString.cl(icol) <> String.Empty Then currentLine = currentLine & _idxMemBase.Setup.ExportString.cl(icol) & vbTab
+                                If _idxMemBase.Setup.CurrentTable._values(icol) <> String.Empty Then currentLine = currentLine & _idxMemBase.Setup.CurrentTable._values(icol) & vbTab
                             Next
 
                             If _idxMemBase.DB.DBFormat = IdxMem.dbFormat.TAB Then
@@ -63,7 +63,7 @@ Public Class _idxMemCompress
                                 Dim ia As Integer
                                 ' Each stored value goes on its own line, and MapList.Count
                                 ' values are read from every set.
-                                For ia = 0 To _idxMemBase.MapList.Count - 1
+                                For ia = 0 To _idxMemBase.Setup.CurrentTable._values.Count - 1
                                     ssWriter.WriteLine(oValues.Item(ia))
                                 Next
                             Next
@@ -78,7 +78,7 @@ Public Class _idxMemCompress
 
                         Catch ex As Exception
 
-                            If Not _idxMemBase.Debug.ErrInfo Then
+                            If Not _idxMemBase.Debug.DebugMode Then
                                 _idxMemBase.Debug.Exception = ex
                                 Throw New ApplicationException(ex.Message)
                             Else
@@ -122,14 +122,14 @@ Public Class _idxMemCompress
                 ' TableExists runs again here, repeating the licence check and lookup; -1
                 ' results only if this second call returns False.
                 If _idxMemBase.DB.TableExists Then
-                    ReadCompressed = _idxMemBase.hg.at(True)
+                    ReadCompressed = _idxMemBase.DataLink.ReadTable(True)
                 Else
                     ReadCompressed = -1
                 End If
             End If
 
         Catch ex As Exception
-            If Not _idxMemBase.Debug.ErrInfo Then
+            If Not _idxMemBase.Debug.DebugMode Then
                 _idxMemBase.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else
@@ -139,4 +139,10 @@ Public Class _idxMemCompress
         End Try
     End Function
 
+End Class
+
+''' <summary>
+''' Only the type of a field of _idxMemCompress.
+''' </summary>
+Public Class clsCompressString
 End Class

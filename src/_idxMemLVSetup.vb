@@ -44,10 +44,10 @@ Public Class _idxMemLVSetup
 				' SetColumnWidth are lost. For example, three columns of 50, 120 and 80 all
 				' become 100 after DefaultWidth = 100. Set the default before setting single
 				' columns.
-				m_eParent.ListView.CheckInitialization(ResourceStrings.GetString(771880362), True)
+				m_eParent.ListView.CheckPreconditions(ResourceStrings.GetString(771880362), True)
 				_lvwWidth = value
-				For x = 0 To m_eParent.Setup.Settings.LVWColWidth.Count - 1
-					m_eParent.Setup.Settings.LVWColWidth(x) = value
+				For x = 0 To m_eParent.Setup.Schema._columnWidths.Count - 1
+					m_eParent.Setup.Schema._columnWidths(x) = value
 				Next
 			Catch ex As Exception
 				ErrorLogger.ShowException(ex, String.Empty)
@@ -64,7 +64,7 @@ Public Class _idxMemLVSetup
 		End Get
 		Set(ByVal value As Integer)
 			Try
-				m_eParent.ListView.CheckInitialization(ResourceStrings.GetString(771880412), True)
+				m_eParent.ListView.CheckPreconditions(ResourceStrings.GetString(771880412), True)
 				_lvwMax = value
 			Catch ex As Exception
 				ErrorLogger.ShowException(ex, String.Empty)
@@ -84,10 +84,10 @@ Public Class _idxMemLVSetup
 		End Get
 		Set(ByVal value As Integer)
 			Try
-				m_eParent.ListView.CheckInitialization(ResourceStrings.GetString(771880437), True)
+				m_eParent.ListView.CheckPreconditions(ResourceStrings.GetString(771880437), True)
 				' Only the upper bound is checked. With 5 field names, indexes 0 to 4 pass and
 				' 5 is rejected.
-				If value > m_eParent.Setup.FieldNames.Items.Count - 1 Then
+				If value > m_eParent.Setup.CurrentTable._values.Count - 1 Then
 					Throw New Exception(ResourceStrings.GetString(771880228) + value.ToString + IndexFlags._defaultTitle)
 				End If
 				_lvwSkipFieldBlank = value
@@ -102,10 +102,10 @@ Public Class _idxMemLVSetup
 				' The flag is True only while the width is written, and it is cleared after
 				' the write.
 				m_eParent.ListView.idxMemHandlingEvent = True
-				If FieldEnum > m_eParent.Setup.FieldNames.Items.Count - 1 Then
+				If FieldEnum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
 					Throw New Exception(ResourceStrings.GetString(771880013) + FieldEnum.ToString + IndexFlags._defaultTitle)
 				End If
-				m_eParent.Setup.Settings.LVWColWidth(FieldEnum) = value
+				m_eParent.Setup.Schema._columnWidths(FieldEnum) = value
 
 				m_eParent.ListView.idxMemHandlingEvent = False
 			Catch ex As Exception
@@ -118,13 +118,13 @@ Public Class _idxMemLVSetup
 			Try
 				' Unlike the width and format settings, this uses LoadCheck. A failed check
 				' returns an empty string on get and leaves the alias unchanged on set.
-				If Not m_eParent.Setup.LoadCheck(ResourceStrings.GetString(771881871), False) Then
+				If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881871), False) Then
 					Return String.Empty
 				End If
-				If FieldEnum > m_eParent.Setup.FieldNames.Items.Count - 1 Then
+				If FieldEnum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
 					Throw New Exception(ResourceStrings.GetString(771881896) + FieldEnum.ToString + IndexFlags._defaultTitle)
 				End If
-				Return m_eParent.Setup.Settings.LVAliasName(FieldEnum)
+				Return m_eParent.Setup.Schema._columnTitles(FieldEnum)
 			Catch ex As Exception
 				ErrorLogger.ShowException(ex, String.Empty)
 				Return String.Empty
@@ -132,13 +132,13 @@ Public Class _idxMemLVSetup
 		End Get
 		Set(ByVal value As String)
 			Try
-				If Not m_eParent.Setup.LoadCheck(ResourceStrings.GetString(771881871), False) Then
+				If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881871), False) Then
 					Return
 				End If
-				If FieldEnum > m_eParent.Setup.FieldNames.Items.Count - 1 Then
+				If FieldEnum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
 					Throw New Exception(ResourceStrings.GetString(771881896) + FieldEnum.ToString + IndexFlags._defaultTitle)
 				End If
-				m_eParent.Setup.Settings.LVAliasName(FieldEnum) = value
+				m_eParent.Setup.Schema._columnTitles(FieldEnum) = value
 			Catch ex As Exception
 				ErrorLogger.ShowException(ex, String.Empty)
 			End Try
@@ -152,12 +152,12 @@ Public Class _idxMemLVSetup
 		Get
 			Dim s As String = String.Empty
 			Try
-				m_eParent.ListView.CheckInitialization(ResourceStrings.GetString(771880297), True)
+				m_eParent.ListView.CheckPreconditions(ResourceStrings.GetString(771880297), True)
 				If FieldEnum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
-				If FieldEnum > m_eParent.Setup.FieldNames.Items.Count - 1 Then
-					Throw New Exception(ResourceStrings.GetString(771880086) + FieldEnum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.FieldNames.Items.Count))
+				If FieldEnum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
+					Throw New Exception(ResourceStrings.GetString(771880086) + FieldEnum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.CurrentTable._values.Count))
 				End If
-				s = m_eParent.Setup.Settings.LVWFieldStringFormat(FieldEnum)
+				s = m_eParent.Setup.Schema._columnFormats(FieldEnum)
 			Catch ex As Exception
 				ErrorLogger.ShowException(ex, String.Empty)
 			End Try
@@ -165,12 +165,12 @@ Public Class _idxMemLVSetup
 		End Get
 		Set(ByVal value As String)
 			Try
-				m_eParent.ListView.CheckInitialization(ResourceStrings.GetString(771880171), True)
+				m_eParent.ListView.CheckPreconditions(ResourceStrings.GetString(771880171), True)
 				If FieldEnum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
-				If FieldEnum > m_eParent.Setup.FieldNames.Items.Count - 1 Then
-					Throw New Exception(ResourceStrings.GetString(771880086) + FieldEnum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.FieldNames.Items.Count))
+				If FieldEnum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
+					Throw New Exception(ResourceStrings.GetString(771880086) + FieldEnum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.CurrentTable._values.Count))
 				End If
-				m_eParent.Setup.Settings.LVWFieldStringFormat(FieldEnum) = value
+				m_eParent.Setup.Schema._columnFormats(FieldEnum) = value
 			Catch ex As Exception
 				ErrorLogger.ShowException(ex, String.Empty)
 			End Try
@@ -181,7 +181,7 @@ Public Class _idxMemLVSetup
 			Try
 				' The getter also runs the initialization check, so merely reading this can
 				' report an error.
-				m_eParent.ListView.CheckInitialization(ResourceStrings.GetString(771879958), True)
+				m_eParent.ListView.CheckPreconditions(ResourceStrings.GetString(771879958), True)
 				Return _ForbidResize
 			Catch ex As Exception
 				ErrorLogger.ShowException(ex, String.Empty)
@@ -189,7 +189,7 @@ Public Class _idxMemLVSetup
 		End Get
 		Set(ByVal value As Boolean)
 			Try
-				m_eParent.ListView.CheckInitialization(ResourceStrings.GetString(771879958), True)
+				m_eParent.ListView.CheckPreconditions(ResourceStrings.GetString(771879958), True)
 				_ForbidResize = value
 			Catch ex As Exception
 				ErrorLogger.ShowException(ex, String.Empty)

@@ -6,7 +6,7 @@ Partial Public Class _idxMemListView
     ''' </summary>
     Public Function Load() As Integer
         Try
-            idx.Setup.ReloadFromLoadFunction = False
+            idx.Setup.IsLoading = False
             CheckPreconditions(ResourceStrings.GetString(771870592), True)
             _idxMemHandlingEvent = True
             With MyListview
@@ -21,7 +21,7 @@ Partial Public Class _idxMemListView
             ' Outside debug mode the exception is kept on idx.Debug and rethrown as an
             ' ApplicationException carrying only its message. Only in debug mode is it shown
             ' and -1 returned. The same pattern is used throughout this class.
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -98,7 +98,7 @@ Partial Public Class _idxMemListView
     ''' </summary>
     Public Function LoadUsingKey(ByVal FieldEnumKey As Integer, ByVal KeyValue As String) As Integer
         Try
-            idx.Setup.ReloadFromLoadFunction = False
+            idx.Setup.IsLoading = False
             CheckPreconditions(ResourceStrings.GetString(771870572), True)
             _idxMemHandlingEvent = True
             If RebuildListView(FieldEnumKey, KeyValue) = -1 Then
@@ -109,7 +109,7 @@ Partial Public Class _idxMemListView
             _isStale = False
             _idxMemHandlingEvent = False
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -124,7 +124,7 @@ Partial Public Class _idxMemListView
     Public Function ClearListView() As Boolean
         Try
             ClearListView = True
-            idx.Setup.ReloadFromLoadFunction = False
+            idx.Setup.IsLoading = False
             CheckPreconditions(ResourceStrings.GetString(771870345), True)
             _idxMemHandlingEvent = True
             ' DataHolder is replaced, not emptied, so the records themselves are dropped.
@@ -133,7 +133,7 @@ Partial Public Class _idxMemListView
             _isStale = False
             _idxMemHandlingEvent = False
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -147,7 +147,7 @@ Partial Public Class _idxMemListView
     Public Function ClearListViewOnly() As Boolean
         Try
             ClearListViewOnly = True
-            idx.Setup.ReloadFromLoadFunction = False
+            idx.Setup.IsLoading = False
             CheckPreconditions(ResourceStrings.GetString(771870371), True)
             _idxMemHandlingEvent = True
             ' DataHolder is kept, so Load or SyncToListView can refill the rows.
@@ -155,7 +155,7 @@ Partial Public Class _idxMemListView
             _isStale = False
             _idxMemHandlingEvent = False
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -176,7 +176,7 @@ Partial Public Class _idxMemListView
             SyncFromListView = LoadRecordsFromListView(ExternalListView)
             _idxMemHandlingEvent = False
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -196,7 +196,7 @@ Partial Public Class _idxMemListView
             SyncFromListView = LoadRecordsFromListView(ListViewControl)
             _idxMemHandlingEvent = False
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -215,7 +215,7 @@ Partial Public Class _idxMemListView
             SyncToListView = Load()
             _idxMemHandlingEvent = False
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -241,7 +241,7 @@ Partial Public Class _idxMemListView
             _rowIndexMap.Add(idx.Index)
             _idxMemHandlingEvent = False
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -289,7 +289,7 @@ Partial Public Class _idxMemListView
             End If
             _idxMemHandlingEvent = False
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -299,7 +299,7 @@ Partial Public Class _idxMemListView
     End Function
 
     ''' <summary>
-    ''' Copies idx.KeyFields into the first cells of the row for idx.Index. Rows built by
+    ''' Copies idx._DataRow into the first cells of the row for idx.Index. Rows built by
     ''' AddRowsToListView hold KeyFields.Count cells before the index cell, so the index cell is
     ''' kept.
     ''' </summary>
@@ -331,15 +331,15 @@ Partial Public Class _idxMemListView
                     End If
                 Loop
                 If Not FoundItem Is Nothing Then
-                    For Y As Integer = 0 To idx.KeyFields.Count - 1
-                        FoundItem.SubItems(Y).Text = idx.KeyFields(Y)
+                    For Y As Integer = 0 To idx._DataRow.Count - 1
+                        FoundItem.SubItems(Y).Text = idx._DataRow(Y)
                     Next
                     UpdateItemAtIndex = True
                 End If
             End If
             _idxMemHandlingEvent = False
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -360,8 +360,8 @@ Partial Public Class _idxMemListView
             If FieldENum = -1 Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
-            If FieldENum > idx.Setup.Fields.FieldNames.Count - 1 Then
-                Throw New Exception(ResourceStrings.GetString(771870037) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.Fields.FieldNames.Count)
+            If FieldENum > idx.Setup.CurrentTable._values.Count - 1 Then
+                Throw New Exception(ResourceStrings.GetString(771870037) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.CurrentTable._values.Count)
             End If
             _idxMemHandlingEvent = True
             FindIndex = FindRowIndex(ListViewControl, FieldENum, SearchString, False, IgnoreCase)
@@ -381,8 +381,8 @@ Partial Public Class _idxMemListView
             If FieldENum = -1 Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
-            If FieldENum > idx.Setup.Fields.FieldNames.Count - 1 Then
-                Throw New Exception(ResourceStrings.GetString(771870037) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.Fields.FieldNames.Count)
+            If FieldENum > idx.Setup.CurrentTable._values.Count - 1 Then
+                Throw New Exception(ResourceStrings.GetString(771870037) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.CurrentTable._values.Count)
             End If
             _idxMemHandlingEvent = True
             FindIndex = FindRowIndex(ExternalListView, FieldENum, SearchString, False, True)
@@ -402,8 +402,8 @@ Partial Public Class _idxMemListView
             If FieldENum = -1 Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
-            If FieldENum > idx.Setup.Fields.FieldNames.Count - 1 Then
-                Throw New Exception(ResourceStrings.GetString(771869918) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.Fields.FieldNames.Count)
+            If FieldENum > idx.Setup.CurrentTable._values.Count - 1 Then
+                Throw New Exception(ResourceStrings.GetString(771869918) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.CurrentTable._values.Count)
             End If
             _idxMemHandlingEvent = True
             FindListViewIndex = FindRowIndex(ListViewControl, FieldENum, SearchString, True, IgnoreCase)
@@ -420,8 +420,8 @@ Partial Public Class _idxMemListView
             If FieldENum = -1 Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
-            If FieldENum > idx.Setup.Fields.FieldNames.Count - 1 Then
-                Throw New Exception(ResourceStrings.GetString(771869918) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.Fields.FieldNames.Count)
+            If FieldENum > idx.Setup.CurrentTable._values.Count - 1 Then
+                Throw New Exception(ResourceStrings.GetString(771869918) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.CurrentTable._values.Count)
             End If
             _idxMemHandlingEvent = True
             FindListViewIndex = FindRowIndex(ExternalListView, FieldENum, SearchString, True, True)
@@ -445,8 +445,8 @@ Partial Public Class _idxMemListView
             If FieldENum = -1 Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
-            If FieldENum > idx.Setup.Fields.FieldNames.Count - 1 Then
-                Throw New Exception(ResourceStrings.GetString(771869791) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.Fields.FieldNames.Count)
+            If FieldENum > idx.Setup.CurrentTable._values.Count - 1 Then
+                Throw New Exception(ResourceStrings.GetString(771869791) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.CurrentTable._values.Count)
             End If
             GetSelectedField = GetSelectedCellText(ListViewControl, FieldENum)
             _idxMemHandlingEvent = False
@@ -462,7 +462,7 @@ Partial Public Class _idxMemListView
     ''' </summary>
     Public Function ClearSelection() As Boolean
         Try
-            If Not idx.Setup.GeneralCheck(ResourceStrings.GetString(771879838), False) Then
+            If Not idx.Setup.ValidateAccess(ResourceStrings.GetString(771879838), False) Then
                 Return False
             End If
             ClearSelection = True
@@ -478,7 +478,7 @@ Partial Public Class _idxMemListView
             MyListview.SelectedItems.Clear()
             _idxMemHandlingEvent = False
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -511,7 +511,7 @@ Partial Public Class _idxMemListView
                 With Me
                     ' Column FieldNames.Count is the index column when every field name is
                     ' non-empty, since only those fields get columns.
-                    SearchIndex = .FindRowIndex(idx.ListView.MyListview, idx.Setup.Fields.FieldNames.Count, idx.Index.ToString, True, True)
+                    SearchIndex = .FindRowIndex(idx.ListView.MyListview, idx.Setup.CurrentTable._values.Count, idx.Index.ToString, True, True)
                 End With
                 If SearchIndex > -1 Then
                     MyListview.Items(SearchIndex).Selected = True
@@ -549,7 +549,7 @@ Partial Public Class _idxMemListView
             ' Makes the record shown in that row current. The result is the resulting
             ' CurrentDataRow.
             GetIndex(ListViewIndex)
-            SetSelectionAtListViewIndex = idx.CurrentDataRow
+            SetSelectionAtListViewIndex = idx.Index
             _idxMemHandlingEvent = False
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -677,7 +677,7 @@ Partial Public Class _idxMemListView
                 e.NewWidth = _indexColumnWidth
                 e.Cancel = True
             ElseIf Setup.ForbidResize Then
-                e.NewWidth = idx.Setup.ListViewFields.FieldColumnWidths(e.ColumnIndex)
+                e.NewWidth = idx.Setup.Schema._columnWidths(e.ColumnIndex)
                 e.Cancel = True
             End If
             _idxMemHandlingEvent = False

@@ -8,7 +8,7 @@ Partial Public Class _idxMemListView
     Friend Function LoadRecordsFromListView(ByRef ExternalListView As ListView) As Integer
         Try
             idx.DataHolder = New _idxMemSet
-            idx.InClause = New _idxMemSet
+            idx._DataIndex = New _idxMemSet
             Dim Count As Integer
             Dim SubCount As Integer
             Dim LVSI As _idxMemSet
@@ -20,14 +20,14 @@ Partial Public Class _idxMemListView
                     LVSI.Add(LVLine.SubItems(SubCount).Text)
                 Next
                 idx.DataHolder.Add(LVSI)
-                idx.InClause.Add(Nothing)
+                idx._DataIndex.Add(Nothing)
             Next
 
             ' The count is also stored as CurrentDataCount.
             LoadRecordsFromListView = idx.DataHolder.Count
-            idx.CurrentDataCount = idx.DataHolder.Count
+            idx._NumberOfRows = idx.DataHolder.Count
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -90,7 +90,7 @@ Partial Public Class _idxMemListView
                 End If
             End If
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If

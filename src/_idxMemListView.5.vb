@@ -17,15 +17,15 @@ Partial Public Class _idxMemListView
                 .View = View.Details
                 .Columns.Clear()
                 .Items.Clear()
-                For fc As Integer = 0 To idx.Setup.Fields.FieldNames.Count - 1
-                    Dim FieldName As String = CStr(idx.Setup.Fields.FieldNames(fc))
-                    Dim FieldWidth As Integer = Val(idx.Setup.ListViewFields.FieldColumnWidths(fc))
+                For fc As Integer = 0 To idx.Setup.CurrentTable._values.Count - 1
+                    Dim FieldName As String = CStr(idx.Setup.CurrentTable._values(fc))
+                    Dim FieldWidth As Integer = Val(idx.Setup.Schema._columnWidths(fc))
                     ' Fields with an empty name get no column, so later fields shift one
                     ' column left.
                     If FieldName <> String.Empty Then
-                        Dim ch As ListColumnHeader = New ListColumnHeader(idx.Setup.ListViewFields.FieldTypes(fc))
-                        If idx.Setup.ListViewFields.FieldColumnNames(fc) <> String.Empty Then
-                            ch.Text = idx.Setup.ListViewFields.FieldColumnNames(fc)
+                        Dim ch As ListColumnHeader = New ListColumnHeader(idx.Setup.Schema._columnTypes(fc))
+                        If idx.Setup.Schema._columnTitles(fc) <> String.Empty Then
+                            ch.Text = idx.Setup.Schema._columnTitles(fc)
                         Else
                             ch.Text = FieldName
                         End If
@@ -56,7 +56,7 @@ Partial Public Class _idxMemListView
                 End If
                 Dim IncreaseValue As Integer = 0
                 ' Progress steps are computed only when a progress form exists.
-                If idx.Progress.ProgressForm IsNot Nothing Then IncreaseValue = idx.ProgressUpdater.ProgressInterval(DesiredCount - 1)
+                If idx.Progress.ProgressForm IsNot Nothing Then IncreaseValue = idx.Progress.ProgressInterval(DesiredCount - 1)
 
                 Dim FirstIndex As Integer = -1
                 Dim RecordCount As Integer = 0
@@ -80,14 +80,14 @@ Partial Public Class _idxMemListView
                     If Not SkipThisRecord Then
                         ' The first shown record's CurrentDataRow becomes current at the end.
                         ' It is -1 when nothing is shown.
-                        If FirstIndex = -1 Then FirstIndex = idx.CurrentDataRow
+                        If FirstIndex = -1 Then FirstIndex = idx.Index
                         If IncreaseValue > 0 Then
                             RecordCount += 1
                             If RecordCount Mod IncreaseValue = 0 Then
-                                idx.ProgressUpdater.ProgressPosition(RecordCount, DesiredCount - 1, False)
+                                idx.Progress.ProgressPosition(RecordCount, DesiredCount - 1, False)
                             End If
                         End If
-                        If idx.KeyFields.Count > 0 Then
+                        If idx._DataRow.Count > 0 Then
                             If AddRowsToListView() = -1 Then
                                 PostRunListView() : Return -1
                             End If
@@ -105,13 +105,13 @@ Partial Public Class _idxMemListView
                             Return -1
                         End If
                     End If
-                Next : If IncreaseValue > 0 Then idx.ProgressUpdater.ProgressPosition(DesiredCount - 1, DesiredCount - 1, True)
+                Next : If IncreaseValue > 0 Then idx.Progress.ProgressPosition(DesiredCount - 1, DesiredCount - 1, True)
                 ' The limit applies to one successful build only.
                 idx.ListView.Setup.MaxRecords = 0
-                idx.CurrentDataRow = FirstIndex : RebuildListView = RecordCount
+                idx.Index = FirstIndex : RebuildListView = RecordCount
                 PostRunListView() : Exit Function
             Catch ex As Exception
-                If Not idx.Debug.Debugging Then
+                If Not idx.Debug.DebugMode Then
                     idx.Debug.Exception = ex
                     Throw New ApplicationException(ex.Message)
                 End If
@@ -134,7 +134,7 @@ Partial Public Class _idxMemListView
                 ContextMenu.Enabled = True
             End If
         Catch ex As Exception
-            If Not idx.Debug.Debugging Then
+            If Not idx.Debug.DebugMode Then
                 idx.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
@@ -143,7 +143,7 @@ Partial Public Class _idxMemListView
     End Sub
 
     ''' <summary>
-    ''' Builds one row from idx.KeyFields. The first field becomes the item text, the rest
+    ''' Builds one row from idx._DataRow. The first field becomes the item text, the rest
     ''' become sub-items, and the record index is appended as the last cell. Returns 0 on
     ''' success and -1 on failure. With no key fields there is no row to append to, so the
     ''' result is -1.
@@ -153,14 +153,14 @@ Partial Public Class _idxMemListView
         With MyListview
             Dim FirstSet As Boolean = False
             Try
-                For Count As Integer = 0 To idx.KeyFields.Count - 1
-                    Dim Value As String = CStr(idx.KeyFields(Count))
+                For Count As Integer = 0 To idx._DataRow.Count - 1
+                    Dim Value As String = CStr(idx._DataRow(Count))
                     ' Text that fails to parse keeps the type's default value and is shown
                     ' formatted. "abc" with format "0.00" shows as a formatted zero.
-                    If idx.Setup.ListViewFields.FieldFormats(Count) <> String.Empty Then
-                        Dim DataItem As IdxMem.DataType = idx.Setup.ListViewFields.FieldDataType(Count)
+                    If idx.Setup.Schema._columnFormats(Count) <> String.Empty Then
+                        Dim DataItem As IdxMem.DataType = idx.Setup.Schema._columnDataTypes(Count)
                         ' Guess falls back to the type recorded for this column.
-                        If DataItem = IdxMem.DataType.Guess Then DataItem = CType(idx.Setup.ListViewFields.FieldTypes(Count), IdxMem.DataType)
+                        If DataItem = IdxMem.DataType.Guess Then DataItem = CType(idx.Setup.Schema._columnTypes(Count), IdxMem.DataType)
                         Dim DoubleValue As Double
                         Dim BooleanValue As Boolean
                         Dim ByteValue As Byte
@@ -169,17 +169,17 @@ Partial Public Class _idxMemListView
                         Dim NumericValue As Integer
                         Dim DateTimeValue As DateTime
                         Select Case DataItem
-                            Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_ : Double.TryParse(Value, DoubleValue) : Value = DoubleValue.ToString(idx.Setup.ListViewFields.FieldFormats(Count))
-                            Case IdxMem.DataType.Boolean_ : Boolean.TryParse(Value, BooleanValue) : Value = BooleanValue.ToString(idx.Setup.ListViewFields.FieldFormats(Count))
-                            Case IdxMem.DataType.Tiny : Byte.TryParse(Value, ByteValue) : Value = ByteValue.ToString(idx.Setup.ListViewFields.FieldFormats(Count))
-                            Case IdxMem.DataType.Single_ : Single.TryParse(Value, SingleValue) : Value = SingleValue.ToString(idx.Setup.ListViewFields.FieldFormats(Count))
-                            Case IdxMem.DataType.SmallInt : Short.TryParse(Value, ShortValue) : Value = ShortValue.ToString(idx.Setup.ListViewFields.FieldFormats(Count))
-                            Case IdxMem.DataType.Numeric : Long.TryParse(Value, NumericValue) : Value = NumericValue.ToString(idx.Setup.ListViewFields.FieldFormats(Count))
+                            Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_ : Double.TryParse(Value, DoubleValue) : Value = DoubleValue.ToString(idx.Setup.Schema._columnFormats(Count))
+                            Case IdxMem.DataType.Boolean_ : Boolean.TryParse(Value, BooleanValue) : Value = BooleanValue.ToString(idx.Setup.Schema._columnFormats(Count))
+                            Case IdxMem.DataType.Tiny : Byte.TryParse(Value, ByteValue) : Value = ByteValue.ToString(idx.Setup.Schema._columnFormats(Count))
+                            Case IdxMem.DataType.Single_ : Single.TryParse(Value, SingleValue) : Value = SingleValue.ToString(idx.Setup.Schema._columnFormats(Count))
+                            Case IdxMem.DataType.SmallInt : Short.TryParse(Value, ShortValue) : Value = ShortValue.ToString(idx.Setup.Schema._columnFormats(Count))
+                            Case IdxMem.DataType.Numeric : Long.TryParse(Value, NumericValue) : Value = NumericValue.ToString(idx.Setup.Schema._columnFormats(Count))
                             Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
                                 ' Empty date text stays empty instead of showing a formatted
                                 ' default date.
                                 If Value <> String.Empty Then
-                                    DateTime.TryParse(Value, DateTimeValue) : Value = DateTimeValue.ToString(idx.Setup.ListViewFields.FieldFormats(Count))
+                                    DateTime.TryParse(Value, DateTimeValue) : Value = DateTimeValue.ToString(idx.Setup.Schema._columnFormats(Count))
                                 End If
                         End Select
                     End If
@@ -202,7 +202,7 @@ Partial Public Class _idxMemListView
                 ' position only when every field has a column.
                 LVLine.SubItems.Add(idx.Index.ToString)
             Catch ex As Exception
-                If Not idx.Debug.Debugging Then
+                If Not idx.Debug.DebugMode Then
                     idx.Debug.Exception = ex
                     Throw New ApplicationException(ex.Message)
                 End If
@@ -219,8 +219,8 @@ Partial Public Class _idxMemListView
     Friend Sub CheckPreconditions(ByVal CallingProcedure As String, ByVal ResetIndexPostion As Boolean)
         Try
             If MyListview Is Nothing Then Throw New Exception(CallingProcedure + ResourceStrings.GetString(771880822))
-            If Not idx.Setup.ListViewSetup Then Throw New ApplicationException(ResourceStrings.GetString(771880660) + CallingProcedure)
-            If idx.Setup.ReloadFromLoadFunction Then Throw New ApplicationException(CallingProcedure + ResourceStrings.GetString(771880469))
+            If Not idx.Setup.IsClosed Then Throw New ApplicationException(ResourceStrings.GetString(771880660) + CallingProcedure)
+            If idx.Setup.IsLoading Then Throw New ApplicationException(CallingProcedure + ResourceStrings.GetString(771880469))
             If ResetIndexPostion Then _SelectedIndex = 0
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)

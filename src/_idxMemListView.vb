@@ -93,6 +93,48 @@ Partial Public Class _idxMemListView
     End Property
 
     ''' <summary>
+    ''' Hands the caller's list view to this table and registers the column width and column
+    ''' click handlers.
+    ''' </summary>
+    Public Sub SetListView(ByVal ExternalListView As System.Windows.Forms.ListView)
+        Try
+            ListViewControl = ExternalListView
+            AddHandler ListViewControl.ColumnWidthChanging, AddressOf OnColumnWidthChanging
+            AddHandler ListViewControl.ColumnClick, AddressOf OnColumnClick
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Sorts the rows by the clicked column as its type orders them, the order toggled on each
+    ''' click.
+    ''' </summary>
+    Friend Sub OnColumnClick(ByVal sender As Object, ByVal e As ColumnClickEventArgs)
+        Try
+            Dim header As ListColumnHeader = CType(ListViewControl.Columns(e.Column), ListColumnHeader)
+            header._sortOrder = ErrorLogger.ToggleSortOrder(header._sortOrder)
+            Dim sorter As New IdxMemColumnSortClass(idx)
+            sorter._sortedListView = ListViewControl
+            sorter._colNo = e.Column
+            sorter._dataType = header._dataType
+            sorter._sortOrder = header._sortOrder
+            ListViewControl.ListViewItemSorter = sorter
+        Catch ex As Exception
+            ErrorLogger.ShowException(ex, String.Empty)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Writing True makes the next GetSelectedIndexes start at the first selected row.
+    ''' </summary>
+    Friend WriteOnly Property ResetSearchPosition() As Boolean
+        Set(ByVal value As Boolean)
+            If value Then _SelectedIndex = 0
+        End Set
+    End Property
+
+    ''' <summary>
     ''' Default property, so obj(n) reads or sets the check box of list row n. An out-of-range
     ''' row is reported and the getter then returns False.
     ''' </summary>

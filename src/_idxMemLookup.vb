@@ -16,18 +16,18 @@ Public Class _idxMemLookup
 	End Sub
 	Public Function Lookup(ByVal MainTable As IdxMem) As Boolean
 		Try
-			If Not m_eParent.Setup.LoadCheck(ResourceStrings.GetString(771881233), False) Then
+			If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881233), False) Then
 				Return False
 			End If
 			' The flag lives on the shared engine and persists between calls, so each lookup
 			' sets it rather than relying on what an earlier multi-key call left.
-			m_eParent.LookupEngine.m_FindAll = False
-			Return m_eParent.LookupEngine.LookupExe(MainTable)
+			m_eParent.Sort.m_FindAll = False
+			Return m_eParent.Sort.LookupExe(MainTable)
 		Catch ex As Exception
 			' With Trapping off, the exception is kept on Debug and rethrown carrying only its
 			' message. With Trapping on, it is shown and the call returns Nothing, which is
 			' False for a Boolean.
-			If Not m_eParent.Debug.Trapping Then
+			If Not m_eParent.Debug.DebugMode Then
 				m_eParent.Debug.Exception = ex
 				Throw New ApplicationException(ex.Message)
 			End If
@@ -37,13 +37,13 @@ Public Class _idxMemLookup
 	End Function
 	Public Function Lookup(ByVal LookupString As String) As Boolean
 		Try
-			If Not m_eParent.Setup.LoadCheck(ResourceStrings.GetString(771881233), False) Then
+			If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881233), False) Then
 				Return False
 			End If
-			m_eParent.LookupEngine.m_FindAll = False
-			Return m_eParent.LookupEngine.LookupExe(LookupString)
+			m_eParent.Sort.m_FindAll = False
+			Return m_eParent.Sort.LookupExe(LookupString)
 		Catch ex As Exception
-			If Not m_eParent.Debug.Trapping Then
+			If Not m_eParent.Debug.DebugMode Then
 				m_eParent.Debug.Exception = ex
 				Throw New ApplicationException(ex.Message)
 			End If
@@ -53,14 +53,14 @@ Public Class _idxMemLookup
 	End Function
 	Public Function LookupMultiKey(ByVal MainTable As IdxMem) As Boolean
 		Try
-			If Not m_eParent.Setup.LoadCheck(ResourceStrings.GetString(771881268), False) Then
+			If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881268), False) Then
 				Return False
 			End If
 			' A multi-key lookup differs from Lookup only by this True flag.
-			m_eParent.LookupEngine.m_FindAll = True
-			Return m_eParent.LookupEngine.LookupExe(MainTable)
+			m_eParent.Sort.m_FindAll = True
+			Return m_eParent.Sort.LookupExe(MainTable)
 		Catch ex As Exception
-			If Not m_eParent.Debug.Trapping Then
+			If Not m_eParent.Debug.DebugMode Then
 				m_eParent.Debug.Exception = ex
 				Throw New ApplicationException(ex.Message)
 			End If
@@ -72,20 +72,20 @@ Public Class _idxMemLookup
 		Try
 			' Only the engine's lookup count is reset. The find-all flag and both sets keep
 			' their values.
-			m_eParent.LookupEngine.m_LookupCount = 0
+			m_eParent.Sort.m_LookupCount = 0
 		Catch ex As Exception
 			ErrorLogger.ShowException(ex, String.Empty)
 		End Try
 	End Sub
 	Public Function LookupMultiKey(ByVal LookupString As String) As Boolean
 		Try
-			If Not m_eParent.Setup.LoadCheck(ResourceStrings.GetString(771881268), False) Then
+			If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881268), False) Then
 				Return False
 			End If
-			m_eParent.LookupEngine.m_FindAll = True
-			Return m_eParent.LookupEngine.LookupExe(LookupString)
+			m_eParent.Sort.m_FindAll = True
+			Return m_eParent.Sort.LookupExe(LookupString)
 		Catch ex As Exception
-			If Not m_eParent.Debug.Trapping Then
+			If Not m_eParent.Debug.DebugMode Then
 				m_eParent.Debug.Exception = ex
 				Throw New ApplicationException(ex.Message)
 			End If

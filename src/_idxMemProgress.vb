@@ -83,6 +83,26 @@ Public Class _idxMemProgress
 			End Try
 		End Set
 	End Property
+	''' <summary>
+	''' Sets the bar's range to Total and returns how many records pass between two updates.
+	''' </summary>
+	Friend Function ProgressInterval(ByVal Total As Integer) As Integer
+		If ProgressBar IsNot Nothing Then
+			ProgressBar.Minimum = 0
+			ProgressBar.Maximum = Math.Max(Total, 0)
+			ProgressBar.Value = 0
+		End If
+		Return Math.Max(1, Total \ 100)
+	End Function
+	''' <summary>
+	''' Moves the bar and the label to Position of Total, or to the end when Finished.
+	''' </summary>
+	Friend Sub ProgressPosition(ByVal Position As Integer, ByVal Total As Integer, ByVal Finished As Boolean)
+		If Finished Then Position = Total
+		If ProgressBar IsNot Nothing Then ProgressBar.Value = Math.Min(Math.Max(Position, 0), ProgressBar.Maximum)
+		If ProgressLabel IsNot Nothing Then ProgressLabel.Text = Position & "/" & Total
+		System.Windows.Forms.Application.DoEvents()
+	End Sub
 	Public Sub ClearProgressBar()
 		Try
 			' Both the form and the control must be set. If either is Nothing, the call does

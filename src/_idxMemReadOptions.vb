@@ -17,15 +17,15 @@ Public Class _idxMemReadOptions
 		Get
 			Try
 				' A failed load check returns Nothing, which reads as False.
-				If Not m_eParent.Setup.LoadCheck(ResourceStrings.GetString(771881945), False) Then Return Nothing
+				If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881945), False) Then Return Nothing
 				' Default property, so options(3) = True marks field 3. The value -1 gets its
 				' own message, while other indexes are checked only against the upper bound.
 				If FieldENum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
-				If FieldENum > m_eParent.Setup.FieldNames.Items.Count - 1 Then
-					Throw New Exception(ResourceStrings.GetString(771881972) + FieldENum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.FieldNames.Items.Count))
+				If FieldENum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
+					Throw New Exception(ResourceStrings.GetString(771881972) + FieldENum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.CurrentTable._values.Count))
 				End If
 				' Any non-empty stored entry reads as True.
-				If m_eParent.Setup.Settings.SkipBlankField(FieldENum) = String.Empty Then
+				If m_eParent.Setup.Schema.SkipBlankField(FieldENum) = String.Empty Then
 					Return False
 				Else
 					Return True
@@ -36,15 +36,15 @@ Public Class _idxMemReadOptions
 		End Get
 		Set(ByVal value As Boolean)
 			Try
-				If Not m_eParent.Setup.LoadCheck(ResourceStrings.GetString(771881945), False) Then Return
+				If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881945), False) Then Return
 				If FieldENum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
-				If FieldENum > m_eParent.Setup.FieldNames.Items.Count - 1 Then
-					Throw New Exception(ResourceStrings.GetString(771881972) + FieldENum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.FieldNames.Items.Count))
+				If FieldENum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
+					Throw New Exception(ResourceStrings.GetString(771881972) + FieldENum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.CurrentTable._values.Count))
 				End If
-				m_eParent.Setup.Settings.SkipBlankField(FieldENum) = value
+				m_eParent.Setup.Schema.SkipBlankField(FieldENum) = value
 				' Setting any field, even to False, turns the overall SkipBlankRecords switch
 				' on. Nothing in this class turns it off.
-				m_eParent.Setup.Settings.SkipBlankRecords = True
+				m_eParent.Setup.Schema.SkipBlankRecords = True
 			Catch ex As Exception
 				ErrorLogger.ShowException(ex, String.Empty)
 			End Try

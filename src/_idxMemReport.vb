@@ -57,7 +57,7 @@ Public Class _idxMemReport
     Public Function WriteData(ByVal DataToWrite As String) As Boolean
         Try
             WriteData = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771858603), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771858603), False) = False Then
                 WriteData = False
                 Exit Function
             End If
@@ -71,7 +71,7 @@ Public Class _idxMemReport
     Public Function WriteInputTable(ByVal ReportInputidxMem As IdxMem) As Boolean
         Try
             WriteInputTable = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771858603), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771858603), False) = False Then
                 WriteInputTable = False
                 Exit Function
             End If
@@ -85,7 +85,7 @@ Public Class _idxMemReport
     Public Function WriteInputAtIndex(ByVal ReportInputidxMem As IdxMem) As Boolean
         Try
             WriteInputAtIndex = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771858637), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771858637), False) = False Then
                 WriteInputAtIndex = False
                 Exit Function
             End If
@@ -106,7 +106,7 @@ Public Class _idxMemReport
     Public Function WriteInputAtIndex(ByVal idxMem As IdxMem, ByVal CurrentIndex As Integer) As Boolean
         Try
             WriteInputAtIndex = True
-            If idxMem.Setup.fi_SetupFinished(ResourceStrings.GetString(771858637), False) = False Then
+            If idxMem.Setup.ValidateAccess(ResourceStrings.GetString(771858637), False) = False Then
                 WriteInputAtIndex = False
                 Exit Function
             End If
@@ -122,7 +122,7 @@ Public Class _idxMemReport
     Public Function rptWriteDataAtIndex(ByVal DataForReport As String) As Boolean
         Try
             rptWriteDataAtIndex = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771858520), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771858520), False) = False Then
                 rptWriteDataAtIndex = False
                 Exit Function
             End If
@@ -140,7 +140,7 @@ Public Class _idxMemReport
     Public Function rptWriteDataAtIndex(ByVal DataForReport As String, ByVal CurrentIndex As Integer) As Boolean
         Try
             rptWriteDataAtIndex = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771858520), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771858520), False) = False Then
                 rptWriteDataAtIndex = False : Exit Function
             End If
 
@@ -156,7 +156,7 @@ Public Class _idxMemReport
     Public Function SetIndex() As Boolean
         Try
             SetIndex = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771860453), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771860453), False) = False Then
                 SetIndex = False
                 Exit Function
             End If
@@ -173,12 +173,12 @@ Public Class _idxMemReport
     Public Function Open() As Boolean
         Try
             Open = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771860230), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771860230), False) = False Then
                 Open = False : Exit Function
             End If
             ' Every report line is written to field 0, so the table must have exactly one
             ' field.
-            If Me.mImcObj.Setup.fItemList.Items.Count <> 1 Then
+            If Me.mImcObj.Setup.CurrentTable._values.Count <> 1 Then
                 Throw New ApplicationException(ResourceStrings.GetString(771860271))
             End If
             ' Open can succeed only once per object. Close does not reset mRptOpen, so Open
@@ -213,7 +213,7 @@ Public Class _idxMemReport
     Friend Function WriteRecord(ByVal ReportInputidxMem As IdxMem) As Boolean
         Try
             WriteRecord = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771860206), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771860206), False) = False Then
                 WriteRecord = False
                 Exit Function
             End If
@@ -231,7 +231,7 @@ Public Class _idxMemReport
     Friend Function WriteRecordAtIndex(ByVal ReportInputidxMem As IdxMem, ByVal CurrentIndex As Integer) As Boolean
         Try
             WriteRecordAtIndex = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771859979), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771859979), False) = False Then
                 WriteRecordAtIndex = False
                 Exit Function
             End If
@@ -252,7 +252,7 @@ Public Class _idxMemReport
     Friend Function WriteText(ByVal InputString As String) As Boolean
         Try
             WriteText = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771860031), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771860031), False) = False Then
                 WriteText = False
                 Exit Function
             End If
@@ -268,7 +268,7 @@ Public Class _idxMemReport
     Friend Function WriteTextAtIndex(ByVal InputString As String, ByVal CurrentIndex As Integer) As Boolean
         Try
             WriteTextAtIndex = True
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771860060), False) = False Then
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771860060), False) = False Then
                 WriteTextAtIndex = False
                 Exit Function
             End If
@@ -334,7 +334,7 @@ Public Class _idxMemReport
         InitTemplate = String.Empty
 
         Try
-            If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771859872), False) = False Then Exit Function
+            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771859872), False) = False Then Exit Function
             ' The layout cannot change once the report is open.
             If Me.mRptOpen = True Then Throw New ApplicationException(ResourceStrings.GetString(771859905))
 
@@ -444,7 +444,7 @@ Public Class _idxMemReport
                 ' The lookup key is the uppercased name padded to 20. BinarySearch needs
                 ' SortedNames to be sorted, and a negative result means the name is not a
                 ' field of this table.
-                fieldIndex = Me.mImcObj.Setup.fItemList.SortedNames.BinarySearch(Me.mImcObj.Util.PadString(TrimmedField.ToUpper, 20))
+                fieldIndex = Me.mImcObj.Setup.CurrentTable._sortedValues.BinarySearch(Me.mImcObj.Util.PadString(TrimmedField.ToUpper, 20))
 
                 If fieldIndex < 0 Then Throw New ApplicationException(ResourceStrings.GetString(771861222) & TrimmedField & ResourceStrings.GetString(771861011))
 
@@ -466,7 +466,7 @@ Public Class _idxMemReport
     Public Function GetString() As String
         GetString = String.Empty
 
-        If Me.mImcObj.Setup.fi_SetupFinished(ResourceStrings.GetString(771859872), False) = False Then Exit Function
+        If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771859872), False) = False Then Exit Function
 
         Try
             ' This check also keeps the loop away from the column sets, which stay Nothing
@@ -483,7 +483,7 @@ Public Class _idxMemReport
             Dim lstLenRemEnd As Integer
             Dim lstLenRemStart As Integer
             For lstBuildDataCount = 0 To Me._fieldNames.Count - 1
-                lstBuildValue = Me.mImcObj.fi_getFieldDataFromItemName(CStr(Me._fieldNames.Item(lstBuildDataCount)))
+                lstBuildValue = Me.mImcObj.Setup.GetLookupValue(CStr(Me._fieldNames.Item(lstBuildDataCount)))
                 If Me._alignments.Item(lstBuildDataCount) = Alignment.Left Then
                     lstBuildLength = CInt(Me._lengths.Item(lstBuildDataCount))
                     lstActualLength = CInt(Me._startPositions.Item(lstBuildDataCount))

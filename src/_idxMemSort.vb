@@ -16,6 +16,8 @@ Public Class _idxMemSort
     Private Init As Boolean = False
     Friend SortKeys As _idxMemSet
     Friend GroupKeys As _idxMemSet
+    Friend m_FindAll As Boolean = False
+    Friend m_LookupCount As Integer = 0
 
     Private DataSizePassed As Integer = 20
     Private P As IdxMem
@@ -33,12 +35,12 @@ Public Class _idxMemSort
             Dim RetVal As Boolean = True
             ' Initialize is the only place that sets Init to True, and Add throws unless Init is
             ' True, so fields can only be added after this call.
-            If P.Setup.SetupChecks(ResourceStrings.GetString(771881844), False) = False Then Return False
+            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881844), False) = False Then Return False
 
             SortFields = New _idxMemSet()
             SortWidths = New _idxMemSet()
             SortTypes = New _idxMemSet()
-            P.Lookup.LookupSet = Nothing
+            P.Lookup._primarySet = Nothing
             GroupKeys = Nothing
             SortByPassed = False
             ' Index keys are dropped after a sort unless SetLookup turns this back on.
@@ -74,7 +76,7 @@ Public Class _idxMemSort
 
         Try
             Dim RetVal As Boolean = True
-            If P.Setup.SetupChecks(ResourceStrings.GetString(771881625), False) = False Then Return False
+            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881625), False) = False Then Return False
 
             P.Data.CloseForRead = False
             If BuildSortIndex() = False Then Return False
@@ -83,7 +85,7 @@ Public Class _idxMemSort
             Return RetVal
 
         Catch ex As Exception
-            If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+            If P.Debug.DebugMode = False Then
                 P.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else
@@ -102,7 +104,7 @@ Public Class _idxMemSort
 
         Dim RetVal As Boolean = True
         Try
-            If P.Setup.SetupChecks(ResourceStrings.GetString(771881632), False) = False Then Return False
+            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881632), False) = False Then Return False
 
             ' DataSizePassed is left at 0 by every Add, so a call with no explicit width gets the
             ' default of 20.
@@ -111,16 +113,16 @@ Public Class _idxMemSort
             End If
             If Init = False Then Throw New ApplicationException(ResourceStrings.GetString(771881674))
             ' Only the upper bound of the field number is checked here.
-            If FieldEnum > P.Setup.Schema.FieldTypes.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881508) & FieldEnum.ToString & IndexFlags._defaultTitle)
+            If FieldEnum > P.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881508) & FieldEnum.ToString & IndexFlags._defaultTitle)
 
-            Dim Size As Integer = P.Setup.Lengths.Sizes(FieldEnum)
+            Dim Size As Integer = P.Setup.Schema._columnTypes(FieldEnum)
             ' A schema string size other than -1 replaces the general size code. This value is the
             ' type code later read by BuildSortIndex.
-            If P.Setup.Lengths.SchemaStringSizes(FieldEnum) <> -1 Then Size = P.Setup.Lengths.SchemaStringSizes(FieldEnum)
+            If P.Setup.Schema._columnDataTypes(FieldEnum) <> -1 Then Size = P.Setup.Schema._columnDataTypes(FieldEnum)
             SortTypes.Add(Size)
             SortFields.Add(FieldEnum)
             ' Floating point codes always get a 30 character key width, whatever width was passed.
-            Select Case P.Setup.Lengths.Sizes(FieldEnum)
+            Select Case Size
                 Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
                     DataSizePassed = 30
             End Select
@@ -193,67 +195,7 @@ Public Class _idxMemSort
                     P.Index = Tablecount
                     Dim SortString As String = String.Empty
                     For loopCount As Integer = 0 To SortFields.Count - 1
-                        Dim sortstringToAdd As String = P(CInt(SortFields(loopCount)))
-
-                        'Pad the string if it is a numeric field
-                        '------------------------------------------------------------------------------------
-                        If SortTypes(loopCount) > 0 Then
-                            Dim DoubleOut As Double = 0.0
-                            Select Case SortTypes(loopCount)
-                                Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
-                                    If Double.TryParse(sortstringToAdd, DoubleOut) Then
-                                        sortstringToAdd = DoubleOut.ToString(ResourceStrings.GetString(771868092))
-                                    Else
-                                        sortstringToAdd = ResourceStrings.GetString(771867525)
-                                    End If
-                                    CurrentValueClass = IdxMem.ValueClass.Decimal_
-                                Case IdxMem.DataType.Numeric, IdxMem.DataType.SmallInt, IdxMem.DataType.Tiny
-                                    If Double.TryParse(sortstringToAdd, DoubleOut) Then
-                                        sortstringToAdd = DoubleOut.ToString(ResourceStrings.GetString(771868123))
-                                    Else
-                                        sortstringToAdd = ResourceStrings.GetString(771867525)
-                                    End If
-                                    CurrentValueClass = IdxMem.ValueClass.Numeric
-                                Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
-                                    Dim dateout As DateTime
-                                    If DateTime.TryParse(sortstringToAdd, dateout) Then
-                                        ' Dates are formatted to a fixed pattern so that comparing
-                                        ' the text follows date order. Values that cannot be
-                                        ' parsed become empty.
-                                        sortstringToAdd = Format(CDate(sortstringToAdd), ResourceStrings.GetString(771868158))
-                                    Else
-                                        sortstringToAdd = String.Empty
-                                    End If
-                                    CurrentValueClass = IdxMem.ValueClass.Datetime
-                                Case Else
-                                    CurrentValueClass = IdxMem.ValueClass.String
-                            End Select
-                        End If
-
-                        'Length is determined by the width of the sort field
-                        '-------------------------------------------------
-                        Dim FieldWidth As Integer = CInt(SortWidths(loopCount))
-                        Select Case FieldWidth
-                            ' A narrow field always contributes exactly 20 characters, padded or
-                            ' cut. This keeps later fields at fixed positions within the key.
-                            Case Is <= 20
-                                'Cut down or pad data to the correct length in length if less thn 20
-                                '--------------------------------------------------------------------------------
-                                If sortstringToAdd.Length < 20 Then
-                                    SortString &= sortstringToAdd & ResourceStrings.GetString(771867913).Substring(0, 20 - sortstringToAdd.Length)
-                                Else
-                                    SortString &= sortstringToAdd.Substring(0, 20)
-                                End If
-                            Case Else
-                                'Pad out the string
-                                If SortString.Length > FieldWidth Then SortString = SortString.Substring(0, FieldWidth)
-                                SortString = sortstringToAdd
-                                For counter As Integer = 0 To FieldWidth - sortstringToAdd.Length - 1
-                                    SortString &= ResourceStrings.GetString(771874786)
-                                Next
-
-                        End Select
-
+                        SortString &= SortKeyPart(P(CInt(SortFields(loopCount))), CInt(SortTypes(loopCount)), CInt(SortWidths(loopCount)))
                     Next
                     'Convert everything to uppper case if not case sensitive
                     If Not CaseSensitive Then SortString = SortString.ToUpper
@@ -289,17 +231,17 @@ Public Class _idxMemSort
                         P.Index = IndexValue
                         'Copy from the current dataset to the ordered dataset
                         '-------------------------------------------------------------------------------------------------------
-                        NewOrderedSet.Add(P.CurrentObj)
+                        NewOrderedSet.Add(P._DataRow)
 
                         'Update bindings if available
                         If Not P.ListView Is Nothing Then
-                            If Not P.ListView.ListviewBindings Is Nothing Then
+                            If Not P.ListView._rowIndexMap Is Nothing Then
 
                                 ' Bindings are written by position, only while the new set is no
                                 ' longer than the bindings list.
-                                If NewOrderedSet.Count <= P.ListView.ListviewBindings.Count Then
+                                If NewOrderedSet.Count <= P.ListView._rowIndexMap.Count Then
 
-                                    P.ListView.ListviewBindings(NewOrderedSet.Count - 1) = IndexValue
+                                    P.ListView._rowIndexMap(NewOrderedSet.Count - 1) = IndexValue
 
                                 End If
 
@@ -327,10 +269,10 @@ Public Class _idxMemSort
                     GroupKeys = Nothing
                 Else
                     'Set up the lookup for FieldEnum field as index
-                    If Not P.Lookup.LookupSet Is Nothing Then
+                    If Not P.Lookup._primarySet Is Nothing Then
                         ' When the lookup fields differ in count from the sort fields, the keys
                         ' are rebuilt from the lookup fields over the already reordered records.
-                        If SortFields.Count <> P.Lookup.LookupSet.Count Then
+                        If SortFields.Count <> P.Lookup._primarySet.Count Then
 
                             SortKeys = New _idxMemSet
                             GroupKeys = New _idxMemSet
@@ -338,8 +280,8 @@ Public Class _idxMemSort
                             For TabCount As Integer = 0 To P.DataHolder.Count - 1
                                 P.Index = TabCount
                                 Dim S As String = String.Empty
-                                For LoopCount As Integer = 0 To P.Lookup.LookupSet.Count - 1
-                                    Dim Data As String = P(CInt(P.Lookup.LookupSet(LoopCount)))
+                                For LoopCount As Integer = 0 To P.Lookup._primarySet.Count - 1
+                                    Dim Data As String = P(CInt(P.Lookup._primarySet(LoopCount)))
 
                                     'Perform the padding out of the sort string
                                     Dim FieldWidth As Integer = CInt(SortWidths(LoopCount))
@@ -393,7 +335,7 @@ Public Class _idxMemSort
                 SortByPassed = True
 
             Catch ex As Exception
-                If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+                If P.Debug.DebugMode = False Then
                     P.Debug.Exception = ex
                     Throw New ApplicationException(ex.Message)
                 Else
@@ -403,9 +345,9 @@ Public Class _idxMemSort
             End Try
             ' This is reached only when the inner block finishes, because its handler returns or
             ' throws.
-            P.Lookup.IsDirty = False
+            P.Lookup._isEnabled = False
         Catch ex As Exception
-            If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+            If P.Debug.DebugMode = False Then
                 P.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else
@@ -418,24 +360,135 @@ Public Class _idxMemSort
 
     End Function
 
+    ''' <summary>
+    ''' One field's part of a sort or lookup key: a typed value is formatted so that its text
+    ''' sorts by value, then the part is padded or cut to the field's width.
+    ''' </summary>
+    Friend Function SortKeyPart(ByVal sortstringToAdd As String, ByVal SortType As Integer, ByVal FieldWidth As Integer) As String
+        Dim SortString As String = String.Empty
+
+        'Pad the string if it is a numeric field
+        '------------------------------------------------------------------------------------
+        If SortType > 0 Then
+            Dim DoubleOut As Double = 0.0
+            Select Case SortType
+                Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
+                    If Double.TryParse(sortstringToAdd, DoubleOut) Then
+                        sortstringToAdd = DoubleOut.ToString(ResourceStrings.GetString(771868092))
+                    Else
+                        sortstringToAdd = ResourceStrings.GetString(771867525)
+                    End If
+                    CurrentValueClass = IdxMem.ValueClass.Decimal_
+                Case IdxMem.DataType.Numeric, IdxMem.DataType.SmallInt, IdxMem.DataType.Tiny
+                    If Double.TryParse(sortstringToAdd, DoubleOut) Then
+                        sortstringToAdd = DoubleOut.ToString(ResourceStrings.GetString(771868123))
+                    Else
+                        sortstringToAdd = ResourceStrings.GetString(771867525)
+                    End If
+                    CurrentValueClass = IdxMem.ValueClass.Numeric
+                Case IdxMem.DataType.DateTime, IdxMem.DataType.DateOnly, IdxMem.DataType.TimeOnly
+                    Dim dateout As DateTime
+                    If DateTime.TryParse(sortstringToAdd, dateout) Then
+                        ' Dates are formatted to a fixed pattern so that comparing
+                        ' the text follows date order. Values that cannot be
+                        ' parsed become empty.
+                        sortstringToAdd = Format(CDate(sortstringToAdd), ResourceStrings.GetString(771868158))
+                    Else
+                        sortstringToAdd = String.Empty
+                    End If
+                    CurrentValueClass = IdxMem.ValueClass.Datetime
+                Case Else
+                    CurrentValueClass = IdxMem.ValueClass.String
+            End Select
+        End If
+
+        'Length is determined by the width of the sort field
+        '-------------------------------------------------
+        Select Case FieldWidth
+            ' A narrow field always contributes exactly 20 characters, padded or
+            ' cut. This keeps later fields at fixed positions within the key.
+            Case Is <= 20
+                'Cut down or pad data to the correct length in length if less thn 20
+                '--------------------------------------------------------------------------------
+                If sortstringToAdd.Length < 20 Then
+                    SortString &= sortstringToAdd & ResourceStrings.GetString(771867913).Substring(0, 20 - sortstringToAdd.Length)
+                Else
+                    SortString &= sortstringToAdd.Substring(0, 20)
+                End If
+            Case Else
+                'Pad out the string
+                If sortstringToAdd.Length > FieldWidth Then sortstringToAdd = sortstringToAdd.Substring(0, FieldWidth)
+                SortString = sortstringToAdd
+                For counter As Integer = 0 To FieldWidth - sortstringToAdd.Length - 1
+                    SortString &= ResourceStrings.GetString(771874786)
+                Next
+
+        End Select
+        Return SortString
+    End Function
+
+    ''' <summary>
+    ''' Looks up the key made from the same-named fields of MainTable's current row.
+    ''' </summary>
+    Friend Function LookupExe(ByVal MainTable As IdxMem) As Boolean
+        Dim values As New _idxMemSet
+        If P.Lookup._primarySet IsNot Nothing Then
+            For Each field As Object In P.Lookup._primarySet
+                values.Add(MainTable.Setup.GetLookupValue(CStr(P.Setup.CurrentTable._values(CInt(field)))))
+            Next
+        End If
+        Return LookupKey(values)
+    End Function
+
+    ''' <summary>
+    ''' Looks up LookupString as the value of the first lookup field.
+    ''' </summary>
+    Friend Function LookupExe(ByVal LookupString As String) As Boolean
+        Dim values As New _idxMemSet
+        values.Add(LookupString)
+        Return LookupKey(values)
+    End Function
+
+    ''' <summary>
+    ''' Builds the key as BuildSortIndex does and moves Index to the first row whose group key
+    ''' starts with it. A multi-key lookup takes the m_LookupCount-th such row and counts on, so
+    ''' its calls step through the duplicates until False.
+    ''' </summary>
+    Private Function LookupKey(ByVal values As _idxMemSet) As Boolean
+        If P.Lookup._primarySet Is Nothing Or GroupKeys Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
+        If P.Lookup._isEnabled Then Throw New ApplicationException(ResourceStrings.GetString(771881625))
+        Dim key As String = String.Empty
+        For i As Integer = 0 To values.Count - 1
+            key &= SortKeyPart(CStr(values(i)), CInt(P.Lookup._secondarySet(i)), CInt(SortWidths(i)))
+        Next
+        If Not CaseSensitive Then key = key.ToUpper
+        Dim position As Integer = GroupKeys.BinarySearch(key)
+        If position < 0 Then position = Not position
+        If m_FindAll Then position += m_LookupCount
+        If position >= GroupKeys.Count OrElse Not GroupKeys(position).ToString.StartsWith(key, StringComparison.Ordinal) Then Return False
+        If m_FindAll Then m_LookupCount += 1
+        P.Index = position
+        Return True
+    End Function
+
     Public Function SetLookup() As Boolean
 
         Try
             Dim RetVal As Boolean = True
-            If P.Setup.SetupChecks(ResourceStrings.GetString(771881583), False) = False Then Return False
+            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881583), False) = False Then Return False
 
             ' SetLookup has to run before Sort. Once a sort has completed, this always throws.
             If SortByPassed Then Throw New ApplicationException(ResourceStrings.GetString(771881587))
             KeepIndexKeys = True
             'Set up the lookup for FieldEnum field as index
-            If P.Lookup.LookupSet Is Nothing And P.Sort.SortFields Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
-            P.Lookup.LookupSet = New _idxMemSet
-            P.Lookup.LookupWidthSet = New _idxMemSet
+            If P.Lookup._primarySet Is Nothing And P.Sort.SortFields Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
+            P.Lookup._primarySet = New _idxMemSet
+            P.Lookup._secondarySet = New _idxMemSet
             For XX As Integer = 0 To P.Sort.SortFields.Count - 1
-                P.Lookup.LookupSet.Add(P.Sort.SortFields(XX))
+                P.Lookup._primarySet.Add(P.Sort.SortFields(XX))
                 ' The type codes from Add are stored as the lookup widths.
                 Dim WIDTHResult As Integer = CInt(P.Sort.SortTypes(XX))
-                P.Lookup.LookupWidthSet.Add(WIDTHResult)
+                P.Lookup._secondarySet.Add(WIDTHResult)
             Next
             Return RetVal
 

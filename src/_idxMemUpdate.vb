@@ -21,15 +21,15 @@ Public Class _idxMemUpdate
 
         Try
             Dim RetVal As Boolean = True
-            If P.Setup.SetupChecks(ResourceStrings.GetString(771881323), False) = False Then Return False
+            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881323), False) = False Then Return False
 
             ' Only the upper bound is checked. Field numbers are stored as text.
-            If FieldEnum > P.Setup.Schema.FieldTypes.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881096) & FieldEnum.ToString & IndexFlags._defaultTitle)
+            If FieldEnum > P.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881096) & FieldEnum.ToString & IndexFlags._defaultTitle)
             UpdateKeys.Add(FieldEnum.ToString)
             Return RetVal
 
         Catch ex As Exception
-            If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+            If P.Debug.DebugMode = False Then
                 P.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else
@@ -44,7 +44,7 @@ Public Class _idxMemUpdate
 
         Try
             Dim RetVal As Boolean = True
-            If P.Setup.SetupChecks(ResourceStrings.GetString(771881164), False) = False Then Return False
+            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881164), False) = False Then Return False
             UpdateKeys = New _idxMemSet
             Return RetVal
 
@@ -63,7 +63,7 @@ Public Class _idxMemUpdate
     Public Function Update() As Integer
 
         Try
-            If P.Setup.SetupChecks(ResourceStrings.GetString(771881192), False) = False Then Return -1
+            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881192), False) = False Then Return -1
 
             ' The switch into writing mode happens once. Later updates leave the read state alone.
             If Not P.Writing Then
@@ -84,7 +84,7 @@ Public Class _idxMemUpdate
             Return RetVal
 
         Catch ex As Exception
-            If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+            If P.Debug.DebugMode = False Then
                 P.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else
@@ -114,7 +114,7 @@ Public Class _idxMemUpdate
             Return RetVal
 
         Catch ex As Exception
-            If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+            If P.Debug.DebugMode = False Then
                 P.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else

@@ -146,8 +146,8 @@ Public Class _idxMemUtil
         Dim counter As Integer
         Try
             Fieldtypes = New _idxMemSet
-            For counter = 0 To P.Setup.Schema.FieldTypes.Count - 1
-                Fieldtypes.Add(P.Setup.Schema.FieldTypes(counter).ToString)
+            For counter = 0 To P.Setup.CurrentTable._values.Count - 1
+                Fieldtypes.Add(P.Setup.CurrentTable._values(counter).ToString)
             Next
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -158,10 +158,10 @@ Public Class _idxMemUtil
     Friend Sub RestoreFieldNames()
         Dim counter As Integer
         Try
-            For counter = 0 To P.Setup.Schema.FieldTypes.Count - 1
+            For counter = 0 To P.Setup.CurrentTable._values.Count - 1
                 ' This writes back by position, so the schema needs the same field count as when
                 ' CaptureFieldNames ran.
-                P.Setup.Schema.FieldTypes(counter) = Fieldtypes(counter).ToString
+                P.Setup.CurrentTable._values(counter) = Fieldtypes(counter).ToString
             Next
 
         Catch ex As Exception
@@ -192,7 +192,7 @@ Public Class _idxMemUtil
                             Exit For
                         End If
                     Catch ex As Exception
-                        If P.Debug.ReturnErrValuesInsteadOfThrowing = False Then
+                        If P.Debug.DebugMode = False Then
                             P.Debug.Exception = ex
                             Return False
                         Else

@@ -150,7 +150,7 @@ Public Class _idxMem_DB
 			Try
 				' Returns Nothing when the base connection lookup throws, so callers must
 				' check before use.
-				cConn = _idxMemBase.hg.ac
+				cConn = _idxMemBase.DataLink._oleDbConnection
 			Catch ex As Exception 'Don't Throw Exception
 				ErrorLogger.ShowException(ex, String.Empty)
 			End Try
@@ -372,15 +372,15 @@ Public Class _idxMem_DB
 			Dim oTable As DataTable = Nothing
 			If _idxMemBase.DB._DbFormat = IdxMem.dbFormat.MDB Or _idxMemBase.DB._DbFormat = IdxMem.dbFormat.JET Then
 				' The connection must be initialised before it is fetched and opened.
-				_idxMemBase.Setup.conString.pth.ar(False) ' Init Connection
+				_idxMemBase.DataLink.Connect(False) ' Init Connection
 
-				Dim oCon As OleDbConnection = _idxMemBase.Setup.conString.pth.ac
+				Dim oCon As OleDbConnection = _idxMemBase.DataLink._oleDbConnection
 				oCon.Open()
 
 				' When this flag is set, the lookup is limited to the name parsed from the
 				' base connection string.
-				If _idxMemBase.hg.al Then
-                       Dim oConString As String = _idxMemBase.hg.ac.ConnectionString
+				If _idxMemBase.DataLink.al Then
+                       Dim oConString As String = _idxMemBase.DataLink._oleDbConnection.ConnectionString
                        Dim _DbName As String = String.Empty
 					' get source table database catalog
 					Dim startPos As Integer = oConString.ToUpper().IndexOf(ResourceStrings.GetString(771860709))
@@ -419,9 +419,9 @@ Public Class _idxMem_DB
 				oCon.Close()
 
 			ElseIf _idxMemBase.DB._DbFormat = IdxMem.dbFormat.MYSQL Then
-                   _idxMemBase.Setup.conString.pth.ar(False) ' Init Connection
+                   _idxMemBase.DataLink.Connect(False) ' Init Connection
 
-                   Dim oCon As MySql.Data.MySqlClient.MySqlConnection = _idxMemBase.Setup.conString.pth.ad
+                   Dim oCon As MySql.Data.MySqlClient.MySqlConnection = _idxMemBase.DataLink._mySqlConnection
                    oCon.Open()
                    ' Only rows whose type column holds the expected value count, and names
                    ' compare case-insensitively as in the JET branch.
@@ -440,7 +440,7 @@ Public Class _idxMem_DB
 		Catch ex As Exception 'Don't Throw Exception
 			' With ErrInfo off the error is rethrown as an ApplicationException carrying only
 			' the message. With it on the error is logged and the result is False.
-			If Not _idxMemBase.Debug.ErrInfo Then
+			If Not _idxMemBase.Debug.DebugMode Then
 				Throw New ApplicationException(ex.Message)
 			Else
 				ErrorLogger.ShowException(ex, String.Empty)

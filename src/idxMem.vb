@@ -6,6 +6,148 @@ Imports System.Windows.Forms
 Imports MySql.Data.MySqlClient
 Imports idxMemObj.IdxMem
 
+''' <summary>
+''' An in-memory table. Every part is created here and handed this instance.
+''' </summary>
+Public Class IdxMem
+    Public Setup As _idxMemSetup
+    Public DB As _idxMem_DB
+    Public Debug As _idxMemDebug
+    Public Data As _idxMemData
+    Public ListView As _idxMemListView
+    Public Util As _idxMemUtil
+    Public Lookup As _idxMemLookup
+    Public Sort As _idxMemSort
+    Public Report As _idxMemReport
+    Public Progress As _idxMemProgress
+    Public Update As _idxMemUpdate
+    Public Compress As _idxMemCompress
+
+    Friend DataLink As DataAccess
+    Friend DataHolder As New _idxMemSet
+    Friend _DataIndex As New _idxMemSet
+    Friend _DataRow As _idxMemSet
+    Friend _NewDataRow As _idxMemSet
+    Friend _NewDataHolder As _idxMemSet
+    Friend _NewDataIndex As _idxMemSet
+    Friend _NumberOfRows As Integer = 0
+    Friend Writing As Boolean = False
+    Private _index As Integer = -1
+
+    Public Sub New()
+        Debug = New _idxMemDebug(Me)
+        Setup = New _idxMemSetup(Me)
+        DB = New _idxMem_DB(Me)
+        Data = New _idxMemData(Me)
+        ListView = New _idxMemListView(Me)
+        Util = New _idxMemUtil(Me)
+        Lookup = New _idxMemLookup(Me)
+        Sort = New _idxMemSort(Me)
+        Report = New _idxMemReport(Me)
+        Progress = New _idxMemProgress(Me)
+        Update = New _idxMemUpdate(Me)
+        Compress = New _idxMemCompress(Me)
+        DataLink = New DataAccess(Me)
+    End Sub
+
+    ''' <summary>
+    ''' The current row's position: the row there becomes the one that Item reads and writes.
+    ''' </summary>
+    Public Property Index() As Integer
+        Get
+            Return _index
+        End Get
+        Set(ByVal value As Integer)
+            If value < 0 Then
+                _DataRow = Nothing
+            Else
+                _DataRow = CType(DataHolder(value), _idxMemSet)
+            End If
+            _index = value
+        End Set
+    End Property
+
+    Public ReadOnly Property Count() As Integer
+        Get
+            Return _NumberOfRows
+        End Get
+    End Property
+
+    Default Public Property Item(ByVal FieldEnum As Integer) As String
+        Get
+            Return CStr(_DataRow(FieldEnum))
+        End Get
+        Set(ByVal value As String)
+            _DataRow(FieldEnum) = value
+        End Set
+    End Property
+
+    Public Enum DataType As Integer
+        Text = 0
+        Numeric
+        Currency
+        Decimal_
+        Double_
+        Single_
+        SmallInt
+        Tiny
+        Boolean_
+        DateTime
+        DateOnly
+        TimeOnly
+        Guess
+    End Enum
+
+    Public Enum dbFormat As Integer
+        Unknown = 0
+        CSV
+        TEXT
+        TAB
+        JET
+        MDB
+        MYSQL
+    End Enum
+
+    Public Enum Schema_Allow_Nulls As Integer
+        NoNullsAllowed = 0
+    End Enum
+
+    Public Enum Schema_Is_Indexed As Integer
+        NotIndexed = 0
+    End Enum
+
+    Public Enum Selection_Type As Integer
+        Single_Selection = 0
+        Multiple_Selection
+    End Enum
+
+    Public Enum Report_FontSize As Integer
+        F8 = 0
+        F8Bold
+        F8BUL
+        F10
+        F10Bold
+        F10BUL
+        F12
+        F12Bold
+        F12BUL
+        F14
+        F14Bold
+        F14BUL
+    End Enum
+
+    Public Enum eField As Integer
+        FieldIsNotDefined = -1
+    End Enum
+
+    Public Enum ValueClass As Integer
+        [String] = 0
+        Numeric
+        Decimal_
+        Datetime
+    End Enum
+End Class
+
 Friend NotInheritable Class DataAccess
     Private _maxStringLength As Object = 250
     Friend _oleDbConnection As OleDbConnection
@@ -23,6 +165,10 @@ Friend NotInheritable Class DataAccess
     Private _oleDbCommand As OleDbCommand
     Private _mySqlCommand As MySqlCommand
     Private _tableName As String = String.Empty
+    ''' <summary>
+    ''' True when the connection string names a catalog.
+    ''' </summary>
+    Friend al As Boolean = False
 
     Friend Sub New(ByVal owner As IdxMem)
         Try
@@ -30,13 +176,80 @@ Friend NotInheritable Class DataAccess
             _oleDbCommand = New OleDbCommand
             _mySqlCommand = New MySqlCommand
         Catch ex As Exception
-            If Not _indexMemory.Debug.Enabled Then
+            If Not _indexMemory.Debug.DebugMode Then
                 _indexMemory.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             End If
             ErrorLogger.ShowException(ex, String.Empty)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Makes new connection objects for DB.DBFormat and opens nothing. False for the file
+    ''' formats; errors go to Debug.Exception when Quiet and are shown otherwise.
+    ''' </summary>
+    Friend Function Connect(ByVal Quiet As Boolean) As Boolean
+        Dim db As _idxMem_DB = _indexMemory.DB
+        Try
+            _oleDbConnection = Nothing
+            _mySqlConnection = Nothing
+            _connectionString = db.JETConnectionString
+            Select Case db.DBFormat
+                Case IdxMem.dbFormat.MYSQL
+                    _mySqlConnection = New MySqlConnection(_connectionString)
+                Case IdxMem.dbFormat.JET
+                    _oleDbConnection = New OleDbConnection(_connectionString)
+                Case IdxMem.dbFormat.MDB
+                    _connectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & db.PathName & ResourceStrings.GetString(771871043) & db.FileName
+                    _oleDbConnection = New OleDbConnection(_connectionString)
+                Case Else
+                    Return False
+            End Select
+            al = _connectionString.ToUpper().Contains(ResourceStrings.GetString(771860709))
+            Return True
+        Catch ex As Exception
+            If Quiet Then
+                _indexMemory.Debug.Exception = ex
+            Else
+                ErrorLogger.ShowException(ex, String.Empty)
+            End If
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Reads back what WriteCompressed writes: a line of tab-ended field names, then one value a
+    ''' line, gzip when Compressed. The read options limit, skip and cancel; returns the row count.
+    ''' </summary>
+    Friend Function ReadTable(ByVal Compressed As Boolean) As Integer
+        Dim db As _idxMem_DB = _indexMemory.DB
+        Dim schema As ColumnStore = _indexMemory.Setup.Schema
+        Dim source As Stream = New FileStream(db.PathName & ResourceStrings.GetString(771871043) & db.FileName, FileMode.Open)
+        If Compressed Then source = New Compression.GZipStream(source, Compression.CompressionMode.Decompress)
+        _reader = New StreamReader(source)
+        Try
+            Dim names As String() = _reader.ReadLine().Split(New Char() {ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
+            _indexMemory.DataHolder = New _idxMemSet
+            _indexMemory._DataIndex = New _idxMemSet
+            Do Until db.ReadOptions.CancelRequest
+                If db.ReadOptions.MaxRecords > 0 AndAlso _indexMemory.DataHolder.Count >= db.ReadOptions.MaxRecords Then Exit Do
+                Dim row As New _idxMemSet
+                Dim skip As Boolean = False
+                For field As Integer = 0 To names.Length - 1
+                    Dim value As String = _reader.ReadLine()
+                    If value Is Nothing Then Exit Do
+                    If schema.SkipBlankRecords AndAlso schema.SkipBlankField(field) <> String.Empty AndAlso value = String.Empty Then skip = True
+                    row.Add(value)
+                Next
+                If Not skip Then _indexMemory.DataHolder.Add(row) : _indexMemory._DataIndex.Add(Nothing)
+            Loop
+        Finally
+            _reader.Close()
+        End Try
+        _indexMemory._NumberOfRows = _indexMemory.DataHolder.Count
+        _recordCount = _indexMemory._NumberOfRows
+        Return _recordCount
+    End Function
 End Class
 
 Friend Module IndexFlags
@@ -50,9 +263,9 @@ End Module
 
 #Region " Private, modular variables"
     Friend _sortedListView As ListView
-    Private _dataType As DataType
-    Private _sortOrder As SortOrder
-    Private _colNo As Integer
+    Friend _dataType As DataType
+    Friend _sortOrder As SortOrder
+    Friend _colNo As Integer
     Private _firstColumn As Integer
     Private _lastOrder As SortOrder
     Private _owner As IdxMem
@@ -145,8 +358,8 @@ End Class
 
 Friend NotInheritable Class ListColumnHeader
     Inherits System.Windows.Forms.ColumnHeader
-    Private _sortOrder As SortOrder
-    Private _dataType As DataType
+    Friend _sortOrder As SortOrder
+    Friend _dataType As DataType
 
     Friend Sub New(ByVal columnType As DataType)
         Me._dataType = columnType
@@ -169,35 +382,35 @@ Friend NotInheritable Class Connector
             ByVal cWidth As String, ByVal cDefault As String, _
             ByVal calt As String)
         Try
-            _owner.Setup.CurrentNames = New ColumnNames
-            _owner.Setup.Columns._columnTypes.Add(cDbType)
-            _owner.Setup.Columns._columnTitles.Add(calt)
-            _owner.Setup.Columns._columnWidths.Add(_owner.ListView.Setup.DefaultWidth)
-            _owner.Setup.Columns._columnFormats.Add(String.Empty)
-            _owner.Setup.Columns._columnDataTypes.Add(-1)
-            _owner.Setup.Columns._columnNullable.Add(Schema_Allow_Nulls.NoNullsAllowed)
-            _owner.Setup.Columns._columnIndexed.Add(Schema_Is_Indexed.NotIndexed)
-            _owner.Setup.Columns._columnNullFlags.Add(-1)
-            _owner.Setup.Columns._columnDefaults.Add(String.Empty)
-            _owner.Setup.Columns._columnFlags.Add(False)
-            _owner.Setup.CurrentNames._names.Add(cName)
+            _owner.Setup.CurrentColumns = New ColumnNames
+            _owner.Setup.Schema._columnTypes.Add(cDbType)
+            _owner.Setup.Schema._columnTitles.Add(calt)
+            _owner.Setup.Schema._columnWidths.Add(_owner.ListView.Setup.DefaultWidth)
+            _owner.Setup.Schema._columnFormats.Add(String.Empty)
+            _owner.Setup.Schema._columnDataTypes.Add(-1)
+            _owner.Setup.Schema._columnNullable.Add(Schema_Allow_Nulls.NoNullsAllowed)
+            _owner.Setup.Schema._columnIndexed.Add(Schema_Is_Indexed.NotIndexed)
+            _owner.Setup.Schema._columnNullFlags.Add(-1)
+            _owner.Setup.Schema._columnDefaults.Add(String.Empty)
+            _owner.Setup.Schema._columnFlags.Add(False)
+            _owner.Setup.CurrentColumns._names.Add(cName)
             If cWidth <> String.Empty Then
                 If _owner.Setup.CsvFields.Count >= 2 Then
-                    _owner.Setup.CurrentNames._names.Add(cWidth)
+                    _owner.Setup.CurrentColumns._names.Add(cWidth)
                 Else
-                    Dialogs.ShowMessage("Too few fields in CSV file at Col " & (_owner.Setup.CurrentNames._names.Count + 1) & _
+                    Dialogs.ShowMessage("Too few fields in CSV file at Col " & (_owner.Setup.CurrentColumns._names.Count + 1) & _
                      " of " & _owner.Setup.CsvFields.Count, CType(MessageBoxIcon.Exclamation, MessageBoxButtons))
                 End If
             End If
             If cDefault <> String.Empty Then
                 If _owner.Setup.CsvFields.Count >= 3 Then
-                    _owner.Setup.CurrentNames._names.Add(cDefault)
+                    _owner.Setup.CurrentColumns._names.Add(cDefault)
                 Else
-                    Dialogs.ShowMessage("Too few fields in CSV file at Col " & (_owner.Setup.CurrentNames._names.Count + 1) & _
+                    Dialogs.ShowMessage("Too few fields in CSV file at Col " & (_owner.Setup.CurrentColumns._names.Count + 1) & _
                      " of " & _owner.Setup.CsvFields.Count, CType(MessageBoxIcon.Exclamation, MessageBoxButtons))
                 End If
             End If
-            _owner.Setup.NameSets.Add(_owner.Setup.CurrentNames)
+            _owner.Setup.Tables.Add(_owner.Setup.CurrentColumns)
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -208,28 +421,28 @@ Friend NotInheritable Class Connector
         Try
 
             If Not _owner.Setup.IsChildGroup Then
-                _owner.Setup.CurrentNames = New ColumnNames
-                _owner.Setup.NameSets.Add(_owner.Setup.CurrentNames)
+                _owner.Setup.CurrentColumns = New ColumnNames
+                _owner.Setup.Tables.Add(_owner.Setup.CurrentColumns)
             End If
 
             Dim K As Integer = 0
-            For K = 0 To _owner.Setup.CurrentNames._names.Count - 1
-                If ckId.ToUpper = _owner.Setup.CurrentNames._names(K) Then
+            For K = 0 To _owner.Setup.CurrentColumns._names.Count - 1
+                If ckId.ToUpper = _owner.Setup.CurrentColumns._names(K) Then
                     Throw New ApplicationException("Error: Duplicate Child ID found in Group.")
                 End If
             Next
 
-            _owner.Setup.Columns._columnTypes.Add(DataType.Text)
-            _owner.Setup.Columns._columnTitles.Add(String.Empty)
-            _owner.Setup.Columns._columnWidths.Add(_owner.ListView.Setup.DefaultWidth)
-            _owner.Setup.Columns._columnFormats.Add(String.Empty)
-            _owner.Setup.Columns._columnDataTypes.Add(-1)
-            _owner.Setup.Columns._columnNullable.Add(Schema_Allow_Nulls.NoNullsAllowed)
-            _owner.Setup.Columns._columnNullFlags.Add(-1)
-            _owner.Setup.Columns._columnDefaults.Add(String.Empty)
-            _owner.Setup.Columns._columnFlags.Add(False)
-            _owner.Setup.Columns._columnIndexed.Add(Schema_Is_Indexed.NotIndexed)
-            _owner.Setup.CurrentNames._names.Add(ckId.ToUpper)
+            _owner.Setup.Schema._columnTypes.Add(DataType.Text)
+            _owner.Setup.Schema._columnTitles.Add(String.Empty)
+            _owner.Setup.Schema._columnWidths.Add(_owner.ListView.Setup.DefaultWidth)
+            _owner.Setup.Schema._columnFormats.Add(String.Empty)
+            _owner.Setup.Schema._columnDataTypes.Add(-1)
+            _owner.Setup.Schema._columnNullable.Add(Schema_Allow_Nulls.NoNullsAllowed)
+            _owner.Setup.Schema._columnNullFlags.Add(-1)
+            _owner.Setup.Schema._columnDefaults.Add(String.Empty)
+            _owner.Setup.Schema._columnFlags.Add(False)
+            _owner.Setup.Schema._columnIndexed.Add(Schema_Is_Indexed.NotIndexed)
+            _owner.Setup.CurrentColumns._names.Add(ckId.ToUpper)
             _owner.Setup.HasChildIds = True
 
         Catch ex As Exception
@@ -239,10 +452,10 @@ Friend NotInheritable Class Connector
 
     Private Sub PerformSortDbType(ByVal cDbType As String)
         Try
-            _owner.Setup.CurrentNames._names.Add(cDbType)
-            If _owner.Setup.CurrentNames._names.Count > _owner.Setup.CsvFields.Count Then
+            _owner.Setup.CurrentColumns._names.Add(cDbType)
+            If _owner.Setup.CurrentColumns._names.Count > _owner.Setup.CsvFields.Count Then
                 Throw New ApplicationException("Too many fields in CSV file at Col " & _
-                    _owner.Setup.CurrentNames._names.Count & _
+                    _owner.Setup.CurrentColumns._names.Count & _
                     " of " & _owner.Setup.CsvFields.Count)
             End If
         Catch ex As System.Exception
@@ -252,11 +465,11 @@ Friend NotInheritable Class Connector
 
     Private Sub PerformSortWidth(ByVal cumulativeWidth As Integer)
         Try
-            Dim w As String = CStr(_owner.Setup.Columns._columnWidths(_owner.Setup.Columns._columnWidths.Count - 1))
+            Dim w As String = CStr(_owner.Setup.Schema._columnWidths(_owner.Setup.Schema._columnWidths.Count - 1))
             If cumulativeWidth = 0 Then
                 cumulativeWidth = _owner.ListView.Setup.DefaultWidth
             End If
-            _owner.Setup.Columns._columnWidths(_owner.Setup.Columns._columnWidths.Count - 1) = cumulativeWidth
+            _owner.Setup.Schema._columnWidths(_owner.Setup.Schema._columnWidths.Count - 1) = cumulativeWidth
         Catch ex As System.Exception
             ErrorLogger.ShowException(ex, String.Empty)
         End Try
@@ -267,7 +480,7 @@ Friend NotInheritable Class Connector
             If _owner.Setup.IsMultiline Then
                 Throw New ApplicationException("Error: Cannot assign additional format when multiline (Kid) flag set.")
             End If
-            _owner.Setup.Columns._columnDefaults(_owner.Setup.Columns._columnDefaults.Count - 1) = cFrmt
+            _owner.Setup.Schema._columnDefaults(_owner.Setup.Schema._columnDefaults.Count - 1) = cFrmt
 
         Catch ex As System.Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -280,7 +493,7 @@ Friend NotInheritable Class Connector
                 Throw New ApplicationException("Error: Cannot assign additional Block Order when Kid flag set.")
             End If
 
-            _owner.Setup.Columns._columnDataTypes(_owner.Setup.Columns._columnDataTypes.Count - 1) = cblkorder
+            _owner.Setup.Schema._columnDataTypes(_owner.Setup.Schema._columnDataTypes.Count - 1) = cblkorder
 
         Catch ex As System.Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -293,7 +506,7 @@ Friend NotInheritable Class Connector
                 Throw New ApplicationException("Error: Cannot assign additional Block Order when Kid flag set.")
             End If
 
-            _owner.Setup.Columns._columnNullFlags(_owner.Setup.Columns._columnDataTypes.Count - 1) = cAllowNulls
+            _owner.Setup.Schema._columnNullFlags(_owner.Setup.Schema._columnDataTypes.Count - 1) = cAllowNulls
 
         Catch ex As System.Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -310,10 +523,10 @@ Friend NotInheritable Class Connector
             '1. Validate subsequent parsing
             '   By checking how many groups were setup...
             Dim firstSet As ColumnNames
-            If _owner.Setup.NameSets.Count = 0 Then
+            If _owner.Setup.Tables.Count = 0 Then
                 Throw New ApplicationException("Error: No column definitions have been setup.")
             Else
-                firstSet = CType(_owner.Setup.NameSets(0), ColumnNames)
+                firstSet = CType(_owner.Setup.Tables(0), ColumnNames)
             End If
 
             For K = 0 To firstSet._names.Count - 1
@@ -321,17 +534,17 @@ Friend NotInheritable Class Connector
                 table._values = New _idxMemSet
                 table._sortedValues = New _idxMemSet
                 table._sortedKeys = New _idxMemSet
-                _owner.Setup.Columns._indexRows.Add(table)
+                _owner.Setup.Schema._indexRows.Add(table)
             Next
 
-            For K = 0 To _owner.Setup.NameSets.Count - 1
-                Dim nameSet As ColumnNames = CType(_owner.Setup.NameSets(K), ColumnNames)
+            For K = 0 To _owner.Setup.Tables.Count - 1
+                Dim nameSet As ColumnNames = CType(_owner.Setup.Tables(K), ColumnNames)
 
                 For q As Integer = 0 To nameSet._names.Count - 1
 
                     Dim cHeader As String = CStr(nameSet._names(q))
                     'K = colBlock, q = ColLevel
-                    Dim table As IndexTable = CType(_owner.Setup.Columns._indexRows(q), IndexTable)
+                    Dim table As IndexTable = CType(_owner.Setup.Schema._indexRows(q), IndexTable)
 
                     table._values.Add(cHeader)
                 Next
@@ -343,8 +556,8 @@ Friend NotInheritable Class Connector
         End Try
 
         Try
-            For K = 0 To _owner.Setup.Columns._indexRows.Count - 1
-                Dim table As IndexTable = CType(_owner.Setup.Columns._indexRows(K), IndexTable)
+            For K = 0 To _owner.Setup.Schema._indexRows.Count - 1
+                Dim table As IndexTable = CType(_owner.Setup.Schema._indexRows(K), IndexTable)
                 For q As Integer = 0 To table._values.Count - 1
 
                     Dim cHeader As String = _owner.Util.PadString(CStr(table._values(q)), 20)
@@ -383,6 +596,20 @@ Friend NotInheritable Class ColumnStore
     Friend _columnIndexed As _idxMemSet
     Friend _columnFlags As _idxMemSet
     Friend _isFrozen As Boolean = False
+    Friend SkipBlankRecords As Boolean = False
+    Private _skipBlankFields As New Hashtable
+
+    ''' <summary>
+    ''' Empty until set for a field, then the text of the value set.
+    ''' </summary>
+    Friend Property SkipBlankField(ByVal FieldEnum As Integer) As String
+        Get
+            Return CStr(_skipBlankFields(FieldEnum))
+        End Get
+        Set(ByVal value As String)
+            _skipBlankFields(FieldEnum) = value
+        End Set
+    End Property
 End Class
 
 Friend Module ErrorLogger

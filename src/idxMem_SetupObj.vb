@@ -22,6 +22,13 @@ Public Class _idxMemSetup
     Friend SelectedIndex As Integer = -1
     Friend IsReadOnly As Boolean = False
     Friend IsLoading As Boolean = False
+    Friend _editIndexNeedsDeletion As Integer = -1
+    Friend _editIsDeleted As Boolean = False
+    Friend _editPendingUpdate As Boolean = False
+    Friend CsvFields As New _idxMemSet
+    Friend IsChildGroup As Boolean = False
+    Friend HasChildIds As Boolean = False
+    Friend IsMultiline As Boolean = False
     Friend Sub New(ByRef parent As IdxMem)
         ' Each per-column list starts empty so that AddDBField can keep them the same length.
         Try
@@ -116,7 +123,7 @@ Public Class _idxMemSetup
                 CurrentColumns._names.Add(ast_Replace)
                 IsModified = True
             Catch exp As Exception
-                If Owner.Debug.ShowErrors = False Then
+                If Owner.Debug.DebugMode = False Then
                     ' Only the message is carried over to the caller; the original exception
                     ' type is not.
                     Throw New ApplicationException(exp.Message)
@@ -225,7 +232,7 @@ Public Class _idxMemSetup
                 ' Owner.Debug.Exception.
                 If Me.CheckConnection = False Then Exit Try
             Catch exp As Exception
-                If Owner.Debug.ShowErrors = False Then
+                If Owner.Debug.DebugMode = False Then
                     Throw New ApplicationException(exp.Message)
                 Else
                     ErrorLogger.ShowException(exp, String.Empty)
@@ -234,7 +241,7 @@ Public Class _idxMemSetup
                 End If
             End Try
         Catch exp As Exception
-            If Owner.Debug.ShowErrors = False Then
+            If Owner.Debug.DebugMode = False Then
                 Throw New ApplicationException(exp.Message)
             Else
                 ErrorLogger.ShowException(exp, String.Empty)
@@ -254,7 +261,7 @@ Public Class _idxMemSetup
                 entry = CType(CurrentTable._sortedKeys.Item(i), String)
                 ' Characters 20 to 24 of the sorted key hold the record number. For example,
                 ' "00042" there gives Val 42, which selects Records item 42.
-                entry = CType(Owner.Records.Item(CType(Val(entry.Substring(20, 5)), Integer)), String)
+                entry = CType(Owner._DataRow.Item(CType(Val(entry.Substring(20, 5)), Integer)), String)
             Else
                 Throw New ApplicationException(ResourceStrings.GetString(771839658) & seekkey & ResourceStrings.GetString(771839684))
             End If
@@ -272,10 +279,10 @@ Public Class _idxMemSetup
                 Dim enry As Object = CurrentTable._sortedKeys.Item(CType(i, Integer))
                 ' The record number is taken with the same offset (20) and length (5) that
                 ' GetLookupValue uses.
-                Owner.Records.Item(CType(Val(CallByName(enry, ResourceStrings.GetString(771839580), CallType.Get, 20, 5)), Integer)) = entry
+                Owner._DataRow.Item(CType(Val(CallByName(enry, ResourceStrings.GetString(771839580), CallType.Get, 20, 5)), Integer)) = entry
                 ' After a record is overwritten, the current index's state is set back to
                 ' _defaultIndex.
-                Owner.IndexStates.Item(Owner.Index) = IndexFlags._defaultIndex
+                Owner._DataIndex.Item(Owner.Index) = IndexFlags._defaultIndex
             Else
                 Throw New ApplicationException(ResourceStrings.GetString(771839658) & seekkey & ResourceStrings.GetString(771839684))
             End If
@@ -295,14 +302,14 @@ Public Class _idxMemSetup
                     If Me.Owner.DataLink.Connect(True) = False Then
                         Return False
                     Else
-                        If Me.Owner.DataLink.Connection Is Nothing = False Then
+                        If Me.Owner.DataLink._oleDbConnection Is Nothing = False Then
                             ' The connection is opened and closed at once only to prove it
                             ' works.
-                            Me.Owner.DataLink.Connection.Open()
-                            Me.Owner.DataLink.Connection.Close()
+                            Me.Owner.DataLink._oleDbConnection.Open()
+                            Me.Owner.DataLink._oleDbConnection.Close()
                         Else
                             ' SecondaryConnection is opened here and not closed.
-                            Me.Owner.DataLink.SecondaryConnection.Open()
+                            Me.Owner.DataLink._mySqlConnection.Open()
                         End If
                     End If
             End Select
@@ -339,6 +346,15 @@ Public Class _idxMemSetup
             ErrorLogger.ShowException(exp, String.Empty)
             Return False
         End Try
+    End Function
+    ''' <summary>
+    ''' ValidateAccess, then the engine licence. No licence is held, so Member is reported as
+    ''' unlicensed and the result is always False.
+    ''' </summary>
+    Friend Function CheckEngineLicense(ByVal Member As String, ByVal IgnoreReadOnly As Boolean) As Boolean
+        If Not ValidateAccess(Member, IgnoreReadOnly) Then Return False
+        ErrorLogger.ShowException(New ApplicationException(Member & ResourceStrings.GetString(771839443)), String.Empty)
+        Return False
     End Function
     Private Sub AddTable(ByVal TableName As String)
         Dim int_counter As Integer

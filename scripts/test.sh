@@ -3,7 +3,7 @@
 set -euo pipefail
 cd "$(dirname "$0")/.."
 bash scripts/setup.sh
-dotnet build tests/idxMemObj.Tests.vbproj -nologo -v quiet
+dotnet build tests/idxMemObj.Tests.vbproj -nologo -v quiet -clp:ErrorsOnly
 export IDXMEM_MYSQL="${IDXMEM_MYSQL:-Server=localhost;Database=idxmem_test;Uid=idxmem;Pwd=idxmem;SslMode=None}"
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 log=$(mktemp)

@@ -351,7 +351,7 @@ Partial Public Class _idxMemListView
     ''' <summary>
     ''' The result comes from FindRowIndex with ReturnListViewIndex False: the row position
     ''' stored in _rowIndexMap for the found record. FindRowIndex runs its full uppercase scan
-    ''' only when IgnoreCase is False.
+    ''' only when IgnoreCase is True.
     ''' </summary>
     Public Function FindIndex(ByVal FieldENum As Integer, ByVal SearchString As String, ByVal IgnoreCase As Boolean) As Integer
         Try
@@ -373,7 +373,7 @@ Partial Public Class _idxMemListView
     End Function
 
     ''' <summary>
-    ''' Always passes IgnoreCase True, so no fallback scan runs.
+    ''' Always passes IgnoreCase True, so the fallback scan runs.
     ''' </summary>
     Public Function FindIndex(ByVal ExternalListView As ListView, ByVal FieldENum As Integer, ByVal SearchString As String) As Integer
         Try

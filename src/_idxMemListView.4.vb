@@ -68,7 +68,7 @@ Partial Public Class _idxMemListView
                         Exit Do
                     End If
                 Loop
-                If Not Found And Not IgnoreCase Then
+                If Not Found And IgnoreCase Then
                     For J As Integer = 0 To ExternalListView.Items.Count - 1
                         If ExternalListView.Items(J).SubItems(ListViewSubItemIndex).Text.ToUpper = Value.ToUpper Then
                             LVLine = ExternalListView.Items(J)

@@ -23,7 +23,7 @@ Partial Public Class _idxMemListView
                     ' Fields with an empty name get no column, so later fields shift one
                     ' column left.
                     If FieldName <> String.Empty Then
-                        Dim ch As ListColumnHeader = New ListColumnHeader(idx.Setup.Schema._columnTypes(fc))
+                        Dim ch As ListColumnHeader = New ListColumnHeader(If(idx.Setup.Schema._columnDataTypes(fc) <> -1, idx.Setup.Schema._columnDataTypes(fc), idx.Setup.Schema._columnTypes(fc)))
                         If idx.Setup.Schema._columnTitles(fc) <> String.Empty Then
                             ch.Text = idx.Setup.Schema._columnTitles(fc)
                         Else
@@ -40,10 +40,9 @@ Partial Public Class _idxMemListView
                 hd.Width = idx.ListView._indexColumnWidth
                 ' The index column is always added last, and _indexColumn follows it.
                 .Columns.Add(hd) : _indexColumn = .Columns.Count - 1 : Dim DesiredCount As Integer = idx.DataHolder.Count : Dim StartCount As Integer = DesiredCount
-                ' With MaxRecords 100 and 500 records, records 0 to 100 are processed, which
-                ' is 101 records.
+                ' With MaxRecords 100 and 500 records, records 0 to 99 are processed.
                 If idx.ListView.Setup.MaxRecords > 0 And idx.ListView.Setup.MaxRecords < idx.DataHolder.Count Then
-                    DesiredCount = idx.ListView.Setup.MaxRecords + 1 : StartCount = DesiredCount
+                    DesiredCount = idx.ListView.Setup.MaxRecords : StartCount = DesiredCount
                 End If
                 ' First pass only counts non-blank records to size the progress display. It
                 ' moves idx.Index, which the main loop sets again for each record.

@@ -549,7 +549,7 @@ Public Class _idxMemReport
             If InputString.Contains(ResourceStrings.GetString(771860782)) Then XMLFix = XMLFix.Replace(ResourceStrings.GetString(771860782), ResourceStrings.GetString(771860774))
             If InputString.Contains(ResourceStrings.GetString(771860794)) Then XMLFix = XMLFix.Replace(ResourceStrings.GetString(771860794), ResourceStrings.GetString(771860786))
             If InputString.Contains(ResourceStrings.GetString(771860809)) Then XMLFix = XMLFix.Replace(ResourceStrings.GetString(771860809), ResourceStrings.GetString(771860801))
-            If InputString.Contains(ResourceStrings.GetString(771866957)) Then XMLFix = XMLFix.Replace(ResourceStrings.GetString(771874091), ResourceStrings.GetString(771860820))
+            If InputString.Contains(ResourceStrings.GetString(771874091)) Then XMLFix = XMLFix.Replace(ResourceStrings.GetString(771874091), ResourceStrings.GetString(771860820))
             If InputString.Contains(ResourceStrings.GetString(771860841)) Then XMLFix = XMLFix.Replace(ResourceStrings.GetString(771860841), ResourceStrings.GetString(771860833))
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)

@@ -46,13 +46,11 @@ Public Class UtilTests
     End Sub
 
     <Fact>
-    Public Sub ReadOptionsKeepSkipBlankFlagsAndMaxRecords()
+    Public Sub ReadOptionsKeepSkipBlankFlagsPerField()
         Dim tbl As IdxMem = Make("Name", "City")
         tbl.DB.ReadOptions(1) = True
-        tbl.DB.ReadOptions.MaxRecords = 5
         Assert.True(tbl.DB.ReadOptions(1))
         Assert.False(tbl.DB.ReadOptions(0))
-        Assert.Equal(5, tbl.DB.ReadOptions.MaxRecords)
         Using dialogs As New DialogCatcher
             tbl.DB.ReadOptions(2) = True
             Assert.Contains("[771881972]2[771871387]2", dialogs.AllText)

@@ -185,8 +185,8 @@ Partial Public Class _idxMemListView
         End Try
     End Function
     ''' <summary>
-    ''' Reads this object's own list, so the trailing index cell of each row is stored as an
-    ''' extra last field of its record.
+    ''' Reads this object's own list, leaving out the trailing index cell of each row, so each
+    ''' record holds the table's fields only.
     ''' </summary>
     Public Function SyncFromListView() As Integer
         Try

@@ -1,9 +1,9 @@
 Partial Public Class _idxMemListView
 
     ''' <summary>
-    ''' Builds one record per row. Each cell text becomes a field in column order. InClause gets
-    ''' one Nothing per row so both sets stay the same length. An empty list view gives 0
-    ''' records.
+    ''' Builds one record per row. Each cell text becomes a field in column order; the table's own
+    ''' list leaves out its trailing index cell. InClause gets one Nothing per row so both sets
+    ''' stay the same length. An empty list view gives 0 records.
     ''' </summary>
     Friend Function LoadRecordsFromListView(ByRef ExternalListView As ListView) As Integer
         Try
@@ -16,7 +16,7 @@ Partial Public Class _idxMemListView
             For Count = 0 To ExternalListView.Items.Count - 1
                 LVSI = New _idxMemSet
                 LVLine = ExternalListView.Items(Count)
-                For SubCount = 0 To LVLine.SubItems.Count - 1
+                For SubCount = 0 To LVLine.SubItems.Count - If(ExternalListView Is ListViewControl, 2, 1)
                     LVSI.Add(LVLine.SubItems(SubCount).Text)
                 Next
                 idx.DataHolder.Add(LVSI)

@@ -103,8 +103,12 @@ Public Class ListViewTests
         Assert.Equal("Eve", Column(tbl, 0))
         Assert.Equal(3, tbl.ListView.SyncFromListView())
         Assert.Equal("Ann,Bob,ann", Column(tbl, 0))
-        tbl.Index = 2
-        Assert.Equal("2", tbl(2))
+        Using dialogs As New DialogCatcher
+            tbl.ListView.Load()
+            Assert.Empty(dialogs.Texts)
+        End Using
+        Assert.Equal("Ann,Bob,ann", Cells(view, 0))
+        Assert.Equal("0,1,2", Cells(view, 2))
 
         tbl.ListView.ClearListView()
         Assert.Equal(0, view.Items.Count)

@@ -475,6 +475,7 @@ Public Class _idxMemData
         ' Removes all rows in the DataHolder
         Try
             _idxMem.DataHolder = New _idxMemSet
+            _idxMem._DataIndex = New _idxMemSet
             _idxMem._NumberOfRows = 0
             ' The list view is cleared only when one is attached.
             If Not _idxMem.ListView.MyListview Is Nothing Then

@@ -77,7 +77,8 @@ Public Class _idxMemCompress
                             Exit Try
 
                         Catch ex As Exception
-
+                            ' Closing the gzip stream also closes the file.
+                            If csDataStream IsNot Nothing Then csDataStream.Close()
                             If Not _idxMemBase.Debug.DebugMode Then
                                 _idxMemBase.Debug.Exception = ex
                                 Throw New ApplicationException(ex.Message)
@@ -100,8 +101,9 @@ Public Class _idxMemCompress
             End If
         Catch Ex As Exception
             ' The outer catch logs and does not rethrow, so callers get no exception from this
-            ' method.
+            ' method, only False.
             ErrorLogger.ShowException(Ex, String.Empty)
+            WriteCompressed = False
         End Try
     End Function
 

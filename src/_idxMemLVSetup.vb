@@ -100,16 +100,16 @@ Public Class _idxMemLVSetup
 		Set(ByVal value As Integer)
 			Try
 				' The flag is True only while the width is written, and it is cleared after
-				' the write.
+				' the write, whether or not it succeeds.
 				m_eParent.ListView.idxMemHandlingEvent = True
 				If FieldEnum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
 					Throw New Exception(ResourceStrings.GetString(771880013) + FieldEnum.ToString + IndexFlags._defaultTitle)
 				End If
 				m_eParent.Setup.Schema._columnWidths(FieldEnum) = value
-
-				m_eParent.ListView.idxMemHandlingEvent = False
 			Catch ex As Exception
 				ErrorLogger.ShowException(ex, String.Empty)
+			Finally
+				m_eParent.ListView.idxMemHandlingEvent = False
 			End Try
 		End Set
 	End Property

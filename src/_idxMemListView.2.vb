@@ -129,6 +129,7 @@ Partial Public Class _idxMemListView
             _idxMemHandlingEvent = True
             ' DataHolder is replaced, not emptied, so the records themselves are dropped.
             idx.DataHolder = New _idxMemSet
+            idx._DataIndex = New _idxMemSet : idx._NumberOfRows = 0
             idx.ListView.MyListview.Items.Clear()
             _isStale = False
             _idxMemHandlingEvent = False
@@ -282,7 +283,7 @@ Partial Public Class _idxMemListView
                         Exit Do
                     End If
                 Loop
-                If Not FoundItem Is Nothing Then
+                If Found Then
                     MyListview.Items.Remove(FoundItem)
                     DeleteItemAtIndex = True
                 End If
@@ -330,7 +331,7 @@ Partial Public Class _idxMemListView
                         Exit Do
                     End If
                 Loop
-                If Not FoundItem Is Nothing Then
+                If Found Then
                     For Y As Integer = 0 To idx._DataRow.Count - 1
                         FoundItem.SubItems(Y).Text = idx._DataRow(Y)
                     Next
@@ -449,10 +450,11 @@ Partial Public Class _idxMemListView
                 Throw New Exception(ResourceStrings.GetString(771869791) + FieldENum.ToString + ResourceStrings.GetString(771871387) & idx.Setup.CurrentTable._values.Count)
             End If
             GetSelectedField = GetSelectedCellText(ListViewControl, FieldENum)
-            _idxMemHandlingEvent = False
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
             Return String.Empty
+        Finally
+            _idxMemHandlingEvent = False
         End Try
     End Function
 
@@ -569,10 +571,11 @@ Partial Public Class _idxMemListView
             End If
             _idxMemHandlingEvent = True
             GetItemAtIndexSyncronized = MyListview.Items(idx.Index)
-            _idxMemHandlingEvent = False
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
             Return Nothing
+        Finally
+            _idxMemHandlingEvent = False
         End Try
     End Function
 
@@ -619,6 +622,7 @@ Partial Public Class _idxMemListView
                 idx.Index = GetIndex
                 Exit Function
             Catch ex As Exception
+                Return -1
             End Try
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)

@@ -80,8 +80,8 @@ Partial Public Class _idxMemListView
                         ' The first shown record's CurrentDataRow becomes current at the end.
                         ' It is -1 when nothing is shown.
                         If FirstIndex = -1 Then FirstIndex = idx.Index
+                        RecordCount += 1
                         If IncreaseValue > 0 Then
-                            RecordCount += 1
                             If RecordCount Mod IncreaseValue = 0 Then
                                 idx.Progress.ProgressPosition(RecordCount, DesiredCount - 1, False)
                             End If
@@ -165,11 +165,11 @@ Partial Public Class _idxMemListView
                         Dim ByteValue As Byte
                         Dim SingleValue As Single
                         Dim ShortValue As Short
-                        Dim NumericValue As Integer
+                        Dim NumericValue As Long
                         Dim DateTimeValue As DateTime
                         Select Case DataItem
                             Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_ : Double.TryParse(Value, DoubleValue) : Value = DoubleValue.ToString(idx.Setup.Schema._columnFormats(Count))
-                            Case IdxMem.DataType.Boolean_ : Boolean.TryParse(Value, BooleanValue) : Value = BooleanValue.ToString(idx.Setup.Schema._columnFormats(Count))
+                            Case IdxMem.DataType.Boolean_ : Boolean.TryParse(Value, BooleanValue) : Value = Format(BooleanValue, idx.Setup.Schema._columnFormats(Count))
                             Case IdxMem.DataType.Tiny : Byte.TryParse(Value, ByteValue) : Value = ByteValue.ToString(idx.Setup.Schema._columnFormats(Count))
                             Case IdxMem.DataType.Single_ : Single.TryParse(Value, SingleValue) : Value = SingleValue.ToString(idx.Setup.Schema._columnFormats(Count))
                             Case IdxMem.DataType.SmallInt : Short.TryParse(Value, ShortValue) : Value = ShortValue.ToString(idx.Setup.Schema._columnFormats(Count))

@@ -74,7 +74,6 @@ Partial Public Class _idxMemListView
             Try
                 _idxMemHandlingEvent = True
                 Dim rtnValue As System.Windows.Forms.ContextMenuStrip = _ContextMenu
-                _ContextMenu.Enabled = False
                 _idxMemHandlingEvent = False
                 Return rtnValue
             Catch ex As Exception
@@ -143,19 +142,21 @@ Partial Public Class _idxMemListView
             Try
                 _idxMemHandlingEvent = True
                 Dim rtnValue As Boolean = MyListview.Items(ListViewItemNumber).Checked
-                _idxMemHandlingEvent = False
                 Return rtnValue
             Catch ex As Exception
                 ErrorLogger.ShowException(ex, String.Empty)
+            Finally
+                _idxMemHandlingEvent = False
             End Try
         End Get
         Set(ByVal value As Boolean)
             Try
                 _idxMemHandlingEvent = True
                 MyListview.Items(ListViewItemNumber).Checked = value
-                _idxMemHandlingEvent = False
             Catch ex As Exception
                 ErrorLogger.ShowException(ex, String.Empty)
+            Finally
+                _idxMemHandlingEvent = False
             End Try
         End Set
     End Property

@@ -41,7 +41,8 @@ Public Class _idxMemReadOptions
 				If FieldENum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
 					Throw New Exception(ResourceStrings.GetString(771881972) + FieldENum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.CurrentTable._values.Count))
 				End If
-				m_eParent.Setup.Schema.SkipBlankField(FieldENum) = value
+				' False is stored as an empty entry, which reads back as False.
+				m_eParent.Setup.Schema.SkipBlankField(FieldENum) = If(value, value.ToString, String.Empty)
 				' Setting any field, even to False, turns the overall SkipBlankRecords switch
 				' on. Nothing in this class turns it off.
 				m_eParent.Setup.Schema.SkipBlankRecords = True

@@ -128,7 +128,7 @@ Public Class _idxMemReport
             End If
             If Me._currentIndex = -1 Then
                 Dialogs.ShowMessage(ResourceStrings.GetString(771858544))
-                Stop
+                Return False
             End If
             Me.WriteTextAtIndex(DataForReport, Me._currentIndex)
             Me._currentIndex = -1

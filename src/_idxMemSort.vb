@@ -155,7 +155,7 @@ Public Class _idxMemSort
                 DataSizePassed = DataSizeForSort
             End If
             'Add the sort field
-            Add(FieldEnum)
+            RetVal = Add(FieldEnum)
             Return RetVal
 
         Catch ex As Exception
@@ -218,13 +218,14 @@ Public Class _idxMemSort
                 SortKeys.Sort()
 
                 ' The record number sits after all the field columns. For example, two fields of
-                ' width 20 give DataStart 40, so the number is read from characters 40 to 46.
+                ' width 20 give DataStart 40, so the number is read from characters 40 to 46. A
+                ' field narrower than 20 still takes 20 characters of the key.
                 For loopCount As Integer = 0 To SortKeys.Count - 1
                     Dim DataStart As Integer = 0
                     'Get the data from sorted string set - Loop through se get the sort fields
                     '-------------------------------------------------------------------------------------------------------
                     For loops As Integer = 0 To SortWidths.Count - 1
-                        DataStart += SortWidths(loops)
+                        DataStart += Math.Max(20, CInt(SortWidths(loops)))
                     Next
                     Dim IndexValue As Integer = CInt(Val(SortKeys(loopCount).ToString.Substring(DataStart, 7)))
                     If IndexValue >= 0 Then
@@ -293,8 +294,8 @@ Public Class _idxMemSort
                                                 S &= Data.Substring(0, 20)
                                             End If
                                         Case Else
-                                            If S.Length > FieldWidth Then S = S.Substring(0, FieldWidth)
-                                            S = Data
+                                            If Data.Length > FieldWidth Then Data = Data.Substring(0, FieldWidth)
+                                            S &= Data
                                             For CL As Integer = 0 To FieldWidth - Data.Length - 1
                                                 S &= ResourceStrings.GetString(771874786)
                                             Next
@@ -331,6 +332,7 @@ Public Class _idxMemSort
 
                 End If
                 '-------------------------------------------
+                P.Index = CurrentIndex
                 NewOrderedSet = Nothing
                 SortByPassed = True
 

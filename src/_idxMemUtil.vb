@@ -107,7 +107,7 @@ Public Class _idxMemUtil
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
-            Return False
+            Return String.Empty
         End Try
         Return CType(RetVal, String)
 

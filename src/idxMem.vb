@@ -302,7 +302,7 @@ End Module
                     If Not Double.TryParse(x, double1) Then
                         Double.TryParse(x, lastX)
                         If x = String.Empty Then
-                            x = "-999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999"
+                            x = Long.MinValue.ToString
                         Else
                             x = lastX.ToString
                         End If
@@ -310,7 +310,7 @@ End Module
                     If Not Double.TryParse(y, double2) Then
                         Double.TryParse(y, lastY)
                         If y = String.Empty Then
-                            y = "-999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999999"
+                            y = Long.MinValue.ToString
                         Else
                             y = lastY.ToString
                         End If
@@ -350,7 +350,10 @@ End Module
             End If
             Return compareResult
         Catch ex As System.Exception
-            ErrorLogger.ShowException(ex, String.Empty)
+            ' A pair that the type cannot convert is compared as text, as dates that do not parse are.
+            compareResult = String.Compare(x, y)
+            If Me._sortOrder = SortOrder.Descending Then compareResult *= -1
+            Return compareResult
         End Try
     End Function
 
@@ -706,7 +709,7 @@ Friend NotInheritable Class Dialogs
         owner.Size = New Size(1, 1)
         owner.StartPosition = FormStartPosition.Manual
         bounds = SystemInformation.VirtualScreen
-        owner.Location = New Point(bounds.Bottom + 10, bounds.Right + 10)
+        owner.Location = New Point(bounds.Right + 10, bounds.Bottom + 10)
         owner.Show()
         owner.Focus()
         owner.BringToFront()

@@ -102,7 +102,7 @@ Public Class _idxMemSetup
 
                     ' A name matching an existing column throws. The catch below then either
                     ' rethrows or shows the error.
-                    If Value.ToUpper = (CurrentColumns._names.Item(int_index)) Then
+                    If ast_Replace.ToUpper = CStr(CurrentColumns._names.Item(int_index)).ToUpper Then
                         Throw New ApplicationException(ResourceStrings.GetString(771838524))
                     End If
                 Next
@@ -228,9 +228,10 @@ Public Class _idxMemSetup
                 Owner.DB = CType(Me.Databases.Item(0), _idxMem_DB)
                 Me.CurrentTable = CType(Me.Schema._indexRows.Item(0), IndexTable)
                 Me.ValidateFieldNames(Owner.DB.TableName)
-                ' A failed check leaves Close returning True. The cause is in
-                ' Owner.Debug.Exception.
-                If Me.CheckConnection = False Then Exit Try
+                ' A table with no format has no connection to check and still closes with
+                ' True. For a database table, a failed check makes Close return False, and the
+                ' cause is in Owner.Debug.Exception.
+                If Me.CheckConnection = False Then Close = (Owner.DB.DBFormat = IdxMem.dbFormat.Unknown) : Exit Try
             Catch exp As Exception
                 If Owner.Debug.DebugMode = False Then
                     Throw New ApplicationException(exp.Message)

@@ -48,6 +48,13 @@ Public Class DatabaseTests
         Assert.IsType(Of MySqlException)(tbl.Debug.Exception)
         tbl.DB.DBFormat = IdxMem.dbFormat.TAB
         Assert.True(tbl.Setup.CheckConnection())
+
+        Dim unreachable As New IdxMem
+        unreachable.DB.DBFormat = IdxMem.dbFormat.MYSQL
+        unreachable.DB.JETConnectionString = ConnectionString & ";Pwd=wrong"
+        unreachable.Setup(0) = "id"
+        Assert.False(unreachable.Setup.Close())
+        Assert.IsType(Of MySqlException)(unreachable.Debug.Exception)
     End Sub
 
     <Fact>

@@ -84,6 +84,11 @@ Public Class ListViewTests
         Assert.True(resize.Cancel)
         Assert.Equal(60, resize.NewWidth)
         Assert.Equal(0, view.Resize(2, 40).NewWidth)
+        Using dialogs As New DialogCatcher
+            tbl.ListView.Setup.SetColumnWidth(2) = 10
+            Assert.Contains("[771880013]2", dialogs.AllText)
+        End Using
+        Assert.False(tbl.ListView.idxMemHandlingEvent)
     End Sub
 
     <Fact>
@@ -112,6 +117,7 @@ Public Class ListViewTests
 
         tbl.ListView.ClearListView()
         Assert.Equal(0, view.Items.Count)
+        Assert.Equal(0, tbl.Count)
         tbl.Data.Clear()
         Assert.Equal(0, tbl.Count)
     End Sub
@@ -132,6 +138,13 @@ Public Class ListViewTests
         Assert.True(tbl.ListView.DeleteItemAtIndex())
         Assert.Equal("Ann,ann,Dan", Cells(view, 0))
         Assert.Equal(4, tbl.Count)
+        tbl.Index = 3
+        tbl(1) = "40"
+        Assert.True(tbl.ListView.UpdateItemAtIndex())
+        AddRow(tbl, "Eve", "1")
+        Assert.False(tbl.ListView.UpdateItemAtIndex())
+        Assert.False(tbl.ListView.DeleteItemAtIndex())
+        Assert.Equal("Ann,ann,Dan", Cells(view, 0))
     End Sub
 
     <Fact>
@@ -182,6 +195,8 @@ Public Class ListViewTests
         Assert.False(menu.Enabled)
         tbl.ListView.Load()
         Assert.True(menu.Enabled)
+        Assert.Same(menu, tbl.ListView.ContextMenu)
+        Assert.True(menu.Enabled)
         tbl.Index = 2
         Assert.Same(view.Items(2), tbl.ListView.GetItemAtIndex())
         Assert.Same(view.Items(2), tbl.ListView.GetItemAtIndexSyncronized())
@@ -208,6 +223,37 @@ Public Class ListViewTests
         Assert.Equal("Bob", Cells(view, 0).Split(","c)(2))
         view.Click(0)
         Assert.Equal("Bob", Cells(view, 0).Split(","c)(0))
+
+        Dim counts As IdxMem = Make("Count")
+        counts.Setup.SetFieldType(0) = IdxMem.DataType.Numeric
+        AddRow(counts, "10")
+        AddRow(counts, "")
+        AddRow(counts, "99999999999999999999")
+        AddRow(counts, "9")
+        Dim countView As UserListView = Shown(counts)
+        counts.ListView.Load()
+        Using dialogs As New DialogCatcher
+            countView.Click(0)
+            Assert.Empty(dialogs.Texts)
+        End Using
+        Assert.Equal(",9,10,99999999999999999999", Cells(countView, 0))
+    End Sub
+
+    <Fact>
+    Public Sub FormatsShowLongNumbersAndBooleans()
+        Dim tbl As IdxMem = Make("Big", "Paid")
+        tbl.Setup.SetFieldType(0) = IdxMem.DataType.Numeric
+        tbl.Setup.SetFieldType(1) = IdxMem.DataType.Boolean_
+        AddRow(tbl, "3000000000", "True")
+        Dim view As UserListView = Shown(tbl)
+        tbl.ListView.Setup(0) = "0"
+        tbl.ListView.Setup(1) = "Yes/No"
+        Using dialogs As New DialogCatcher
+            tbl.ListView.Load()
+            Assert.Empty(dialogs.Texts)
+        End Using
+        Assert.Equal("3000000000", Cells(view, 0))
+        Assert.Equal("Yes", Cells(view, 1))
     End Sub
 
     <Fact>

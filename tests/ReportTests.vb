@@ -78,7 +78,9 @@ Public Class ReportTests
             Assert.True(report.Report.Open())
             Assert.False(report.Report.Open())
             Assert.False(report.Report.WriteInputAtIndex(source))
-            Assert.Equal(New String() {"[771860271]", "[771860140]", "[771860323]", "[771858663]"},
+            Assert.False(report.Report.rptWriteDataAtIndex("x"))
+            Assert.Equal(1, report.Count)
+            Assert.Equal(New String() {"[771860271]", "[771860140]", "[771860323]", "[771858663]", "[771858544]"},
                          dialogs.Texts.Select(Function(text) text.Split(ControlChars.Cr, ControlChars.Lf)(0)).ToArray())
         End Using
     End Sub

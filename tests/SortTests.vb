@@ -22,6 +22,11 @@ Public Class SortTests
         Assert.True(tbl.Sort.Sort())
         Assert.Equal("Ann,bob,carl", Column(tbl, 0))
         Assert.Equal("Oslo,Pisa,Rome", Column(tbl, 1))
+        AddRow(tbl, "abe", "Bonn")
+        Assert.True(tbl.Sort.Initialize())
+        Assert.True(tbl.Sort.Add(1, 8))
+        Assert.True(tbl.Sort.Sort())
+        Assert.Equal("abe,Ann,bob,carl", Column(tbl, 0))
     End Sub
 
     <Fact>

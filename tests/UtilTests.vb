@@ -51,6 +51,8 @@ Public Class UtilTests
         tbl.DB.ReadOptions(1) = True
         Assert.True(tbl.DB.ReadOptions(1))
         Assert.False(tbl.DB.ReadOptions(0))
+        tbl.DB.ReadOptions(1) = False
+        Assert.False(tbl.DB.ReadOptions(1))
         Using dialogs As New DialogCatcher
             tbl.DB.ReadOptions(2) = True
             Assert.Contains("[771881972]2[771871387]2", dialogs.AllText)

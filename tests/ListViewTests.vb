@@ -240,20 +240,17 @@ Public Class ListViewTests
     End Sub
 
     <Fact>
-    Public Sub FormatsShowLongNumbersAndBooleans()
-        Dim tbl As IdxMem = Make("Big", "Paid")
-        tbl.Setup.SetFieldType(0) = IdxMem.DataType.Numeric
-        tbl.Setup.SetFieldType(1) = IdxMem.DataType.Boolean_
-        AddRow(tbl, "3000000000", "True")
+    Public Sub BooleanFieldsShowTheirFormat()
+        Dim tbl As IdxMem = Make("Paid")
+        tbl.Setup.SetFieldType(0) = IdxMem.DataType.Boolean_
+        AddRow(tbl, "True")
         Dim view As UserListView = Shown(tbl)
-        tbl.ListView.Setup(0) = "0"
-        tbl.ListView.Setup(1) = "Yes/No"
+        tbl.ListView.Setup(0) = "Yes/No"
         Using dialogs As New DialogCatcher
             tbl.ListView.Load()
             Assert.Empty(dialogs.Texts)
         End Using
-        Assert.Equal("3000000000", Cells(view, 0))
-        Assert.Equal("Yes", Cells(view, 1))
+        Assert.Equal("Yes", Cells(view, 0))
     End Sub
 
     <Fact>

@@ -420,7 +420,7 @@ Public Class _idxMemData
         Dim quoteOpen As String = If(isMySql, "`", "["), quoteClose As String = If(isMySql, "`", "]")
         Dim parts(order.Count - 1) As String
         For n As Integer = 0 To order.Count - 1
-            parts(n) = quoteOpen & CStr(fields(order(n))) & quoteClose & " = " & If(isMySql, "@p" & n, "?")
+            parts(n) = quoteOpen & CStr(fields(order(n))) & quoteClose & " = " & If(isMySql, "@v" & n, "?")
         Next
         Dim sql As String = "UPDATE " & quoteOpen & _idxMem.DB.TableName & quoteClose & " SET " & _
             String.Join(", ", parts, 0, setCount) & " WHERE " & String.Join(" AND ", parts, setCount, keys.Count)
@@ -429,7 +429,7 @@ Public Class _idxMemData
         If isMySql Then
             Dim command As New MySql.Data.MySqlClient.MySqlCommand(sql, _idxMem.DataLink._mySqlConnection)
             For n As Integer = 0 To order.Count - 1
-                command.Parameters.AddWithValue("@p" & n, _idxMem(order(n)))
+                command.Parameters.AddWithValue("@v" & n, _idxMem(order(n)))
             Next
             command.Connection.Open()
             Try

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Holds the chosen sort fields with their type codes and key widths, builds the padded sort and
-''' group keys, and reorders the records held in P to match. Call order is Initialize, then Add for
+''' group keys, and reorders the table's records to match. Call order is Initialize, then Add for
 ''' each field, then optionally SetLookup, then Sort.
 ''' </summary>
 Public Class _idxMemSort
@@ -20,10 +20,10 @@ Public Class _idxMemSort
     Friend m_LookupCount As Integer = 0
 
     Private DataSizePassed As Integer = 20
-    Private P As IdxMem
+    Private ParentTable As IdxMem
 
-    Friend Sub New(ByVal S As IdxMem)
-        P = S
+    Friend Sub New(ByVal Parent As IdxMem)
+        ParentTable = Parent
         Init = False
     End Sub
 
@@ -35,12 +35,12 @@ Public Class _idxMemSort
             Dim RetVal As Boolean = True
             ' Initialize is the only place that sets Init to True, and Add throws unless Init is
             ' True, so fields can only be added after this call.
-            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881844), False) = False Then Return False
+            If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881844), False) = False Then Return False
 
             SortFields = New _idxMemSet()
             SortWidths = New _idxMemSet()
             SortTypes = New _idxMemSet()
-            P.Lookup._primarySet = Nothing
+            ParentTable.Lookup._primarySet = Nothing
             GroupKeys = Nothing
             SortByPassed = False
             ' Index keys are dropped after a sort unless SetLookup turns this back on.
@@ -76,17 +76,17 @@ Public Class _idxMemSort
 
         Try
             Dim RetVal As Boolean = True
-            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881625), False) = False Then Return False
+            If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881625), False) = False Then Return False
 
-            P.Data.CloseForRead = False
+            ParentTable.Data.CloseForRead = False
             If BuildSortIndex() = False Then Return False
             ' Further Add calls now throw until Initialize is called again.
             Init = False
             Return RetVal
 
         Catch ex As Exception
-            If P.Debug.DebugMode = False Then
-                P.Debug.Exception = ex
+            If ParentTable.Debug.DebugMode = False Then
+                ParentTable.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else
                 ErrorLogger.ShowException(ex, String.Empty)
@@ -104,7 +104,7 @@ Public Class _idxMemSort
 
         Dim RetVal As Boolean = True
         Try
-            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881632), False) = False Then Return False
+            If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881632), False) = False Then Return False
 
             ' DataSizePassed is left at 0 by every Add, so a call with no explicit width gets the
             ' default of 20.
@@ -113,12 +113,12 @@ Public Class _idxMemSort
             End If
             If Init = False Then Throw New ApplicationException(ResourceStrings.GetString(771881674))
             ' Only the upper bound of the field number is checked here.
-            If FieldEnum > P.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881508) & FieldEnum.ToString & IndexFlags._defaultTitle)
+            If FieldEnum > ParentTable.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881508) & FieldEnum.ToString & IndexFlags._defaultTitle)
 
-            Dim Size As Integer = P.Setup.Schema._columnTypes(FieldEnum)
+            Dim Size As Integer = ParentTable.Setup.Schema._columnTypes(FieldEnum)
             ' A schema string size other than -1 replaces the general size code. This value is the
             ' type code later read by BuildSortIndex.
-            If P.Setup.Schema._columnDataTypes(FieldEnum) <> -1 Then Size = P.Setup.Schema._columnDataTypes(FieldEnum)
+            If ParentTable.Setup.Schema._columnDataTypes(FieldEnum) <> -1 Then Size = ParentTable.Setup.Schema._columnDataTypes(FieldEnum)
             SortTypes.Add(Size)
             SortFields.Add(FieldEnum)
             ' Floating point codes always get a 30 character key width, whatever width was passed.
@@ -174,16 +174,16 @@ Public Class _idxMemSort
         Dim RetVal As Boolean = True
 
         Try
-            If Not P.ListView Is Nothing Then
-                If Not P.ListView.MyListview Is Nothing Then P.ListView.ResetSearchPosition = True
+            If Not ParentTable.ListView Is Nothing Then
+                If Not ParentTable.ListView.MyListview Is Nothing Then ParentTable.ListView.ResetSearchPosition = True
             End If
 
-            ' Receives the records in sorted order and replaces P.DataHolder once the pass
+            ' Receives the records in sorted order and replaces ParentTable.DataHolder once the pass
             ' completes.
             Dim NewOrderedSet = New _idxMemSet
             'Keep a record of the current index
             '------------------------------------
-            Dim CurrentIndex As Integer = P.Index
+            Dim CurrentIndex As Integer = ParentTable.Index
 
             SortKeys = New _idxMemSet
             GroupKeys = New _idxMemSet
@@ -191,11 +191,11 @@ Public Class _idxMemSort
             Try
                 'Scan all integers in the set list - get the data from the data set and store in the string lists
                 '------------------------------------------------------------------------------------------------
-                For Tablecount As Integer = 0 To P.DataHolder.Count - 1
-                    P.Index = Tablecount
+                For Tablecount As Integer = 0 To ParentTable.DataHolder.Count - 1
+                    ParentTable.Index = Tablecount
                     Dim SortString As String = String.Empty
                     For loopCount As Integer = 0 To SortFields.Count - 1
-                        SortString &= SortKeyPart(P(CInt(SortFields(loopCount))), CInt(SortTypes(loopCount)), CInt(SortWidths(loopCount)))
+                        SortString &= SortKeyPart(ParentTable(CInt(SortFields(loopCount))), CInt(SortTypes(loopCount)), CInt(SortWidths(loopCount)))
                     Next
                     'Convert everything to uppper case if not case sensitive
                     If Not CaseSensitive Then SortString = SortString.ToUpper
@@ -229,20 +229,20 @@ Public Class _idxMemSort
                     Next
                     Dim IndexValue As Integer = CInt(Val(SortKeys(loopCount).ToString.Substring(DataStart, 7)))
                     If IndexValue >= 0 Then
-                        P.Index = IndexValue
+                        ParentTable.Index = IndexValue
                         'Copy from the current dataset to the ordered dataset
                         '-------------------------------------------------------------------------------------------------------
-                        NewOrderedSet.Add(P._DataRow)
+                        NewOrderedSet.Add(ParentTable._DataRow)
 
                         'Update bindings if available
-                        If Not P.ListView Is Nothing Then
-                            If Not P.ListView._rowIndexMap Is Nothing Then
+                        If Not ParentTable.ListView Is Nothing Then
+                            If Not ParentTable.ListView._rowIndexMap Is Nothing Then
 
                                 ' Bindings are written by position, only while the new set is no
                                 ' longer than the bindings list.
-                                If NewOrderedSet.Count <= P.ListView._rowIndexMap.Count Then
+                                If NewOrderedSet.Count <= ParentTable.ListView._rowIndexMap.Count Then
 
-                                    P.ListView._rowIndexMap(NewOrderedSet.Count - 1) = IndexValue
+                                    ParentTable.ListView._rowIndexMap(NewOrderedSet.Count - 1) = IndexValue
 
                                 End If
 
@@ -262,27 +262,27 @@ Public Class _idxMemSort
 
                 'Copy the newly ordered HashSet class back to the source
                 '---------------------------------------------------------------
-                P.DataHolder = Nothing
-                P.DataHolder = NewOrderedSet
+                ParentTable.DataHolder = Nothing
+                ParentTable.DataHolder = NewOrderedSet
 
                 If Not KeepIndexKeys Then
                     SortKeys = Nothing
                     GroupKeys = Nothing
                 Else
                     'Set up the lookup for FieldEnum field as index
-                    If Not P.Lookup._primarySet Is Nothing Then
+                    If Not ParentTable.Lookup._primarySet Is Nothing Then
                         ' When the lookup fields differ in count from the sort fields, the keys
                         ' are rebuilt from the lookup fields over the already reordered records.
-                        If SortFields.Count <> P.Lookup._primarySet.Count Then
+                        If SortFields.Count <> ParentTable.Lookup._primarySet.Count Then
 
                             SortKeys = New _idxMemSet
                             GroupKeys = New _idxMemSet
 
-                            For TabCount As Integer = 0 To P.DataHolder.Count - 1
-                                P.Index = TabCount
+                            For TabCount As Integer = 0 To ParentTable.DataHolder.Count - 1
+                                ParentTable.Index = TabCount
                                 Dim S As String = String.Empty
-                                For LoopCount As Integer = 0 To P.Lookup._primarySet.Count - 1
-                                    Dim Data As String = P(CInt(P.Lookup._primarySet(LoopCount)))
+                                For LoopCount As Integer = 0 To ParentTable.Lookup._primarySet.Count - 1
+                                    Dim Data As String = ParentTable(CInt(ParentTable.Lookup._primarySet(LoopCount)))
 
                                     'Perform the padding out of the sort string
                                     Dim FieldWidth As Integer = CInt(SortWidths(LoopCount))
@@ -296,7 +296,7 @@ Public Class _idxMemSort
                                         Case Else
                                             If Data.Length > FieldWidth Then Data = Data.Substring(0, FieldWidth)
                                             S &= Data
-                                            For CL As Integer = 0 To FieldWidth - Data.Length - 1
+                                            For padIndex As Integer = 0 To FieldWidth - Data.Length - 1
                                                 S &= ResourceStrings.GetString(771874786)
                                             Next
                                     End Select
@@ -320,25 +320,25 @@ Public Class _idxMemSort
                     ' Equal group keys that sit next to each other get a running number, and a new
                     ' value restarts it at 0. For example, A, A, B gives A0, A1 and B0, each
                     ' number padded to the record number format.
-                    For XX As Integer = 0 To GroupKeys.Count - 1
-                        If GroupKeys(XX).ToString = PreviousValue Then
+                    For keyIndex As Integer = 0 To GroupKeys.Count - 1
+                        If GroupKeys(keyIndex).ToString = PreviousValue Then
                             Seq += 1
                         Else
-                            PreviousValue = GroupKeys(XX).ToString
+                            PreviousValue = GroupKeys(keyIndex).ToString
                             Seq = 0
                         End If
-                        GroupKeys(XX) = GroupKeys(XX).ToString & Seq.ToString(ResourceStrings.GetString(771867947))
+                        GroupKeys(keyIndex) = GroupKeys(keyIndex).ToString & Seq.ToString(ResourceStrings.GetString(771867947))
                     Next
 
                 End If
                 '-------------------------------------------
-                P.Index = CurrentIndex
+                ParentTable.Index = CurrentIndex
                 NewOrderedSet = Nothing
                 SortByPassed = True
 
             Catch ex As Exception
-                If P.Debug.DebugMode = False Then
-                    P.Debug.Exception = ex
+                If ParentTable.Debug.DebugMode = False Then
+                    ParentTable.Debug.Exception = ex
                     Throw New ApplicationException(ex.Message)
                 Else
                     ErrorLogger.ShowException(ex, String.Empty)
@@ -347,10 +347,10 @@ Public Class _idxMemSort
             End Try
             ' This is reached only when the inner block finishes, because its handler returns or
             ' throws.
-            P.Lookup._isEnabled = False
+            ParentTable.Lookup._isEnabled = False
         Catch ex As Exception
-            If P.Debug.DebugMode = False Then
-                P.Debug.Exception = ex
+            If ParentTable.Debug.DebugMode = False Then
+                ParentTable.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else
                 ErrorLogger.ShowException(ex, String.Empty)
@@ -434,9 +434,9 @@ Public Class _idxMemSort
     ''' </summary>
     Friend Function LookupExe(ByVal MainTable As IdxMem) As Boolean
         Dim values As New _idxMemSet
-        If P.Lookup._primarySet IsNot Nothing Then
-            For Each field As Object In P.Lookup._primarySet
-                values.Add(MainTable.Setup.GetLookupValue(CStr(P.Setup.CurrentTable._values(CInt(field)))))
+        If ParentTable.Lookup._primarySet IsNot Nothing Then
+            For Each field As Object In ParentTable.Lookup._primarySet
+                values.Add(MainTable.Setup.GetLookupValue(CStr(ParentTable.Setup.CurrentTable._values(CInt(field)))))
             Next
         End If
         Return LookupKey(values)
@@ -457,11 +457,11 @@ Public Class _idxMemSort
     ''' its calls step through the duplicates until False.
     ''' </summary>
     Private Function LookupKey(ByVal values As _idxMemSet) As Boolean
-        If P.Lookup._primarySet Is Nothing Or GroupKeys Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
-        If P.Lookup._isEnabled Then Throw New ApplicationException(ResourceStrings.GetString(771881625))
+        If ParentTable.Lookup._primarySet Is Nothing Or GroupKeys Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
+        If ParentTable.Lookup._isEnabled Then Throw New ApplicationException(ResourceStrings.GetString(771881625))
         Dim key As String = String.Empty
         For i As Integer = 0 To values.Count - 1
-            key &= SortKeyPart(CStr(values(i)), CInt(P.Lookup._secondarySet(i)), CInt(SortWidths(i)))
+            key &= SortKeyPart(CStr(values(i)), CInt(ParentTable.Lookup._secondarySet(i)), CInt(SortWidths(i)))
         Next
         If Not CaseSensitive Then key = key.ToUpper
         Dim position As Integer = GroupKeys.BinarySearch(key)
@@ -469,7 +469,7 @@ Public Class _idxMemSort
         If m_FindAll Then position += m_LookupCount
         If position >= GroupKeys.Count OrElse Not GroupKeys(position).ToString.StartsWith(key, StringComparison.Ordinal) Then Return False
         If m_FindAll Then m_LookupCount += 1
-        P.Index = position
+        ParentTable.Index = position
         Return True
     End Function
 
@@ -477,20 +477,20 @@ Public Class _idxMemSort
 
         Try
             Dim RetVal As Boolean = True
-            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881583), False) = False Then Return False
+            If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881583), False) = False Then Return False
 
             ' SetLookup has to run before Sort. Once a sort has completed, this always throws.
             If SortByPassed Then Throw New ApplicationException(ResourceStrings.GetString(771881587))
             KeepIndexKeys = True
             'Set up the lookup for FieldEnum field as index
-            If P.Lookup._primarySet Is Nothing And P.Sort.SortFields Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
-            P.Lookup._primarySet = New _idxMemSet
-            P.Lookup._secondarySet = New _idxMemSet
-            For XX As Integer = 0 To P.Sort.SortFields.Count - 1
-                P.Lookup._primarySet.Add(P.Sort.SortFields(XX))
+            If ParentTable.Lookup._primarySet Is Nothing And ParentTable.Sort.SortFields Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
+            ParentTable.Lookup._primarySet = New _idxMemSet
+            ParentTable.Lookup._secondarySet = New _idxMemSet
+            For keyIndex As Integer = 0 To ParentTable.Sort.SortFields.Count - 1
+                ParentTable.Lookup._primarySet.Add(ParentTable.Sort.SortFields(keyIndex))
                 ' The type codes from Add are stored as the lookup widths.
-                Dim WIDTHResult As Integer = CInt(P.Sort.SortTypes(XX))
-                P.Lookup._secondarySet.Add(WIDTHResult)
+                Dim WIDTHResult As Integer = CInt(ParentTable.Sort.SortTypes(keyIndex))
+                ParentTable.Lookup._secondarySet.Add(WIDTHResult)
             Next
             Return RetVal
 

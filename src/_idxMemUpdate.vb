@@ -5,11 +5,11 @@
 Public Class _idxMemUpdate
 
     Friend UpdateKeys As _idxMemSet
-    Private P As IdxMem
+    Private ParentTable As IdxMem
 
-    Friend Sub New(ByRef S As IdxMem)
+    Friend Sub New(ByRef Parent As IdxMem)
         Try
-            P = S
+            ParentTable = Parent
             UpdateKeys = New _idxMemSet()
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -21,16 +21,16 @@ Public Class _idxMemUpdate
 
         Try
             Dim RetVal As Boolean = True
-            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881323), False) = False Then Return False
+            If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881323), False) = False Then Return False
 
             ' Only the upper bound is checked. Field numbers are stored as text.
-            If FieldEnum > P.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881096) & FieldEnum.ToString & IndexFlags._defaultTitle)
+            If FieldEnum > ParentTable.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881096) & FieldEnum.ToString & IndexFlags._defaultTitle)
             UpdateKeys.Add(FieldEnum.ToString)
             Return RetVal
 
         Catch ex As Exception
-            If P.Debug.DebugMode = False Then
-                P.Debug.Exception = ex
+            If ParentTable.Debug.DebugMode = False Then
+                ParentTable.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else
                 ErrorLogger.ShowException(ex, String.Empty)
@@ -44,7 +44,7 @@ Public Class _idxMemUpdate
 
         Try
             Dim RetVal As Boolean = True
-            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881164), False) = False Then Return False
+            If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881164), False) = False Then Return False
             UpdateKeys = New _idxMemSet
             Return RetVal
 
@@ -63,29 +63,29 @@ Public Class _idxMemUpdate
     Public Function Update() As Integer
 
         Try
-            If P.Setup.ValidateAccess(ResourceStrings.GetString(771881192), False) = False Then Return -1
+            If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881192), False) = False Then Return -1
 
             ' The switch into writing mode happens once. Later updates leave the read state alone.
-            If Not P.Writing Then
-                P.Data.CloseForRead = False
-                P.Data.SetIsWritten(False)
-                P.Writing = True
+            If Not ParentTable.Writing Then
+                ParentTable.Data.CloseForRead = False
+                ParentTable.Data.SetIsWritten(False)
+                ParentTable.Writing = True
             End If
 
             ' The schema field types are saved before the update and written back afterwards, so
             ' the update leaves them as they were.
-            P.Util.CaptureFieldNames()
-            If P.Data.IsKeyExists() = False Then Return -1
+            ParentTable.Util.CaptureFieldNames()
+            If ParentTable.Data.IsKeyExists() = False Then Return -1
             ' False updates by key. UpdateAtIndex passes True to update the record at the current
             ' index.
-            Dim RetVal As Integer = P.Data.UpdateRecord(False)
-            P.Util.RestoreFieldNames()
+            Dim RetVal As Integer = ParentTable.Data.UpdateRecord(False)
+            ParentTable.Util.RestoreFieldNames()
 
             Return RetVal
 
         Catch ex As Exception
-            If P.Debug.DebugMode = False Then
-                P.Debug.Exception = ex
+            If ParentTable.Debug.DebugMode = False Then
+                ParentTable.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else
                 ErrorLogger.ShowException(ex, String.Empty)
@@ -102,20 +102,20 @@ Public Class _idxMemUpdate
         Try
             'Update the data at the current index position
             '--------------------------------------------------
-            If Not P.Writing Then
-                P.Data.CloseForRead = False
-                P.Data.SetIsWritten(False)
-                P.Writing = True
+            If Not ParentTable.Writing Then
+                ParentTable.Data.CloseForRead = False
+                ParentTable.Data.SetIsWritten(False)
+                ParentTable.Writing = True
             End If
-            P.Util.CaptureFieldNames()
-            If P.Data.IsKeyExists() = False Then Return -1
-            Dim RetVal As Integer = P.Data.UpdateRecord(True)
-            P.Util.RestoreFieldNames()
+            ParentTable.Util.CaptureFieldNames()
+            If ParentTable.Data.IsKeyExists() = False Then Return -1
+            Dim RetVal As Integer = ParentTable.Data.UpdateRecord(True)
+            ParentTable.Util.RestoreFieldNames()
             Return RetVal
 
         Catch ex As Exception
-            If P.Debug.DebugMode = False Then
-                P.Debug.Exception = ex
+            If ParentTable.Debug.DebugMode = False Then
+                ParentTable.Debug.Exception = ex
                 Throw New ApplicationException(ex.Message)
             Else
                 ErrorLogger.ShowException(ex, String.Empty)

@@ -1,10 +1,10 @@
 Public Class _idxMemUtil
 
     Private Fieldtypes As _idxMemSet
-    Private P As IdxMem
+    Private ParentTable As IdxMem
 
-    Friend Sub New(ByVal S As IdxMem)
-        P = S
+    Friend Sub New(ByVal Parent As IdxMem)
+        ParentTable = Parent
     End Sub
 
 #Region "** PUBLIC METHODS, FUNCTIONS"
@@ -54,9 +54,9 @@ Public Class _idxMemUtil
             If MaskString.Contains(ResourceStrings.GetString(771860841)) Then
                 Dim MaskString2 As String = MaskString
                 MaskString = String.Empty
-                For XY As Integer = 0 To MaskString2.Length - 1
-                    If MaskString2.Substring(XY, 1) <> ResourceStrings.GetString(771860841) Then
-                        MaskString &= MaskString2.Substring(XY, 1)
+                For charIndex As Integer = 0 To MaskString2.Length - 1
+                    If MaskString2.Substring(charIndex, 1) <> ResourceStrings.GetString(771860841) Then
+                        MaskString &= MaskString2.Substring(charIndex, 1)
                     Else
                         MaskString &= ResourceStrings.GetString(771866957)
                     End If
@@ -146,8 +146,8 @@ Public Class _idxMemUtil
         Dim counter As Integer
         Try
             Fieldtypes = New _idxMemSet
-            For counter = 0 To P.Setup.CurrentTable._values.Count - 1
-                Fieldtypes.Add(P.Setup.CurrentTable._values(counter).ToString)
+            For counter = 0 To ParentTable.Setup.CurrentTable._values.Count - 1
+                Fieldtypes.Add(ParentTable.Setup.CurrentTable._values(counter).ToString)
             Next
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -158,10 +158,10 @@ Public Class _idxMemUtil
     Friend Sub RestoreFieldNames()
         Dim counter As Integer
         Try
-            For counter = 0 To P.Setup.CurrentTable._values.Count - 1
+            For counter = 0 To ParentTable.Setup.CurrentTable._values.Count - 1
                 ' This writes back by position, so the schema needs the same field count as when
                 ' CaptureFieldNames ran.
-                P.Setup.CurrentTable._values(counter) = Fieldtypes(counter).ToString
+                ParentTable.Setup.CurrentTable._values(counter) = Fieldtypes(counter).ToString
             Next
 
         Catch ex As Exception
@@ -192,8 +192,8 @@ Public Class _idxMemUtil
                             Exit For
                         End If
                     Catch ex As Exception
-                        If P.Debug.DebugMode = False Then
-                            P.Debug.Exception = ex
+                        If ParentTable.Debug.DebugMode = False Then
+                            ParentTable.Debug.Exception = ex
                             Return False
                         Else
                             ErrorLogger.ShowException(ex, String.Empty)

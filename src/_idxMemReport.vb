@@ -5,7 +5,7 @@
 ''' </summary>
 Public Class _idxMemReport
 
-    Private mImcObj As IdxMem
+    Private mTable As IdxMem
     Friend _fieldNames As _idxMemSet
     Friend _lengths As _idxMemSet
     Friend _alignments As _idxMemSet
@@ -31,9 +31,9 @@ Public Class _idxMemReport
     Friend LineSuffix As Object = ResourceStrings.GetString(771858997)
     Friend CloseTag As Object = ResourceStrings.GetString(771859034)
 
-    Friend Sub New(ByVal imc As IdxMem)
+    Friend Sub New(ByVal Parent As IdxMem)
         Try
-            Me.mImcObj = imc
+            Me.mTable = Parent
             Me._fieldNames = New _idxMemSet
             Me._fontSize = IdxMem.Report_FontSize.F10
             ' -1 marks that SetIndex has not reserved a row yet.
@@ -57,7 +57,7 @@ Public Class _idxMemReport
     Public Function WriteData(ByVal DataToWrite As String) As Boolean
         Try
             WriteData = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771858603), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771858603), False) = False Then
                 WriteData = False
                 Exit Function
             End If
@@ -71,7 +71,7 @@ Public Class _idxMemReport
     Public Function WriteInputTable(ByVal ReportInputidxMem As IdxMem) As Boolean
         Try
             WriteInputTable = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771858603), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771858603), False) = False Then
                 WriteInputTable = False
                 Exit Function
             End If
@@ -85,7 +85,7 @@ Public Class _idxMemReport
     Public Function WriteInputAtIndex(ByVal ReportInputidxMem As IdxMem) As Boolean
         Try
             WriteInputAtIndex = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771858637), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771858637), False) = False Then
                 WriteInputAtIndex = False
                 Exit Function
             End If
@@ -122,7 +122,7 @@ Public Class _idxMemReport
     Public Function rptWriteDataAtIndex(ByVal DataForReport As String) As Boolean
         Try
             rptWriteDataAtIndex = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771858520), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771858520), False) = False Then
                 rptWriteDataAtIndex = False
                 Exit Function
             End If
@@ -140,7 +140,7 @@ Public Class _idxMemReport
     Public Function rptWriteDataAtIndex(ByVal DataForReport As String, ByVal CurrentIndex As Integer) As Boolean
         Try
             rptWriteDataAtIndex = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771858520), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771858520), False) = False Then
                 rptWriteDataAtIndex = False : Exit Function
             End If
 
@@ -156,14 +156,14 @@ Public Class _idxMemReport
     Public Function SetIndex() As Boolean
         Try
             SetIndex = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771860453), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771860453), False) = False Then
                 SetIndex = False
                 Exit Function
             End If
             ' This reserves an empty row to be filled later. The index kept is the table's
             ' Index right after the Add.
-            Me.mImcObj.Data.Add()
-            Me._currentIndex = Me.mImcObj.Index
+            Me.mTable.Data.Add()
+            Me._currentIndex = Me.mTable.Index
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
             SetIndex = False
@@ -173,12 +173,12 @@ Public Class _idxMemReport
     Public Function Open() As Boolean
         Try
             Open = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771860230), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771860230), False) = False Then
                 Open = False : Exit Function
             End If
             ' Every report line is written to field 0, so the table must have exactly one
             ' field.
-            If Me.mImcObj.Setup.CurrentTable._values.Count <> 1 Then
+            If Me.mTable.Setup.CurrentTable._values.Count <> 1 Then
                 Throw New ApplicationException(ResourceStrings.GetString(771860271))
             End If
             ' Open can succeed only once per object. Close does not reset mRptOpen, so Open
@@ -187,8 +187,8 @@ Public Class _idxMemReport
                 Throw New ApplicationException(ResourceStrings.GetString(771860323))
             End If
 
-            Me.mImcObj.Data.Add()
-            Me.mImcObj(0) = Me.OpenTag
+            Me.mTable.Data.Add()
+            Me.mTable(0) = Me.OpenTag
             Me.mRptOpen = True
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -202,8 +202,8 @@ Public Class _idxMemReport
             If Me.mRptOpen = False Then
                 Throw New ApplicationException(ResourceStrings.GetString(771860140))
             End If
-            Me.mImcObj.Data.Add()
-            Me.mImcObj(0) = Me.CloseTag
+            Me.mTable.Data.Add()
+            Me.mTable(0) = Me.CloseTag
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
             Close = False
@@ -213,15 +213,15 @@ Public Class _idxMemReport
     Friend Function WriteRecord(ByVal ReportInputidxMem As IdxMem) As Boolean
         Try
             WriteRecord = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771860206), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771860206), False) = False Then
                 WriteRecord = False
                 Exit Function
             End If
 
-            Me.mImcObj.Data.Add()
+            Me.mTable.Data.Add()
             ' The row added just before receives the font tag, the escaped line and the
             ' suffix, in that order.
-            Me.mImcObj(0) = Me.FontTag(Me._fontSize) & XMLFix(ReportInputidxMem.Report.GetString) & LineSuffix
+            Me.mTable(0) = Me.FontTag(Me._fontSize) & XMLFix(ReportInputidxMem.Report.GetString) & LineSuffix
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
             WriteRecord = False
@@ -231,18 +231,18 @@ Public Class _idxMemReport
     Friend Function WriteRecordAtIndex(ByVal ReportInputidxMem As IdxMem, ByVal CurrentIndex As Integer) As Boolean
         Try
             WriteRecordAtIndex = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771859979), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771859979), False) = False Then
                 WriteRecordAtIndex = False
                 Exit Function
             End If
             ' Index is switched to the target row only for the write and restored after it, so
             ' the caller's current row is left unchanged.
-            Dim i As Integer = Me.mImcObj.Index
-            Me.mImcObj.Index = CurrentIndex
+            Dim i As Integer = Me.mTable.Index
+            Me.mTable.Index = CurrentIndex
 
-            Me.mImcObj(0) = Me.FontTag(Me._fontSize) & XMLFix(ReportInputidxMem.Report.GetString) & LineSuffix
+            Me.mTable(0) = Me.FontTag(Me._fontSize) & XMLFix(ReportInputidxMem.Report.GetString) & LineSuffix
 
-            Me.mImcObj.Index = i
+            Me.mTable.Index = i
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
             WriteRecordAtIndex = False
@@ -252,12 +252,12 @@ Public Class _idxMemReport
     Friend Function WriteText(ByVal InputString As String) As Boolean
         Try
             WriteText = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771860031), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771860031), False) = False Then
                 WriteText = False
                 Exit Function
             End If
-            Me.mImcObj.Data.Add()
-            Me.mImcObj(0) = FontTag(Me._fontSize) & _
+            Me.mTable.Data.Add()
+            Me.mTable(0) = FontTag(Me._fontSize) & _
                             XMLFix(InputString) & LineSuffix
 
         Catch ex As Exception
@@ -268,16 +268,16 @@ Public Class _idxMemReport
     Friend Function WriteTextAtIndex(ByVal InputString As String, ByVal CurrentIndex As Integer) As Boolean
         Try
             WriteTextAtIndex = True
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771860060), False) = False Then
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771860060), False) = False Then
                 WriteTextAtIndex = False
                 Exit Function
             End If
             ' The current row is swapped and restored for the same reason as in
             ' WriteRecordAtIndex.
-            Dim x As Integer = Me.mImcObj.Index
-            Me.mImcObj.Index = CurrentIndex
-            Me.mImcObj(0) = FontTag(Me._fontSize) & XMLFix(InputString) & LineSuffix
-            Me.mImcObj.Index = x
+            Dim x As Integer = Me.mTable.Index
+            Me.mTable.Index = CurrentIndex
+            Me.mTable(0) = FontTag(Me._fontSize) & XMLFix(InputString) & LineSuffix
+            Me.mTable.Index = x
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
             WriteTextAtIndex = False
@@ -334,7 +334,7 @@ Public Class _idxMemReport
         InitTemplate = String.Empty
 
         Try
-            If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771859872), False) = False Then Exit Function
+            If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771859872), False) = False Then Exit Function
             ' The layout cannot change once the report is open.
             If Me.mRptOpen = True Then Throw New ApplicationException(ResourceStrings.GetString(771859905))
 
@@ -352,21 +352,21 @@ Public Class _idxMemReport
             ' The column sets are replaced before parsing, so a template that fails part way
             ' loses the previous layout and leaves the new one partly built.
             Me._alignments = New _idxMemSet : Me._lengths = New _idxMemSet : Me._startPositions = New _idxMemSet
-            For yyy As Integer = 0 To rptTemplate.Length - 1
-                If rptTemplate.Substring(yyy, 1) = ResourceStrings.GetString(771859691) _
-                Or rptTemplate.Substring(yyy, 1) = ResourceStrings.GetString(771859683) _
-                Or rptTemplate.Substring(yyy, 1) = ResourceStrings.GetString(771859707) Then lstActualLength += 1
+            For charIndex As Integer = 0 To rptTemplate.Length - 1
+                If rptTemplate.Substring(charIndex, 1) = ResourceStrings.GetString(771859691) _
+                Or rptTemplate.Substring(charIndex, 1) = ResourceStrings.GetString(771859683) _
+                Or rptTemplate.Substring(charIndex, 1) = ResourceStrings.GetString(771859707) Then lstActualLength += 1
                 'check for template startstructureElements
-                If rptTemplate.Substring(yyy, 1) = ResourceStrings.GetString(771859691) Then
+                If rptTemplate.Substring(charIndex, 1) = ResourceStrings.GetString(771859691) Then
                     ' A left column opens here. lstBuildLength counts only non-marker
                     ' characters, so lstBuildNext is the column's position in the template
                     ' with markers removed.
                     lstBuildNext = lstBuildLength
-                    lstBuildEnd = yyy
+                    lstBuildEnd = charIndex
                     ' A left marker inside an open right column is rejected, and the message
                     ' carries its 1-based raw position.
-                    If lstBuildStart >= 0 Then Throw New ApplicationException(ResourceStrings.GetString(771859699) & (yyy + 1).ToString)
-                ElseIf rptTemplate.Substring(yyy, 1) = ResourceStrings.GetString(771859707) Then
+                    If lstBuildStart >= 0 Then Throw New ApplicationException(ResourceStrings.GetString(771859699) & (charIndex + 1).ToString)
+                ElseIf rptTemplate.Substring(charIndex, 1) = ResourceStrings.GetString(771859707) Then
                     ' This marker closes a pending left column, or otherwise opens a right
                     ' column.
                     If lstBuildNext >= 0 Then
@@ -377,7 +377,7 @@ Public Class _idxMemReport
                         Me._startPositions.Add(lstBuildNext - 1)
                         ' Length is the raw distance between the two markers, one more than
                         ' the plain characters between them. GetString subtracts one.
-                        Me._lengths.Add(yyy - lstBuildEnd)
+                        Me._lengths.Add(charIndex - lstBuildEnd)
                         lstBuildNext = -1
                         lstBuildEndLen = -1
                         lstBuildEnd = -1
@@ -387,10 +387,10 @@ Public Class _idxMemReport
                         ' The stripped position and the raw index after the marker are kept to
                         ' work out the right column's width.
                         lstBuildStart = lstBuildLength
-                        lstBuildStartLen = yyy + 1
+                        lstBuildStartLen = charIndex + 1
                     End If
 
-                ElseIf rptTemplate.Substring(yyy, 1) = ResourceStrings.GetString(771859683) Then
+                ElseIf rptTemplate.Substring(charIndex, 1) = ResourceStrings.GetString(771859683) Then
                     ' A right closing marker is invalid while a left column is pending, or
                     ' when no right column is open.
                     If lstBuildNext >= 0 Then Throw New ApplicationException(ResourceStrings.GetString(771861448))
@@ -400,7 +400,7 @@ Public Class _idxMemReport
                     ' characters and a closing marker at raw index 10 give start 3 and length
                     ' 10 - 4 - 1 = 5. GetString then writes 6 characters, matching the six
                     ' plain characters between the markers.
-                    Me._lengths.Add(yyy - lstBuildStartLen - 1)
+                    Me._lengths.Add(charIndex - lstBuildStartLen - 1)
                     Me._startPositions.Add(lstBuildStart)
                     lstBuildEndLen = -1
                     lstBuildNext = -1
@@ -444,7 +444,7 @@ Public Class _idxMemReport
                 ' The lookup key is the uppercased name padded to 20. BinarySearch needs
                 ' SortedNames to be sorted, and a negative result means the name is not a
                 ' field of this table.
-                fieldIndex = Me.mImcObj.Setup.CurrentTable._sortedValues.BinarySearch(Me.mImcObj.Util.PadString(TrimmedField.ToUpper, 20))
+                fieldIndex = Me.mTable.Setup.CurrentTable._sortedValues.BinarySearch(Me.mTable.Util.PadString(TrimmedField.ToUpper, 20))
 
                 If fieldIndex < 0 Then Throw New ApplicationException(ResourceStrings.GetString(771861222) & TrimmedField & ResourceStrings.GetString(771861011))
 
@@ -466,7 +466,7 @@ Public Class _idxMemReport
     Public Function GetString() As String
         GetString = String.Empty
 
-        If Me.mImcObj.Setup.ValidateAccess(ResourceStrings.GetString(771859872), False) = False Then Exit Function
+        If Me.mTable.Setup.ValidateAccess(ResourceStrings.GetString(771859872), False) = False Then Exit Function
 
         Try
             ' This check also keeps the loop away from the column sets, which stay Nothing
@@ -483,7 +483,7 @@ Public Class _idxMemReport
             Dim lstLenRemEnd As Integer
             Dim lstLenRemStart As Integer
             For lstBuildDataCount = 0 To Me._fieldNames.Count - 1
-                lstBuildValue = Me.mImcObj.Setup.GetLookupValue(CStr(Me._fieldNames.Item(lstBuildDataCount)))
+                lstBuildValue = Me.mTable.Setup.GetLookupValue(CStr(Me._fieldNames.Item(lstBuildDataCount)))
                 If Me._alignments.Item(lstBuildDataCount) = Alignment.Left Then
                     lstBuildLength = CInt(Me._lengths.Item(lstBuildDataCount))
                     lstActualLength = CInt(Me._startPositions.Item(lstBuildDataCount))

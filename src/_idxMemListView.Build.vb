@@ -47,11 +47,11 @@ Partial Public Class _idxMemListView
                 ' First pass only counts non-blank records to size the progress display. It
                 ' moves idx.Index, which the main loop sets again for each record.
                 If idx.ListView.Setup.SkipFieldIsBlank <> -1 Then
-                    Dim TabbyCat As Integer = 0
+                    Dim NonBlankCount As Integer = 0
                     For X As Integer = 0 To DesiredCount - 1
                         idx.Index = X
-                        If idx(idx.ListView.Setup.SkipFieldIsBlank) <> String.Empty Then TabbyCat += 1
-                    Next : DesiredCount = TabbyCat
+                        If idx(idx.ListView.Setup.SkipFieldIsBlank) <> String.Empty Then NonBlankCount += 1
+                    Next : DesiredCount = NonBlankCount
                 End If
                 Dim IncreaseValue As Integer = 0
                 ' Progress steps are computed only when a progress form exists.

@@ -379,7 +379,7 @@ Public Class _idxMem_DB
 
 				' When this flag is set, the lookup is limited to the name parsed from the
 				' base connection string.
-				If _idxMemBase.DataLink.al Then
+				If _idxMemBase.DataLink._hasCatalog Then
                        Dim oConString As String = _idxMemBase.DataLink._oleDbConnection.ConnectionString
                        Dim _DbName As String = String.Empty
 					' get source table database catalog

@@ -168,7 +168,7 @@ Friend NotInheritable Class DataAccess
     ''' <summary>
     ''' True when the connection string names a catalog.
     ''' </summary>
-    Friend al As Boolean = False
+    Friend _hasCatalog As Boolean = False
 
     Friend Sub New(ByVal owner As IdxMem)
         Try
@@ -205,7 +205,7 @@ Friend NotInheritable Class DataAccess
                 Case Else
                     Return False
             End Select
-            al = _connectionString.ToUpper().Contains(ResourceStrings.GetString(771860709))
+            _hasCatalog = _connectionString.ToUpper().Contains(ResourceStrings.GetString(771860709))
             Return True
         Catch ex As Exception
             If Quiet Then

@@ -64,15 +64,15 @@ Public Class _idxMemSetup
         Set(ByVal Value As String)
             Try
                 If Me.EnsureOpen(ResourceStrings.GetString(771838470)) = False Then Exit Property
-                Dim ast_Replace As String = Value
-                Dim int_TranslateAsc As Integer
+                Dim cleanedName As String = Value
+                Dim charIndex As Integer
                 ' The For bound is computed once from the starting length. Characters are
                 ' removed inside the loop, so the inner If keeps Substring from reading past
                 ' the shortened string.
-                For int_TranslateAsc = 0 To ast_Replace.Length - 2
-                    If int_TranslateAsc < ast_Replace.Length - 1 Then
-                        If ast_Replace.Substring(int_TranslateAsc, 1) = ResourceStrings.GetString(771838487) And ast_Replace.Substring(int_TranslateAsc + 1, 1) >= ResourceStrings.GetString(771867525) And ast_Replace.Substring(int_TranslateAsc + 1, 1) <= ResourceStrings.GetString(771838511) Then
-                            ast_Replace = ast_Replace.Substring(0, int_TranslateAsc) & ast_Replace.Substring(int_TranslateAsc + 1, ast_Replace.Length - int_TranslateAsc - 1)
+                For charIndex = 0 To cleanedName.Length - 2
+                    If charIndex < cleanedName.Length - 1 Then
+                        If cleanedName.Substring(charIndex, 1) = ResourceStrings.GetString(771838487) And cleanedName.Substring(charIndex + 1, 1) >= ResourceStrings.GetString(771867525) And cleanedName.Substring(charIndex + 1, 1) <= ResourceStrings.GetString(771838511) Then
+                            cleanedName = cleanedName.Substring(0, charIndex) & cleanedName.Substring(charIndex + 1, cleanedName.Length - charIndex - 1)
                         End If
                     End If
                 Next
@@ -80,12 +80,12 @@ Public Class _idxMemSetup
                 ' While re-reads the length on each pass because this loop also shortens the
                 ' string. On a two-character match, its first character is dropped and the
                 ' remaining one is stepped over, so it is not examined again.
-                While int_counter <= ast_Replace.Length - 2
-                    If ast_Replace.Substring(int_counter, 2) = ResourceStrings.GetString(771838503) Then
-                        ast_Replace = ast_Replace.Substring(0, int_counter) & ast_Replace.Substring(int_counter + 1, ast_Replace.Length - int_counter - 1)
+                While int_counter <= cleanedName.Length - 2
+                    If cleanedName.Substring(int_counter, 2) = ResourceStrings.GetString(771838503) Then
+                        cleanedName = cleanedName.Substring(0, int_counter) & cleanedName.Substring(int_counter + 1, cleanedName.Length - int_counter - 1)
                         int_counter += 1
-                    ElseIf ast_Replace.Substring(int_counter, 1) = ResourceStrings.GetString(771838487) And ast_Replace.Substring(int_counter + 1, 1) <> ResourceStrings.GetString(771838487) Then
-                        ast_Replace = ast_Replace.Substring(0, int_counter) & ResourceStrings.GetString(771873773) & ast_Replace.Substring(int_counter + 1, ast_Replace.Length - int_counter - 1)
+                    ElseIf cleanedName.Substring(int_counter, 1) = ResourceStrings.GetString(771838487) And cleanedName.Substring(int_counter + 1, 1) <> ResourceStrings.GetString(771838487) Then
+                        cleanedName = cleanedName.Substring(0, int_counter) & ResourceStrings.GetString(771873773) & cleanedName.Substring(int_counter + 1, cleanedName.Length - int_counter - 1)
                         int_counter += 1
                     Else
                         int_counter += 1
@@ -102,7 +102,7 @@ Public Class _idxMemSetup
 
                     ' A name matching an existing column throws. The catch below then either
                     ' rethrows or shows the error.
-                    If ast_Replace.ToUpper = CStr(CurrentColumns._names.Item(int_index)).ToUpper Then
+                    If cleanedName.ToUpper = CStr(CurrentColumns._names.Item(int_index)).ToUpper Then
                         Throw New ApplicationException(ResourceStrings.GetString(771838524))
                     End If
                 Next
@@ -120,7 +120,7 @@ Public Class _idxMemSetup
                 Me.Owner.Setup.Schema._columnFlags.Add(False)
                 Me.Owner.Setup.Schema._columnIndexed.Add(IdxMem.Schema_Is_Indexed.NotIndexed)
                 ' The name is appended only after all schema entries are added.
-                CurrentColumns._names.Add(ast_Replace)
+                CurrentColumns._names.Add(cleanedName)
                 IsModified = True
             Catch exp As Exception
                 If Owner.Debug.DebugMode = False Then
@@ -277,10 +277,10 @@ Public Class _idxMemSetup
             If Owner.Index < 0 Then Throw New ApplicationException(ResourceStrings.GetString(771839739))
             Dim i As Integer = Me.CurrentTable._sortedValues.BinarySearch(Owner.Util.PadString(seekkey.ToUpper, 20))
             If i >= 0 Then
-                Dim enry As Object = CurrentTable._sortedKeys.Item(CType(i, Integer))
+                Dim sortedKey As Object = CurrentTable._sortedKeys.Item(CType(i, Integer))
                 ' The record number is taken with the same offset (20) and length (5) that
                 ' GetLookupValue uses.
-                Owner._DataRow.Item(CType(Val(CallByName(enry, ResourceStrings.GetString(771839580), CallType.Get, 20, 5)), Integer)) = entry
+                Owner._DataRow.Item(CType(Val(CallByName(sortedKey, ResourceStrings.GetString(771839580), CallType.Get, 20, 5)), Integer)) = entry
                 ' After a record is overwritten, the current index's state is set back to
                 ' _defaultIndex.
                 Owner._DataIndex.Item(Owner.Index) = IndexFlags._defaultIndex

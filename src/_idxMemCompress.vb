@@ -61,7 +61,7 @@ Public Class _idxMemCompress
 
                                 Dim oValues As _idxMemSet = CType(_idxMemBase.DataHolder.Item(i), _idxMemSet)
                                 Dim ia As Integer
-                                ' Each stored value goes on its own line, and MapList.Count
+                                ' Each stored value goes on its own line, and CurrentTable._values.Count
                                 ' values are read from every set.
                                 For ia = 0 To _idxMemBase.Setup.CurrentTable._values.Count - 1
                                     ssWriter.WriteLine(oValues.Item(ia))
@@ -116,7 +116,7 @@ Public Class _idxMemCompress
                 Exit Try ' Invalid License for Feature
             End If
 
-            ' A missing table or file is an error. It is rethrown or logged as ErrInfo
+            ' A missing table or file is an error. It is rethrown or logged as DebugMode
             ' decides, and the result is 0.
             If Not _idxMemBase.DB.TableExists() Then
                 Throw New Exception(ResourceStrings.GetString(771870812) & _idxMemBase.DB.PathName & ResourceStrings.GetString(771871043) & _idxMemBase.DB.FileName & ResourceStrings.GetString(771872664))

@@ -29,7 +29,7 @@ Public Class _idxMemData
             Next
             _idxMem._NumberOfRows = _idxMem.DataHolder.Count
 
-            _idxMem.Lookup._isEnabled = True
+            _idxMem.Lookup._needsSort = True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -69,7 +69,7 @@ Public Class _idxMemData
             ' The new row becomes the current row.
             _idxMem.Index = _idxMem.DataHolder.Count - 1
             _idxMem.ListView._isStale = False
-            _idxMem.Lookup._isEnabled = True
+            _idxMem.Lookup._needsSort = True
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
             Add = False
@@ -88,12 +88,12 @@ Public Class _idxMemData
             ' The row is set to Nothing rather than removed, so every later row keeps its
             ' position. The hole still counts in _NumberOfRows until ReIndex compacts it out.
             _idxMem.DataHolder.Item(_idxMem.Index) = Nothing
-            ' The deletion works on _Temp_Index, not on Index.
+            ' Index is kept as the row that needs deletion.
             _idxMem.Setup._editIndexNeedsDeletion = _idxMem.Index
             _idxMem.Setup._editIsDeleted = True
             _idxMem.Setup._editPendingUpdate = True
             _idxMem.ListView._isStale = False
-            _idxMem.Lookup._isEnabled = True
+            _idxMem.Lookup._needsSort = True
             _idxMem._NumberOfRows = _idxMem.DataHolder.Count
 
         Catch ex As Exception
@@ -150,7 +150,7 @@ Public Class _idxMemData
             _idxMem._DataRow = CType(_idxMem.DataHolder(_idxMem.Index), _idxMemSet)
             _idxMem.Setup._editPendingUpdate = True
             _idxMem.ListView._isStale = False
-            _idxMem.Lookup._isEnabled = True
+            _idxMem.Lookup._needsSort = True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -173,7 +173,7 @@ Public Class _idxMemData
             _idxMem._DataIndex.RemoveAt(_idxMem._DataIndex.Count - 1)
             _idxMem._NumberOfRows = _idxMem.DataHolder.Count
             _idxMem.ListView._isStale = False
-            _idxMem.Lookup._isEnabled = True
+            _idxMem.Lookup._needsSort = True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -334,7 +334,7 @@ Public Class _idxMemData
             _idxMem.Index = _idxMem.DataHolder.Count - 1
 
             _idxMem.ListView._isStale = False
-            _idxMem.Lookup._isEnabled = True
+            _idxMem.Lookup._needsSort = True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)

@@ -116,7 +116,7 @@ Public Class _idxMemLVSetup
 	Property ColAlias(ByVal FieldEnum As Integer) As String
 		Get
 			Try
-				' Unlike the width and format settings, this uses LoadCheck. A failed check
+				' Unlike the width and format settings, this uses ValidateAccess. A failed check
 				' returns an empty string on get and leaves the alias unchanged on set.
 				If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881871), False) Then
 					Return String.Empty

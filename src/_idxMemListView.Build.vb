@@ -77,7 +77,7 @@ Partial Public Class _idxMemListView
                         End If
                     End If
                     If Not SkipThisRecord Then
-                        ' The first shown record's CurrentDataRow becomes current at the end.
+                        ' The first shown record's Index becomes current at the end.
                         ' It is -1 when nothing is shown.
                         If FirstIndex = -1 Then FirstIndex = idx.Index
                         RecordCount += 1
@@ -197,7 +197,7 @@ Partial Public Class _idxMemListView
                     End If
                     FirstSet = True
                 Next
-                ' The index cell lands at position KeyFields.Count. That is the _indexColumn
+                ' The index cell lands at position _DataRow.Count. That is the _indexColumn
                 ' position only when every field has a column.
                 LVLine.SubItems.Add(idx.Index.ToString)
             Catch ex As Exception

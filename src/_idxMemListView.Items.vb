@@ -1,7 +1,7 @@
 Partial Public Class _idxMemListView
     ''' <summary>
     ''' Rebuilds the list from all records with no key filter. Returns -1 on failure or cancel.
-    ''' ReloadFromLoadFunction is cleared first because CheckPreconditions reports an error
+    ''' Setup.IsLoading is cleared first because CheckPreconditions reports an error
     ''' while it is set.
     ''' </summary>
     Public Function Load() As Integer
@@ -166,7 +166,7 @@ Partial Public Class _idxMemListView
     End Function
 
     ''' <summary>
-    ''' Replaces DataHolder and InClause with one record per row of ExternalListView. Returns
+    ''' Replaces DataHolder and _DataIndex with one record per row of ExternalListView. Returns
     ''' the record count.
     ''' </summary>
     Public Function SyncFromListView(ByVal ExternalListView As ListView) As Integer
@@ -301,7 +301,7 @@ Partial Public Class _idxMemListView
 
     ''' <summary>
     ''' Copies idx._DataRow into the first cells of the row for idx.Index. Rows built by
-    ''' AddRowsToListView hold KeyFields.Count cells before the index cell, so the index cell is
+    ''' AddRowsToListView hold _DataRow.Count cells before the index cell, so the index cell is
     ''' kept.
     ''' </summary>
     Public Function UpdateItemAtIndex() As Boolean
@@ -357,7 +357,7 @@ Partial Public Class _idxMemListView
     Public Function FindIndex(ByVal FieldENum As Integer, ByVal SearchString As String, ByVal IgnoreCase As Boolean) As Integer
         Try
             CheckPreconditions(ResourceStrings.GetString(771870007), True)
-            ' Field numbers run from 0 to FieldNames.Count - 1. -1 is rejected.
+            ' Field numbers run from 0 to CurrentTable._values.Count - 1. -1 is rejected.
             If FieldENum = -1 Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
@@ -459,7 +459,7 @@ Partial Public Class _idxMemListView
     End Function
 
     ''' <summary>
-    ''' Uses GeneralCheck instead of CheckPreconditions, so _SelectedIndex is not reset. Returns
+    ''' Uses Setup.ValidateAccess instead of CheckPreconditions, so _SelectedIndex is not reset. Returns
     ''' False when that check fails or the list view is missing.
     ''' </summary>
     Public Function ClearSelection() As Boolean
@@ -511,7 +511,7 @@ Partial Public Class _idxMemListView
             _idxMemHandlingEvent = True
             If idx.ListView.MyListview.Items.Count > 0 Then
                 With Me
-                    ' Column FieldNames.Count is the index column when every field name is
+                    ' Column CurrentTable._values.Count is the index column when every field name is
                     ' non-empty, since only those fields get columns.
                     SearchIndex = .FindRowIndex(idx.ListView.MyListview, idx.Setup.CurrentTable._values.Count, idx.Index.ToString, True, True)
                 End With
@@ -549,7 +549,7 @@ Partial Public Class _idxMemListView
             _idxMemHandlingEvent = True
             MyListview.Items(ListViewIndex).Selected = True
             ' Makes the record shown in that row current. The result is the resulting
-            ' CurrentDataRow.
+            ' Index.
             GetIndex(ListViewIndex)
             SetSelectionAtListViewIndex = idx.Index
             _idxMemHandlingEvent = False

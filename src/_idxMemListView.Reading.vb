@@ -2,7 +2,7 @@ Partial Public Class _idxMemListView
 
     ''' <summary>
     ''' Builds one record per row. Each cell text becomes a field in column order; the table's own
-    ''' list leaves out its trailing index cell. InClause gets one Nothing per row so both sets
+    ''' list leaves out its trailing index cell. _DataIndex gets one Nothing per row so both sets
     ''' stay the same length. An empty list view gives 0 records.
     ''' </summary>
     Friend Function LoadRecordsFromListView(ByRef ExternalListView As ListView) As Integer
@@ -23,7 +23,7 @@ Partial Public Class _idxMemListView
                 idx._DataIndex.Add(Nothing)
             Next
 
-            ' The count is also stored as CurrentDataCount.
+            ' The count is also stored as _NumberOfRows.
             LoadRecordsFromListView = idx.DataHolder.Count
             idx._NumberOfRows = idx.DataHolder.Count
         Catch ex As Exception

@@ -1,12 +1,12 @@
 ''' <summary>
-''' Thin front for the parent's lookup engine. Every lookup first passes Setup.LoadCheck, then
+''' Thin front for the parent's lookup engine. Every lookup first passes Setup.ValidateAccess, then
 ''' sets the engine's find-all flag, then runs LookupExe.
 ''' </summary>
 Public Class _idxMemLookup
 	Dim m_eParent As IdxMem
-	Friend _primarySet As _idxMemSet
-	Friend _secondarySet As _idxMemSet
-	Friend _isEnabled As Boolean = False
+	Friend _lookupFields As _idxMemSet
+	Friend _lookupTypes As _idxMemSet
+	Friend _needsSort As Boolean = False
 	Friend Sub New(ByVal Parent As IdxMem)
 		Try
 			m_eParent = Parent
@@ -24,8 +24,8 @@ Public Class _idxMemLookup
 			m_eParent.Sort.m_FindAll = False
 			Return m_eParent.Sort.LookupExe(MainTable)
 		Catch ex As Exception
-			' With Trapping off, the exception is kept on Debug and rethrown carrying only its
-			' message. With Trapping on, it is shown and the call returns Nothing, which is
+			' With DebugMode off, the exception is kept on Debug and rethrown carrying only its
+			' message. With DebugMode on, it is shown and the call returns Nothing, which is
 			' False for a Boolean.
 			If Not m_eParent.Debug.DebugMode Then
 				m_eParent.Debug.Exception = ex

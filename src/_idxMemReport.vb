@@ -442,7 +442,7 @@ Public Class _idxMemReport
             For i As Integer = 0 To Me._fieldNames.Count - 1
                 TrimmedField = CStr(Me._fieldNames.Item(i))
                 ' The lookup key is the uppercased name padded to 20. BinarySearch needs
-                ' SortedNames to be sorted, and a negative result means the name is not a
+                ' CurrentTable._sortedValues to be sorted, and a negative result means the name is not a
                 ' field of this table.
                 fieldIndex = Me.mTable.Setup.CurrentTable._sortedValues.BinarySearch(Me.mTable.Util.PadString(TrimmedField.ToUpper, 20))
 

@@ -40,7 +40,7 @@ Public Class _idxMemSort
             SortFields = New _idxMemSet()
             SortWidths = New _idxMemSet()
             SortTypes = New _idxMemSet()
-            ParentTable.Lookup._primarySet = Nothing
+            ParentTable.Lookup._lookupFields = Nothing
             GroupKeys = Nothing
             SortByPassed = False
             ' Index keys are dropped after a sort unless SetLookup turns this back on.
@@ -115,14 +115,14 @@ Public Class _idxMemSort
             ' Only the upper bound of the field number is checked here.
             If FieldEnum > ParentTable.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881508) & FieldEnum.ToString & IndexFlags._defaultTitle)
 
-            Dim Size As Integer = ParentTable.Setup.Schema._columnTypes(FieldEnum)
-            ' A schema string size other than -1 replaces the general size code. This value is the
-            ' type code later read by BuildSortIndex.
-            If ParentTable.Setup.Schema._columnDataTypes(FieldEnum) <> -1 Then Size = ParentTable.Setup.Schema._columnDataTypes(FieldEnum)
-            SortTypes.Add(Size)
+            Dim SortType As Integer = ParentTable.Setup.Schema._columnTypes(FieldEnum)
+            ' A type set with SetFieldType (anything but -1) replaces the general type. This value is
+            ' the type code later read by BuildSortIndex.
+            If ParentTable.Setup.Schema._columnDataTypes(FieldEnum) <> -1 Then SortType = ParentTable.Setup.Schema._columnDataTypes(FieldEnum)
+            SortTypes.Add(SortType)
             SortFields.Add(FieldEnum)
             ' Floating point codes always get a 30 character key width, whatever width was passed.
-            Select Case Size
+            Select Case SortType
                 Case IdxMem.DataType.Currency, IdxMem.DataType.Decimal_, IdxMem.DataType.Double_, IdxMem.DataType.Single_
                     DataSizePassed = 30
             End Select
@@ -270,10 +270,10 @@ Public Class _idxMemSort
                     GroupKeys = Nothing
                 Else
                     'Set up the lookup for FieldEnum field as index
-                    If Not ParentTable.Lookup._primarySet Is Nothing Then
+                    If Not ParentTable.Lookup._lookupFields Is Nothing Then
                         ' When the lookup fields differ in count from the sort fields, the keys
                         ' are rebuilt from the lookup fields over the already reordered records.
-                        If SortFields.Count <> ParentTable.Lookup._primarySet.Count Then
+                        If SortFields.Count <> ParentTable.Lookup._lookupFields.Count Then
 
                             SortKeys = New _idxMemSet
                             GroupKeys = New _idxMemSet
@@ -281,8 +281,8 @@ Public Class _idxMemSort
                             For TabCount As Integer = 0 To ParentTable.DataHolder.Count - 1
                                 ParentTable.Index = TabCount
                                 Dim S As String = String.Empty
-                                For LoopCount As Integer = 0 To ParentTable.Lookup._primarySet.Count - 1
-                                    Dim Data As String = ParentTable(CInt(ParentTable.Lookup._primarySet(LoopCount)))
+                                For LoopCount As Integer = 0 To ParentTable.Lookup._lookupFields.Count - 1
+                                    Dim Data As String = ParentTable(CInt(ParentTable.Lookup._lookupFields(LoopCount)))
 
                                     'Perform the padding out of the sort string
                                     Dim FieldWidth As Integer = CInt(SortWidths(LoopCount))
@@ -347,7 +347,7 @@ Public Class _idxMemSort
             End Try
             ' This is reached only when the inner block finishes, because its handler returns or
             ' throws.
-            ParentTable.Lookup._isEnabled = False
+            ParentTable.Lookup._needsSort = False
         Catch ex As Exception
             If ParentTable.Debug.DebugMode = False Then
                 ParentTable.Debug.Exception = ex
@@ -434,8 +434,8 @@ Public Class _idxMemSort
     ''' </summary>
     Friend Function LookupExe(ByVal MainTable As IdxMem) As Boolean
         Dim values As New _idxMemSet
-        If ParentTable.Lookup._primarySet IsNot Nothing Then
-            For Each field As Object In ParentTable.Lookup._primarySet
+        If ParentTable.Lookup._lookupFields IsNot Nothing Then
+            For Each field As Object In ParentTable.Lookup._lookupFields
                 values.Add(MainTable.Setup.GetLookupValue(CStr(ParentTable.Setup.CurrentTable._values(CInt(field)))))
             Next
         End If
@@ -457,11 +457,11 @@ Public Class _idxMemSort
     ''' its calls step through the duplicates until False.
     ''' </summary>
     Private Function LookupKey(ByVal values As _idxMemSet) As Boolean
-        If ParentTable.Lookup._primarySet Is Nothing Or GroupKeys Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
-        If ParentTable.Lookup._isEnabled Then Throw New ApplicationException(ResourceStrings.GetString(771881625))
+        If ParentTable.Lookup._lookupFields Is Nothing Or GroupKeys Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
+        If ParentTable.Lookup._needsSort Then Throw New ApplicationException(ResourceStrings.GetString(771881625))
         Dim key As String = String.Empty
         For i As Integer = 0 To values.Count - 1
-            key &= SortKeyPart(CStr(values(i)), CInt(ParentTable.Lookup._secondarySet(i)), CInt(SortWidths(i)))
+            key &= SortKeyPart(CStr(values(i)), CInt(ParentTable.Lookup._lookupTypes(i)), CInt(SortWidths(i)))
         Next
         If Not CaseSensitive Then key = key.ToUpper
         Dim position As Integer = GroupKeys.BinarySearch(key)
@@ -483,14 +483,13 @@ Public Class _idxMemSort
             If SortByPassed Then Throw New ApplicationException(ResourceStrings.GetString(771881587))
             KeepIndexKeys = True
             'Set up the lookup for FieldEnum field as index
-            If ParentTable.Lookup._primarySet Is Nothing And ParentTable.Sort.SortFields Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
-            ParentTable.Lookup._primarySet = New _idxMemSet
-            ParentTable.Lookup._secondarySet = New _idxMemSet
+            If ParentTable.Lookup._lookupFields Is Nothing And ParentTable.Sort.SortFields Is Nothing Then Throw New ApplicationException(ResourceStrings.GetString(771881395))
+            ParentTable.Lookup._lookupFields = New _idxMemSet
+            ParentTable.Lookup._lookupTypes = New _idxMemSet
             For keyIndex As Integer = 0 To ParentTable.Sort.SortFields.Count - 1
-                ParentTable.Lookup._primarySet.Add(ParentTable.Sort.SortFields(keyIndex))
-                ' The type codes from Add are stored as the lookup widths.
-                Dim WIDTHResult As Integer = CInt(ParentTable.Sort.SortTypes(keyIndex))
-                ParentTable.Lookup._secondarySet.Add(WIDTHResult)
+                ParentTable.Lookup._lookupFields.Add(ParentTable.Sort.SortFields(keyIndex))
+                ' Each lookup field keeps the type code that Add recorded for it.
+                ParentTable.Lookup._lookupTypes.Add(CInt(ParentTable.Sort.SortTypes(keyIndex)))
             Next
             Return RetVal
 

@@ -72,8 +72,8 @@ Public Class _idxMemUpdate
                 ParentTable.Writing = True
             End If
 
-            ' The schema field types are saved before the update and written back afterwards, so
-            ' the update leaves them as they were.
+            ' The field names are saved before the update and written back afterwards, so the
+            ' update leaves them as they were.
             ParentTable.Util.CaptureFieldNames()
             If ParentTable.Data.IsKeyExists() = False Then Return -1
             ' False updates by key. UpdateAtIndex passes True to update the record at the current

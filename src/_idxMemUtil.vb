@@ -1,6 +1,6 @@
 Public Class _idxMemUtil
 
-    Private Fieldtypes As _idxMemSet
+    Private SavedFieldNames As _idxMemSet
     Private ParentTable As IdxMem
 
     Friend Sub New(ByVal Parent As IdxMem)
@@ -145,9 +145,9 @@ Public Class _idxMemUtil
     Friend Sub CaptureFieldNames()
         Dim counter As Integer
         Try
-            Fieldtypes = New _idxMemSet
+            SavedFieldNames = New _idxMemSet
             For counter = 0 To ParentTable.Setup.CurrentTable._values.Count - 1
-                Fieldtypes.Add(ParentTable.Setup.CurrentTable._values(counter).ToString)
+                SavedFieldNames.Add(ParentTable.Setup.CurrentTable._values(counter).ToString)
             Next
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -161,7 +161,7 @@ Public Class _idxMemUtil
             For counter = 0 To ParentTable.Setup.CurrentTable._values.Count - 1
                 ' This writes back by position, so the schema needs the same field count as when
                 ' CaptureFieldNames ran.
-                ParentTable.Setup.CurrentTable._values(counter) = Fieldtypes(counter).ToString
+                ParentTable.Setup.CurrentTable._values(counter) = SavedFieldNames(counter).ToString
             Next
 
         Catch ex As Exception

@@ -438,7 +438,7 @@ Public Class _idxMem_DB
                    oCon.Close()
                End If
 		Catch ex As Exception 'Don't Throw Exception
-			' With ErrInfo off the error is rethrown as an ApplicationException carrying only
+			' With DebugMode off the error is rethrown as an ApplicationException carrying only
 			' the message. With it on the error is logged and the result is False.
 			If Not _idxMemBase.Debug.DebugMode Then
 				Throw New ApplicationException(ex.Message)

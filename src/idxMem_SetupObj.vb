@@ -260,8 +260,8 @@ Public Class _idxMemSetup
             Dim i As Integer = Me.CurrentTable._sortedValues.BinarySearch(Owner.Util.PadString(seekkey.ToUpper, 20))
             If i >= 0 Then
                 entry = CType(CurrentTable._sortedKeys.Item(i), String)
-                ' Characters 20 to 24 of the sorted key hold the record number. For example,
-                ' "00042" there gives Val 42, which selects Records item 42.
+                ' Characters 20 to 24 of the sorted key hold the field number. For example,
+                ' "00042" there gives Val 42, which selects cell 42 of _DataRow.
                 entry = CType(Owner._DataRow.Item(CType(Val(entry.Substring(20, 5)), Integer)), String)
             Else
                 Throw New ApplicationException(ResourceStrings.GetString(771839658) & seekkey & ResourceStrings.GetString(771839684))
@@ -309,7 +309,7 @@ Public Class _idxMemSetup
                             Me.Owner.DataLink._oleDbConnection.Open()
                             Me.Owner.DataLink._oleDbConnection.Close()
                         Else
-                            ' SecondaryConnection is opened here and not closed.
+                            ' _mySqlConnection is opened here and not closed.
                             Me.Owner.DataLink._mySqlConnection.Open()
                         End If
                     End If

@@ -510,11 +510,9 @@ Partial Public Class _idxMemListView
             End If
             _idxMemHandlingEvent = True
             If idx.ListView.MyListview.Items.Count > 0 Then
-                With Me
-                    ' Column CurrentTable._values.Count is the index column when every field name is
-                    ' non-empty, since only those fields get columns.
-                    SearchIndex = .FindRowIndex(idx.ListView.MyListview, idx.Setup.CurrentTable._values.Count, idx.Index.ToString, True, True)
-                End With
+                ' Column CurrentTable._values.Count is the index column when every field name is
+                ' non-empty, since only those fields get columns.
+                SearchIndex = FindRowIndex(idx.ListView.MyListview, idx.Setup.CurrentTable._values.Count, idx.Index.ToString, True, True)
                 If SearchIndex > -1 Then
                     MyListview.Items(SearchIndex).Selected = True
                     If MyListview.SelectedItems.Count > 0 Then
@@ -591,9 +589,7 @@ Partial Public Class _idxMemListView
             End If
             _idxMemHandlingEvent = True
             Dim SearchIndex As Integer
-            With Me
-                SearchIndex = .FindRowIndex(MyListview, _indexColumn, idx.Index.ToString, False, True)
-            End With
+            SearchIndex = FindRowIndex(MyListview, _indexColumn, idx.Index.ToString, False, True)
             If SearchIndex > -1 Then
                 GetItemAtIndex = MyListview.Items(SearchIndex)
             End If
@@ -641,9 +637,7 @@ Partial Public Class _idxMemListView
             End If
             _idxMemHandlingEvent = True
             Dim SearchIndex As Integer
-            With Me
-                SearchIndex = .FindRowIndex(MyListview, _indexColumn, idx.Index.ToString, False, True)
-            End With
+            SearchIndex = FindRowIndex(MyListview, _indexColumn, idx.Index.ToString, False, True)
             If SearchIndex > -1 Then
                 CheckExists = True
             End If

@@ -51,7 +51,6 @@ Partial Public Class _idxMemListView
             Dim LVLine As ListViewItem = Nothing
             Dim SearchIndex As Integer = 0
             If idx.Index < _rowIndexMap.Count And ExternalListView.Items.Count > 0 Then
-                Dim MyIndex As Integer = _rowIndexMap(idx.Index)
                 Do Until Found
                     ' FindItemWithText matches a prefix in any column, so each hit is checked
                     ' against the wanted cell and the search resumes after it.

@@ -141,8 +141,7 @@ Partial Public Class _idxMemListView
         Get
             Try
                 _idxMemHandlingEvent = True
-                Dim rtnValue As Boolean = MyListview.Items(ListViewItemNumber).Checked
-                Return rtnValue
+                Return MyListview.Items(ListViewItemNumber).Checked
             Catch ex As Exception
                 ErrorLogger.ShowException(ex, String.Empty)
             Finally

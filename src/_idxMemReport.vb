@@ -381,7 +381,6 @@ Public Class _idxMemReport
                         lstBuildNext = -1
                         lstBuildEndLen = -1
                         lstBuildEnd = -1
-                        lstBuildLength += 0
                         If lstBuildEndLen >= 0 Or lstBuildStart >= 0 Then Throw New ApplicationException(ResourceStrings.GetString(771859559) & rptTemplate)
                     Else
                         ' The stripped position and the raw index after the marker are kept to
@@ -407,7 +406,6 @@ Public Class _idxMemReport
                     lstBuildStart = -1
                     lstBuildStartLen = -1
                     lstBuildEnd = -1
-                    lstBuildLength += 0
                 Else
                     ' Only plain characters advance the stripped position. The marker branches
                     ' leave it unchanged.

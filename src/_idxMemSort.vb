@@ -32,7 +32,6 @@ Public Class _idxMemSort
     Public Function Initialize() As Boolean
 
         Try
-            Dim RetVal As Boolean = True
             ' Initialize is the only place that sets Init to True, and Add throws unless Init is
             ' True, so fields can only be added after this call.
             If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881844), False) = False Then Return False
@@ -46,7 +45,7 @@ Public Class _idxMemSort
             ' Index keys are dropped after a sort unless SetLookup turns this back on.
             KeepIndexKeys = False
             Init = True
-            Return RetVal
+            Return True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -75,14 +74,13 @@ Public Class _idxMemSort
     Public Function Sort() As Boolean
 
         Try
-            Dim RetVal As Boolean = True
             If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881625), False) = False Then Return False
 
             ParentTable.Data.CloseForRead = False
             If BuildSortIndex() = False Then Return False
             ' Further Add calls now throw until Initialize is called again.
             Init = False
-            Return RetVal
+            Return True
 
         Catch ex As Exception
             If ParentTable.Debug.DebugMode = False Then
@@ -146,7 +144,6 @@ Public Class _idxMemSort
     Public Function Add(ByVal FieldEnum As Integer, ByVal DataSizeForSort As Integer) As Boolean
 
         Try
-            Dim RetVal As Boolean = True
 
             'Set the field size 
             If DataSizeForSort = 0 Then
@@ -155,8 +152,7 @@ Public Class _idxMemSort
                 DataSizePassed = DataSizeForSort
             End If
             'Add the sort field
-            RetVal = Add(FieldEnum)
-            Return RetVal
+            Return Add(FieldEnum)
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
@@ -170,8 +166,6 @@ Public Class _idxMemSort
     ''' </summary>
     ''' <returns>Boolean</returns>
     Friend Function BuildSortIndex() As Boolean
-
-        Dim RetVal As Boolean = True
 
         Try
             If Not ParentTable.ListView Is Nothing Then
@@ -262,7 +256,6 @@ Public Class _idxMemSort
 
                 'Copy the newly ordered HashSet class back to the source
                 '---------------------------------------------------------------
-                ParentTable.DataHolder = Nothing
                 ParentTable.DataHolder = NewOrderedSet
 
                 If Not KeepIndexKeys Then
@@ -333,7 +326,6 @@ Public Class _idxMemSort
                 End If
                 '-------------------------------------------
                 ParentTable.Index = CurrentIndex
-                NewOrderedSet = Nothing
                 SortByPassed = True
 
             Catch ex As Exception
@@ -358,7 +350,7 @@ Public Class _idxMemSort
             End If
         End Try
 
-        Return RetVal
+        Return True
 
     End Function
 
@@ -476,7 +468,6 @@ Public Class _idxMemSort
     Public Function SetLookup() As Boolean
 
         Try
-            Dim RetVal As Boolean = True
             If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881583), False) = False Then Return False
 
             ' SetLookup has to run before Sort. Once a sort has completed, this always throws.
@@ -491,7 +482,7 @@ Public Class _idxMemSort
                 ' Each lookup field keeps the type code that Add recorded for it.
                 ParentTable.Lookup._lookupTypes.Add(CInt(ParentTable.Sort.SortTypes(keyIndex)))
             Next
-            Return RetVal
+            Return True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)

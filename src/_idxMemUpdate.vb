@@ -20,13 +20,12 @@ Public Class _idxMemUpdate
     Public Function AddUpdateKey(ByVal FieldEnum As Integer) As Boolean
 
         Try
-            Dim RetVal As Boolean = True
             If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881323), False) = False Then Return False
 
             ' Only the upper bound is checked. Field numbers are stored as text.
             If FieldEnum > ParentTable.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771881096) & FieldEnum.ToString & IndexFlags._defaultTitle)
             UpdateKeys.Add(FieldEnum.ToString)
-            Return RetVal
+            Return True
 
         Catch ex As Exception
             If ParentTable.Debug.DebugMode = False Then
@@ -43,10 +42,9 @@ Public Class _idxMemUpdate
     Public Function ResetUpdateKeys() As Boolean
 
         Try
-            Dim RetVal As Boolean = True
             If ParentTable.Setup.ValidateAccess(ResourceStrings.GetString(771881164), False) = False Then Return False
             UpdateKeys = New _idxMemSet
-            Return RetVal
+            Return True
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)

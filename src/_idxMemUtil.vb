@@ -25,7 +25,6 @@ Public Class _idxMemUtil
                     OutData &= thisString.Substring(counter, 1)
                 End If
             Next
-            thisString = Nothing
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
 
@@ -101,15 +100,13 @@ Public Class _idxMemUtil
                 RetVal &= ResourceStrings.GetString(771841698).Substring(0, SizeToAchieve - RetVal.Length)
             ElseIf RetVal.Length > SizeToAchieve Then
                 RetVal = RetVal.Substring(0, SizeToAchieve)
-            Else
-                RetVal = RetVal
             End If
 
         Catch ex As Exception
             ErrorLogger.ShowException(ex, String.Empty)
             Return String.Empty
         End Try
-        Return CType(RetVal, String)
+        Return RetVal
 
     End Function
 

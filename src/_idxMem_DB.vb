@@ -38,7 +38,7 @@ Public Class _idxMem_DB
 	Friend Sub New(ByVal IdMem As IdxMem)
 		Try
 			_DbFormat = IdxMem.dbFormat.Unknown
-			_PathName = New String(String.Empty)
+			_PathName = String.Empty
 			ReadOptions = New _idxMemReadOptions(IdMem) 'Initialize the public read options
 			WriteOptions = New _idxMemWriteOptions(IdMem) 'Initialize the public write options
 			_idxMemBase = IdMem ' Link the internal base name to the main idxMem Class

@@ -334,8 +334,7 @@ End Module
                 Case DataType.Decimal_
                     compareResult = CDec(x).CompareTo(CDec(y))
                 Case DataType.Double_
-                    Dim tempdb As Double = CDbl(x)
-                    compareResult = tempdb.CompareTo(CDbl(y))
+                    compareResult = CDbl(x).CompareTo(CDbl(y))
 
                 Case DataType.DateOnly
                     compareResult = CDate(x).CompareTo(CDate(y))
@@ -468,7 +467,6 @@ Friend NotInheritable Class Connector
 
     Private Sub PerformSortWidth(ByVal cumulativeWidth As Integer)
         Try
-            Dim w As String = CStr(_owner.Setup.Schema._columnWidths(_owner.Setup.Schema._columnWidths.Count - 1))
             If cumulativeWidth = 0 Then
                 cumulativeWidth = _owner.ListView.Setup.DefaultWidth
             End If
@@ -523,7 +521,7 @@ Friend NotInheritable Class Connector
 
         Try
 
-            '1. Validate subsequent parsing
+            ' Validate subsequent parsing
             '   By checking how many groups were setup...
             Dim firstSet As ColumnNames
             If _owner.Setup.Tables.Count = 0 Then

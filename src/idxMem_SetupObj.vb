@@ -253,7 +253,7 @@ Public Class _idxMemSetup
     Friend Function GetLookupValue(ByVal seekkey As String) As String
         Dim entry As String = String.Empty
         Try
-            If Owner.Index < 0 AndAlso Owner.Index < 0 Then Throw New ApplicationException(ResourceStrings.GetString(771839813))
+            If Owner.Index < 0 Then Throw New ApplicationException(ResourceStrings.GetString(771839813))
             ' Keys are uppercased and padded to 20 characters, matching the form held in
             ' _sortedValues, which must be sorted for BinarySearch. _sortedKeys is parallel to
             ' _sortedValues.
@@ -277,7 +277,7 @@ Public Class _idxMemSetup
             If Owner.Index < 0 Then Throw New ApplicationException(ResourceStrings.GetString(771839739))
             Dim i As Integer = Me.CurrentTable._sortedValues.BinarySearch(Owner.Util.PadString(seekkey.ToUpper, 20))
             If i >= 0 Then
-                Dim sortedKey As Object = CurrentTable._sortedKeys.Item(CType(i, Integer))
+                Dim sortedKey As Object = CurrentTable._sortedKeys.Item(i)
                 ' The record number is taken with the same offset (20) and length (5) that
                 ' GetLookupValue uses.
                 Owner._DataRow.Item(CType(Val(CallByName(sortedKey, ResourceStrings.GetString(771839580), CallType.Get, 20, 5)), Integer)) = entry

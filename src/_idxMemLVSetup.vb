@@ -153,7 +153,7 @@ Public Class _idxMemLVSetup
 			Dim s As String = String.Empty
 			Try
 				m_eParent.ListView.CheckPreconditions(ResourceStrings.GetString(771880297), True)
-				If FieldEnum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
+				If FieldEnum = IdxMem.eField.FieldIsNotDefined Then Throw New Exception(ResourceStrings.GetString(771871739))
 				If FieldEnum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
 					Throw New Exception(ResourceStrings.GetString(771880086) + FieldEnum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.CurrentTable._values.Count))
 				End If
@@ -166,7 +166,7 @@ Public Class _idxMemLVSetup
 		Set(ByVal value As String)
 			Try
 				m_eParent.ListView.CheckPreconditions(ResourceStrings.GetString(771880171), True)
-				If FieldEnum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
+				If FieldEnum = IdxMem.eField.FieldIsNotDefined Then Throw New Exception(ResourceStrings.GetString(771871739))
 				If FieldEnum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
 					Throw New Exception(ResourceStrings.GetString(771880086) + FieldEnum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.CurrentTable._values.Count))
 				End If

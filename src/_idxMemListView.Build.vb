@@ -46,7 +46,7 @@ Partial Public Class _idxMemListView
                 End If
                 ' First pass only counts non-blank records to size the progress display. It
                 ' moves idx.Index, which the main loop sets again for each record.
-                If idx.ListView.Setup.SkipFieldIsBlank <> -1 Then
+                If idx.ListView.Setup.SkipFieldIsBlank <> IdxMem.eField.FieldIsNotDefined Then
                     Dim NonBlankCount As Integer = 0
                     For X As Integer = 0 To DesiredCount - 1
                         idx.Index = X
@@ -64,14 +64,14 @@ Partial Public Class _idxMemListView
                     ' overwritten with the row position when the record is shown.
                     idx.Index = Y : _rowIndexMap.Add(-1)
                     Dim SkipThisRecord = False
-                    If idx.ListView.Setup.SkipFieldIsBlank <> -1 Then
+                    If idx.ListView.Setup.SkipFieldIsBlank <> IdxMem.eField.FieldIsNotDefined Then
                         If idx(idx.ListView.Setup.SkipFieldIsBlank) = String.Empty Then
                             SkipThisRecord = True
                         End If
                     End If
                     ' The key filter applies only when FieldEnum is not -1 and KeyValue is
                     ' non-empty, so rows cannot be filtered for an empty value.
-                    If FieldEnum <> -1 And KeyValue <> String.Empty Then
+                    If FieldEnum <> IdxMem.eField.FieldIsNotDefined And KeyValue <> String.Empty Then
                         If idx(FieldEnum) <> KeyValue Then
                             SkipThisRecord = True
                         End If

@@ -11,7 +11,7 @@ Partial Public Class _idxMemListView
             _idxMemHandlingEvent = True
             With MyListview
                 _ReloadFromLoadUsingKey = False
-                If RebuildListView(-1, String.Empty) = -1 Then
+                If RebuildListView(IdxMem.eField.FieldIsNotDefined, String.Empty) = -1 Then
                     Return -1
                 End If
                 _isStale = False
@@ -358,7 +358,7 @@ Partial Public Class _idxMemListView
         Try
             CheckPreconditions(ResourceStrings.GetString(771870007), True)
             ' Field numbers run from 0 to CurrentTable._values.Count - 1. -1 is rejected.
-            If FieldENum = -1 Then
+            If FieldENum = IdxMem.eField.FieldIsNotDefined Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
             If FieldENum > idx.Setup.CurrentTable._values.Count - 1 Then
@@ -379,7 +379,7 @@ Partial Public Class _idxMemListView
     Public Function FindIndex(ByVal ExternalListView As ListView, ByVal FieldENum As Integer, ByVal SearchString As String) As Integer
         Try
             CheckPreconditions(ResourceStrings.GetString(771870007), True)
-            If FieldENum = -1 Then
+            If FieldENum = IdxMem.eField.FieldIsNotDefined Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
             If FieldENum > idx.Setup.CurrentTable._values.Count - 1 Then
@@ -400,7 +400,7 @@ Partial Public Class _idxMemListView
     Public Function FindListViewIndex(ByVal FieldENum As Integer, ByVal SearchString As String, ByVal IgnoreCase As Boolean) As Integer
         Try
             CheckPreconditions(ResourceStrings.GetString(771869864), True)
-            If FieldENum = -1 Then
+            If FieldENum = IdxMem.eField.FieldIsNotDefined Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
             If FieldENum > idx.Setup.CurrentTable._values.Count - 1 Then
@@ -418,7 +418,7 @@ Partial Public Class _idxMemListView
     Public Function FindListViewIndex(ByVal ExternalListView As ListView, ByVal FieldENum As Integer, ByVal SearchString As String) As Integer
         Try
             CheckPreconditions(ResourceStrings.GetString(771869864), True)
-            If FieldENum = -1 Then
+            If FieldENum = IdxMem.eField.FieldIsNotDefined Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
             If FieldENum > idx.Setup.CurrentTable._values.Count - 1 Then
@@ -443,7 +443,7 @@ Partial Public Class _idxMemListView
         Try
             CheckPreconditions(ResourceStrings.GetString(771869741), True)
             _idxMemHandlingEvent = True
-            If FieldENum = -1 Then
+            If FieldENum = IdxMem.eField.FieldIsNotDefined Then
                 Throw New Exception(ResourceStrings.GetString(771871739))
             End If
             If FieldENum > idx.Setup.CurrentTable._values.Count - 1 Then

@@ -20,7 +20,7 @@ Public Class _idxMemReadOptions
 				If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881945), False) Then Return Nothing
 				' Default property, so options(3) = True marks field 3. The value -1 gets its
 				' own message, while other indexes are checked only against the upper bound.
-				If FieldENum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
+				If FieldENum = IdxMem.eField.FieldIsNotDefined Then Throw New Exception(ResourceStrings.GetString(771871739))
 				If FieldENum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
 					Throw New Exception(ResourceStrings.GetString(771881972) + FieldENum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.CurrentTable._values.Count))
 				End If
@@ -37,7 +37,7 @@ Public Class _idxMemReadOptions
 		Set(ByVal value As Boolean)
 			Try
 				If Not m_eParent.Setup.ValidateAccess(ResourceStrings.GetString(771881945), False) Then Return
-				If FieldENum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
+				If FieldENum = IdxMem.eField.FieldIsNotDefined Then Throw New Exception(ResourceStrings.GetString(771871739))
 				If FieldENum > m_eParent.Setup.CurrentTable._values.Count - 1 Then
 					Throw New Exception(ResourceStrings.GetString(771881972) + FieldENum.ToString + ResourceStrings.GetString(771871387) + CStr(m_eParent.Setup.CurrentTable._values.Count))
 				End If

@@ -142,7 +142,7 @@ Public Class _idxMemSetup
             Dim ReturnCode As String = String.Empty
             Try
                 If Me.IsClosed = False Then Throw New Exception(ResourceStrings.GetString(771838579))
-                If FieldEnum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
+                If FieldEnum = IdxMem.eField.FieldIsNotDefined Then Throw New Exception(ResourceStrings.GetString(771871739))
                 If FieldEnum > Me.Owner.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771871592) & FieldEnum.ToString & ResourceStrings.GetString(771871387) & Me.Owner.Setup.CurrentTable._values.Count)
                 ReturnCode = Me.Schema._columnDefaults.Item(FieldEnum)
             Catch exp As Exception
@@ -154,7 +154,7 @@ Public Class _idxMemSetup
         Set(ByVal Value As String)
             Try
                 If Me.IsClosed = False Then Throw New Exception(ResourceStrings.GetString(771838579))
-                If FieldEnum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
+                If FieldEnum = IdxMem.eField.FieldIsNotDefined Then Throw New Exception(ResourceStrings.GetString(771871739))
                 If FieldEnum > Me.Owner.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771871592) & FieldEnum.ToString & ResourceStrings.GetString(771871387) & Me.Owner.Setup.CurrentTable._values.Count)
                 Me.Schema._columnDefaults.Item(FieldEnum) = Value
             Catch exp As Exception
@@ -165,7 +165,7 @@ Public Class _idxMemSetup
     Private Function GetAllowNulls(ByVal FieldEnum As Integer) As IdxMem.Schema_Allow_Nulls
         Try
             If Me.IsClosed = False Then Throw New Exception(ResourceStrings.GetString(771838434))
-            If FieldEnum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
+            If FieldEnum = IdxMem.eField.FieldIsNotDefined Then Throw New Exception(ResourceStrings.GetString(771871739))
             If FieldEnum > Me.Owner.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771838296) & FieldEnum.ToString & ResourceStrings.GetString(771871387) & Me.Owner.Setup.CurrentTable._values.Count)
             ' After a logged error, the function falls through and returns the enum's zero
             ' value.
@@ -177,7 +177,7 @@ Public Class _idxMemSetup
     Private Sub SetAllowNulls(ByVal FieldEnum As Integer, ByVal value As IdxMem.Schema_Allow_Nulls)
         Try
             If Me.IsClosed = False Then Throw New Exception(ResourceStrings.GetString(771838104))
-            If FieldEnum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
+            If FieldEnum = IdxMem.eField.FieldIsNotDefined Then Throw New Exception(ResourceStrings.GetString(771871739))
             If FieldEnum > Me.Owner.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771838296) & FieldEnum.ToString & ResourceStrings.GetString(771871387) & Me.Owner.Setup.CurrentTable._values.Count)
             Me.Owner.Setup.Schema._columnNullFlags.Item(FieldEnum) = value
         Catch exp As Exception
@@ -194,7 +194,7 @@ Public Class _idxMemSetup
             Dim returncode As IdxMem.DataType
             Try
                 If Me.IsClosed = False Then Throw New Exception(ResourceStrings.GetString(771837967))
-                If FieldENum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
+                If FieldENum = IdxMem.eField.FieldIsNotDefined Then Throw New Exception(ResourceStrings.GetString(771871739))
                 If FieldENum > Me.Owner.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771838061) & FieldENum.ToString & ResourceStrings.GetString(771871387) & Me.Owner.Setup.CurrentTable._values.Count)
                 returncode = CType(Me.Schema._columnDataTypes.Item(FieldENum), IdxMem.DataType)
             Catch exp As Exception
@@ -206,7 +206,7 @@ Public Class _idxMemSetup
         Set(ByVal value As IdxMem.DataType)
             Try
                 If Me.IsClosed = False Then Throw New Exception(ResourceStrings.GetString(771839889))
-                If FieldENum = -1 Then Throw New Exception(ResourceStrings.GetString(771871739))
+                If FieldENum = IdxMem.eField.FieldIsNotDefined Then Throw New Exception(ResourceStrings.GetString(771871739))
                 If FieldENum > Me.Owner.Setup.CurrentTable._values.Count - 1 Then Throw New Exception(ResourceStrings.GetString(771838061) & FieldENum.ToString & ResourceStrings.GetString(771871387) & Me.Owner.Setup.CurrentTable._values.Count)
                 Me.Schema._columnDataTypes.Item(FieldENum) = value
             Catch exp As Exception

@@ -144,7 +144,7 @@ Partial Public Class _idxMemListView
     ''' <summary>
     ''' Builds one row from idx._DataRow. The first field becomes the item text, the rest
     ''' become sub-items, and the record index is appended as the last cell. Returns 0 on
-    ''' success and -1 on failure. With no key fields there is no row to append to, so the
+    ''' success and -1 on failure. With an empty _DataRow there is no row to append to, so the
     ''' result is -1.
     ''' </summary>
     Friend Function AddRowsToListView() As Integer

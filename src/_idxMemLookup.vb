@@ -1,6 +1,6 @@
 ''' <summary>
-''' Thin front for the parent's lookup engine. Every lookup first passes Setup.ValidateAccess, then
-''' sets the engine's find-all flag, then runs LookupExe.
+''' Thin front for the parent's lookup engine. Every lookup first passes Setup.ValidateAccess,
+''' then sets the engine's find-all flag, then runs LookupExe.
 ''' </summary>
 Public Class _idxMemLookup
 	Dim m_eParent As IdxMem
